@@ -1,0 +1,17 @@
+Imports System.Windows
+Imports System.Windows.Controls
+
+Partial Public Class HypsometricCurveView
+    Inherits UserControl
+    ''' <summary>
+    ''' Collapsed, unlike Hidden, frees the overflow area's space so the main panel can use it.
+    ''' </summary>
+    Private Sub RSPlotToolbar_Loaded(sender As Object, e As RoutedEventArgs) Handles RSPlotToolbar.Loaded
+        Dim toolBar As ToolBar = DirectCast(sender, ToolBar)
+
+        Dim overflowGrid As FrameworkElement = DirectCast(toolBar.Template.FindName("OverflowGrid", toolBar), FrameworkElement)
+        If overflowGrid IsNot Nothing Then overflowGrid.Visibility = Visibility.Collapsed
+        Dim mainPanelBorder As FrameworkElement = DirectCast(toolBar.Template.FindName("MainPanelBorder", toolBar), FrameworkElement)
+        If mainPanelBorder IsNot Nothing Then mainPanelBorder.Margin = New Thickness(0)
+    End Sub
+End Class

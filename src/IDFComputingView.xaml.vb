@@ -1,0 +1,16 @@
+Imports System.Windows
+Imports System.Windows.Controls
+
+Partial Public Class IDFComputingView
+    Inherits UserControl
+    Private Sub RSPlotToolbar_Loaded(sender As Object, e As RoutedEventArgs) Handles RSPlotToolbar.Loaded
+        Dim toolBar As ToolBar = DirectCast(sender, ToolBar)
+
+        ' Each part is null-checked on its own, so a template with only one of the two names still
+        ' gets that change.
+        Dim overflowGrid As FrameworkElement = DirectCast(toolBar.Template.FindName("OverflowGrid", toolBar), FrameworkElement)
+        If overflowGrid IsNot Nothing Then overflowGrid.Visibility = Visibility.Collapsed
+        Dim mainPanelBorder As FrameworkElement = DirectCast(toolBar.Template.FindName("MainPanelBorder", toolBar), FrameworkElement)
+        If mainPanelBorder IsNot Nothing Then mainPanelBorder.Margin = New Thickness(0)
+    End Sub
+End Class
