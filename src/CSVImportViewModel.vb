@@ -337,12 +337,12 @@ Public Class CSVImportViewModel
         mIsNotCreating = False
         Me.RaisePropertyChanged("IsCreating")
         Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t1 As Threading.CancellationToken
+        Dim t1 As System.Threading.CancellationToken
         ' The log poller and the R run start as two independent tasks; the poller ends when
         ' CreateDataSpatial sets mIsNotCreating back to True.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim t2 As Threading.CancellationToken
+        Dim t2 As System.Threading.CancellationToken
         Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateDataSpatial)
     End Sub

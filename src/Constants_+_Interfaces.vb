@@ -19,6 +19,11 @@ Public Interface ICommandSink
 
 End Interface
 
+''' <summary>Base interface for views</summary>
+Public Interface IView
+
+End Interface
+
 ''' <summary>Interface for a simple view that uses ShowDialog</summary>
 Public Interface IDialogView
     Inherits IView

@@ -427,7 +427,7 @@ Public Class DataAggregationViewModel
 
 
     ''' <summary>
-    ''' Polls about once a second while a run is active and shows csv_import.log from the output
+    ''' Polls about once a second while a run is active and shows aggregation.log from the output
     ''' folder as progress.
     ''' </summary>
     Public Sub ReadFileInTime()
@@ -440,7 +440,7 @@ Public Class DataAggregationViewModel
             End If
             Dim counter As DateTime = DateTime.Now
             If counter > timeout Then
-                NEW_LOG_AGG_TEMP2 = System.IO.Path.GetDirectoryName(OUTPUTPATH) + "\csv_import.log"
+                NEW_LOG_AGG_TEMP2 = System.IO.Path.GetDirectoryName(OUTPUTPATH) + "\aggregation.log"
                 If System.IO.File.Exists(NEW_LOG_AGG_TEMP2) Then
                     Try
                         ' The file may still be open for writing by R. A failed read is skipped

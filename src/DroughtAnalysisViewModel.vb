@@ -659,13 +659,13 @@ Public Class DroughtAnalysisViewModel
         RaisePropertyChanged("IsCreating")
 
         Dim scheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim CT1 As New Threading.CancellationToken
+        Dim CT1 As New System.Threading.CancellationToken
         ' Two independent tasks are started: one polls the log and one runs the analysis. Neither
         ' waits for the other. The analysis task sets mIsNotCreating back to True when it
         ' finishes, and that ends the poller.
         System.Threading.Tasks.Task.Factory.StartNew(AddressOf ReadFileInTime)
         Dim scheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim CT2 As New Threading.CancellationToken
+        Dim CT2 As New System.Threading.CancellationToken
         System.Threading.Tasks.Task.Factory.StartNew(AddressOf DroughtAnalysisTimeSeries)
     End Sub
 

@@ -59,7 +59,7 @@ Public Class ReservoirRoutingViewModel
     ''' <summary>
     ''' The Rscript process of the current run.
     ''' </summary>
-    Private newProc As Diagnostics.Process
+    Private newProc As System.Diagnostics.Process
 
     Public Sub New(r2m As TeREsAViewModel)
         mR2M = r2m
@@ -86,7 +86,7 @@ Public Class ReservoirRoutingViewModel
         Dim allDRASW_Processes() As Process
         Try
             Dim i As Integer
-            allDRASW_Processes = Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
+            allDRASW_Processes = System.Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
             For i = 0 To allDRASW_Processes.Length - 1
                 Try
                     allDRASW_Processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
@@ -541,7 +541,7 @@ Public Class ReservoirRoutingViewModel
                 ' current directory of the whole application.
                 System.IO.Directory.SetCurrentDirectory(TempDirPath)
 
-                newProc = New Diagnostics.Process
+                newProc = New System.Diagnostics.Process
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 newProc.StartInfo.FileName = rExecFileNames(0)
                 newProc.StartInfo.Arguments = TempDirPath & "Reservoir_Routing_script.r" & " --vanilla"

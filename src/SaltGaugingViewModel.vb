@@ -46,7 +46,7 @@ Public Class SaltGaugingViewModel
 
     Private mR2M As TeREsAViewModel
 
-    Private newProc As Diagnostics.Process
+    Private newProc As System.Diagnostics.Process
 
     Public Sub New(r2m As TeREsAViewModel)
         mR2M = r2m
@@ -68,7 +68,7 @@ Public Class SaltGaugingViewModel
         Dim allDRASW_Processes() As Process
         Try
             Dim i As Integer
-            allDRASW_Processes = Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
+            allDRASW_Processes = System.Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
             For i = 0 To allDRASW_Processes.Length - 1
                 Try
                     allDRASW_Processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
@@ -367,7 +367,7 @@ Public Class SaltGaugingViewModel
                 ' for the run and restored afterwards.
                 System.IO.Directory.SetCurrentDirectory(TempDirPath)
 
-                newProc = New Diagnostics.Process
+                newProc = New System.Diagnostics.Process
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 newProc.StartInfo.FileName = rExecFileNames(0)
                 newProc.StartInfo.Arguments = TempDirPath & "SaltGauging_script.r" & " --vanilla"

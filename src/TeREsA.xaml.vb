@@ -12,6 +12,10 @@ Partial Public Class TeREsAView
 
     End Sub
 
+    Private Sub TeREsAView_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
+        CType(Me.DataContext, TeREsAViewModel).CloseExportWindowCommand.Execute(Nothing)
+    End Sub
+
     Public Sub New()
 
         InitializeComponent()

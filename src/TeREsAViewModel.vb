@@ -50,9 +50,9 @@ Public Class TeREsAViewModel
         ResetViewModels()
 
         Dim scheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim cancel As Threading.CancellationToken = New Threading.CancellationToken()
+        Dim cancel As System.Threading.CancellationToken = New System.Threading.CancellationToken()
 
-        Threading.Tasks.Task.Factory.StartNew(AddressOf CheckRFolder)
+        System.Threading.Tasks.Task.Factory.StartNew(AddressOf CheckRFolder)
         
     End Sub
 

@@ -576,14 +576,14 @@ Public Class TrendAnalysisViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim uiTask2 As Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
+        Dim uiTask2 As System.Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
 
         Dim t As CancellationToken
         ' The log poller and the R run go on two separate background tasks so the UI stays
         ' responsive. The run task blocks until Rscript exits.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim uiTask As Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
+        Dim uiTask As System.Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
         Dim m As CancellationToken
         Task.Factory.StartNew(AddressOf TrendAnalysisTimeSeries)
 
