@@ -37,6 +37,31 @@ Public Module ScriptRunner
         End Using
     End Function
 
+    ''' <summary>Settings text in the view models' form: one name = "value" line for each pair.</summary>
+    Public Function Settings(ParamArray pairs As String()) As String
+        Dim text As New Text.StringBuilder()
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            text.Append(pairs(i) & " = """ & pairs(i + 1) & """" & vbLf)
+        Next
+        Return text.ToString()
+    End Function
+
+    ''' <summary>Writes a daily station series (Date and one column) from a start date.</summary>
+    Public Sub WriteDailySeries(file As String, column As String, start As DateTime, values As IEnumerable(Of Double))
+        Dim lines As New List(Of String) From {"Date," & column}
+        Dim day As DateTime = start
+        For Each value In values
+            lines.Add(day.ToString("yyyy-MM-dd") & "," & If(Double.IsNaN(value), "", value.ToString(Globalization.CultureInfo.InvariantCulture)))
+            day = day.AddDays(1)
+        Next
+        IO.File.WriteAllLines(file, lines)
+    End Sub
+
+    ''' <summary>Reads a comma-separated output table as rows of fields, header first.</summary>
+    Public Function ReadTable(file As String, Optional sep As Char = ","c) As String()()
+        Return IO.File.ReadAllLines(file).Select(Function(l) l.Split(sep)).ToArray()
+    End Function
+
     ''' <summary>The last line of a log that is not empty.</summary>
     Public Function LastLine(logFile As String) As String
         Return File.ReadAllLines(logFile).Last(Function(l) l.Trim() <> "")
