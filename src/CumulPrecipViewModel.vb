@@ -407,7 +407,7 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
         My.Computer.FileSystem.WriteAllBytes(R_Files_path & "CumulPrecip_script.r", CumulPrecip_script, False)
         ' The settings file is overwritten each run, with one KEY = "value" line per setting.
         Using outfile As New StreamWriter(R_Files_path & "Cumul_Precipi.Renviron", False)
-            outfile.WriteLine("log_file = """ & OUTPUTPATH & "\CumulPrecip""")
+            outfile.WriteLine("log_file = """ & OUTPUTPATH & "\Cumul_Precip.log""")
             outfile.WriteLine("inputDir = """ & INPUTFOLDERNAME & """")
             outfile.WriteLine("outputDir = """ & OUTPUTPATH & """")
             outfile.WriteLine("StationName = """ & StationName & """")
@@ -485,7 +485,7 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
     End Function
 
     ''' <summary>
-    ''' This polls DF.log about once per second while a run is in progress, stopping when it ends or
+    ''' This polls Cumul_Precip.log about once per second while a run is in progress, stopping when it ends or
     ''' Close is called. Read errors are ignored, since the log may be locked while it is written.
     ''' </summary>
     Public Sub ReadFileInTime()
@@ -500,7 +500,7 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
 
             Dim currentDay As DateTime = DateTime.Now
             If currentDay > datenow Then
-                Fileinfo = OUTPUTPATH & "\DF.log"
+                Fileinfo = OUTPUTPATH & "\Cumul_Precip.log"
                 If File.Exists(Fileinfo) Then
                     Try
                         ResultsString = File.ReadAllText(Fileinfo)
