@@ -450,7 +450,7 @@ Public Class SaltGaugingViewModel
             End If
 
             If DateTime.Compare(DateTime.Now, NextRunTime) > 0 Then
-                file1 = System.IO.Path.GetDirectoryName(OUTPUTDIR) + "\csv_import.log"
+                file1 = OUTPUTDIR + "\SaltGauging.log"
 
                 If File.Exists(file1) Then
                     Try
