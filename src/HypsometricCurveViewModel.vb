@@ -411,7 +411,7 @@ Public Class HypsometricCurveViewModel
                 Exit While
             End If
             If DateTime.Compare(DateTime.Now, final) > 0 Then
-                Dim RESULTS_FILE As String = OUTPUTPATH & "\DC.log"
+                Dim RESULTS_FILE As String = OUTPUTPATH & "\Hypsometric_Curve.log"
                 If File.Exists(RESULTS_FILE) = True Then
                     ' Read failures, for example while the script holds the file, are ignored and
                     ' retried on the next tick.
