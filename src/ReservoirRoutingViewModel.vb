@@ -681,7 +681,7 @@ Public Class ReservoirRoutingViewModel
             End If
 
             If DateTime.Compare(DateTime.Now, NextRunTime) > 0 Then
-                file1 = System.IO.Path.GetDirectoryName(OUTPUTPATH) + "\Reservoir_Routing.log"
+                file1 = OUTPUTPATH + "\Reservoir_Routing.log"
 
                 If File.Exists(file1) Then
                     Try
