@@ -651,7 +651,7 @@ Public Class IDFComputingViewModel
 
 
                 'Code the time jast passed the timer. 
-                Dim logFile As String = Path.GetDirectoryName(OUTPUTNAME) + "\csv_import.log"
+                Dim logFile As String = OUTPUTNAME + "\IDF_Computing.log"
                 If File.Exists(logFile) Then
                     Try
                         ResultsString = File.ReadAllText(logFile)
