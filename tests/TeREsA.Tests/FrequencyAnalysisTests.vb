@@ -67,11 +67,7 @@ Public Class FrequencyAnalysisTests
         ' Gamma quantile for shape 4/g^2 and scale s*g/2, from R's qgamma.
         Dim expression As String = String.Format(Globalization.CultureInfo.InvariantCulture,
             "cat(format({0} + qgamma(c(0.9, 0.99), {1}, scale = {2}), digits = 15))", m - 2 * s / g, 4 / g ^ 2, s * g / 2)
-        Dim info As New Diagnostics.ProcessStartInfo("Rscript", "-e """ & expression & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Dim expected As String()
-        Using proc = Diagnostics.Process.Start(info)
-            expected = proc.StandardOutput.ReadToEnd().Split(" "c)
-        End Using
+        Dim expected As String() = ScriptRunner.RunR(expression).Split(" "c)
         Dim table = ScriptRunner.ReadTable(folder & "S1_Quantiles.csv")
         Assert.Equal(Number(expected(0)), Number(table(1)(1)), 4)
         Assert.Equal(Number(expected(1)), Number(table(3)(1)), 4)

@@ -62,6 +62,51 @@ Public Module ScriptRunner
         Return IO.File.ReadAllLines(file).Select(Function(l) l.Split(sep)).ToArray()
     End Function
 
+    ''' <summary>Runs an R expression (test data that only R writes, such as shapefiles) and returns its output.</summary>
+    Public Function RunR(expression As String) As String
+        Dim info As New ProcessStartInfo("Rscript", "-e """ & expression.Replace("""", """") & """")
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        Using proc As Process = Process.Start(info)
+            Dim output As String = proc.StandardOutput.ReadToEnd()
+            proc.WaitForExit()
+            Return output
+        End Using
+    End Function
+
+    ''' <summary>Writes a polygon shapefile of squares (x, y of the lower left corner, side) with a Name field.</summary>
+    Public Sub WriteSquares(file As String, ParamArray squares As (Name As String, X As Double, Y As Double, Side As Double)())
+        Dim polygons = String.Join(", ", squares.Select(Function(q, i) String.Format(Globalization.CultureInfo.InvariantCulture,
+            "Polygons(list(Polygon(cbind(c({0}, {1}, {1}, {0}, {0}), c({2}, {2}, {3}, {3}, {2})))), '{4}')", q.X, q.X + q.Side, q.Y, q.Y + q.Side, i + 1)))
+        RunR("library(sp); p <- SpatialPolygons(list(" & polygons & ")); " &
+             "d <- SpatialPolygonsDataFrame(p, data.frame(Name = c('" & String.Join("', '", squares.Select(Function(q) q.Name)) & "'), row.names = 1:" & squares.Length & ")); " &
+             "rgdal::writeOGR(d, '" & Path.GetDirectoryName(file) & "', '" & Path.GetFileNameWithoutExtension(file) & "', 'ESRI Shapefile')")
+    End Sub
+
+    ''' <summary>The records of a .dbf file as field name to trimmed text.</summary>
+    Public Function ReadDbf(file As String) As List(Of Dictionary(Of String, String))
+        Dim bytes As Byte() = IO.File.ReadAllBytes(file)
+        Dim count As Integer = BitConverter.ToInt32(bytes, 4)
+        Dim position As Integer = BitConverter.ToInt16(bytes, 8)
+        Dim recordLength As Integer = BitConverter.ToInt16(bytes, 10)
+        Dim fields As New List(Of (Name As String, Length As Integer))
+        For f As Integer = 32 To position - 2 Step 32
+            If bytes(f) = &HD Then Exit For
+            fields.Add((Text.Encoding.ASCII.GetString(bytes, f, 11).TrimEnd(Chr(0)), bytes(f + 16)))
+        Next
+        Dim records As New List(Of Dictionary(Of String, String))
+        For r As Integer = 0 To count - 1
+            Dim offset As Integer = position + r * recordLength + 1
+            Dim record As New Dictionary(Of String, String)
+            For Each field In fields
+                record(field.Name) = Text.Encoding.ASCII.GetString(bytes, offset, field.Length).Trim()
+                offset += field.Length
+            Next
+            records.Add(record)
+        Next
+        Return records
+    End Function
+
     ''' <summary>The last line of a log that is not empty.</summary>
     Public Function LastLine(logFile As String) As String
         Return File.ReadAllLines(logFile).Last(Function(l) l.Trim() <> "")
