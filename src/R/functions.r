@@ -15,14 +15,15 @@ elevation.bands <- function(dem, subbasin, id, dz, glacier = NULL) {
     g <- raster::values(raster::rasterize(glacier, r, field = 1))
     ifelse(is.na(g), 0, 1)
   }
-  code <- raster::setValues(r, ifelse(is.na(z), NA, band * 2 + ice))
+  codes <- ifelse(is.na(z), NA, band * 2 + ice)
+  code <- raster::setValues(r, codes)
   polygons <- raster::rasterToPolygons(code, dissolve = TRUE)
   value <- polygons@data[[1]]
   b <- value %/% 2
   cell.area <- prod(raster::res(r))
   polygons@data <- data.frame(ID = id, BAND = as.integer(b), ZMIN = limits[b], ZMAX = limits[b + 1],
-    ZMEAN = sapply(value, function(v) mean(z[which(band * 2 + ice == v)])),
-    AREA = sapply(value, function(v) sum(band * 2 + ice == v, na.rm = TRUE)) * cell.area,
+    ZMEAN = sapply(value, function(v) mean(z[which(codes == v)])),
+    AREA = sapply(value, function(v) sum(codes == v, na.rm = TRUE)) * cell.area,
     GLACIER = as.integer(value %% 2))
   sp::spChFIDs(polygons, paste(id, value, sep = "_"))
 }

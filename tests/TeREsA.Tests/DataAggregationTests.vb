@@ -39,7 +39,7 @@ Public Class DataAggregationTests
         Assert.Equal("2020-01-01 00:00;3", File.ReadAllLines(folder & "out.csv")(1))
         Assert.Equal(0, Aggregate(values, "4", "StandardDeviation", folder))
         ' sd(1, 3, 8) = sqrt(13)
-        Assert.Equal(Math.Sqrt(13), Double.Parse(File.ReadAllLines(folder & "out.csv")(1).Split(";"c)(1), Globalization.CultureInfo.InvariantCulture), 6)
+        Assert.Equal(Math.Sqrt(13), ScriptRunner.Number(File.ReadAllLines(folder & "out.csv")(1).Split(";"c)(1)), 6)
     End Sub
 
     <Fact>

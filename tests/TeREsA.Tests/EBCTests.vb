@@ -19,10 +19,6 @@ Public Class EBCTests
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib}}, ".Renviron", settings, "EBC.r")
     End Function
 
-    Private Shared Function Number(text As String) As Double
-        Return Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     <Fact>
     Public Sub SubbasinsAreCutIntoBandsNoHigherThanDeltaZ()
         Dim folder As String = Nothing

@@ -31,10 +31,6 @@ Public Class FrequencyAnalysisTests
             "Frequency_Analysisi.Renviron", settings, "Frequency_Analysis_script.r --vanilla")
     End Function
 
-    Private Shared Function Number(text As String) As Double
-        Return Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     <Fact>
     Public Sub GumbelAndNormalQuantilesOfTheAnnualMaxima()
         Dim folder As String = Nothing

@@ -39,9 +39,9 @@ Public Class IDFComputingTests
         Dim s As Double = Math.Sqrt(maxima.Sum(Function(x) (x - m) ^ 2) / (maxima.Length - 1))
         Dim alpha As Double = Math.Sqrt(6) * s / Math.PI
         Dim expected As Double = m - 0.5772157 * alpha - alpha * Math.Log(-Math.Log(0.9))
-        Assert.Equal(expected, Double.Parse(table(1)(1), Globalization.CultureInfo.InvariantCulture), 5)
+        Assert.Equal(expected, ScriptRunner.Number(table(1)(1)), 5)
         ' The 24 h depths are the same showers, so the intensity is 24 times lower.
-        Assert.Equal(expected / 24, Double.Parse(table(2)(1), Globalization.CultureInfo.InvariantCulture), 5)
+        Assert.Equal(expected / 24, ScriptRunner.Number(table(2)(1)), 5)
         Assert.Equal("PROCESS COMPLETED", ScriptRunner.LastLine(folder & "IDF_Computing.log"))
     End Sub
 

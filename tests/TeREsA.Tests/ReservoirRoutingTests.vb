@@ -19,7 +19,7 @@ Public Class ReservoirRoutingTests
 
     ' Rows of F1_Routing.csv as (time, inflow, level, outflow).
     Private Function Routed(folder As String) As Double()()
-        Return ScriptRunner.ReadTable(folder & "F1_Routing.csv").Skip(1).Select(Function(r) r.Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray()).ToArray()
+        Return ScriptRunner.ReadTable(folder & "F1_Routing.csv").Skip(1).Select(Function(r) r.Select(Function(v) ScriptRunner.Number(v)).ToArray()).ToArray()
     End Function
 
     <Fact>

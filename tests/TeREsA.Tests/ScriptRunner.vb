@@ -107,6 +107,11 @@ Public Module ScriptRunner
         Return records
     End Function
 
+    ''' <summary>A number as the R scripts write it.</summary>
+    Public Function Number(text As String) As Double
+        Return Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     ''' <summary>The last line of a log that is not empty.</summary>
     Public Function LastLine(logFile As String) As String
         Return File.ReadAllLines(logFile).Last(Function(l) l.Trim() <> "")

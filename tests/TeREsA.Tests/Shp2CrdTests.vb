@@ -25,10 +25,10 @@ Public Class Shp2CrdTests
         Dim folder As String = Nothing
         Dim points = Convert(True, folder)
         Assert.Equal({"A", "B"}, points.Select(Function(p) p("Name")))
-        Assert.Equal({"1", "3"}, points.Select(Function(p) Double.Parse(p("X"), Globalization.CultureInfo.InvariantCulture).ToString()))
-        Assert.Equal({"1", "1"}, points.Select(Function(p) Double.Parse(p("Y"), Globalization.CultureInfo.InvariantCulture).ToString()))
+        Assert.Equal({"1", "3"}, points.Select(Function(p) ScriptRunner.Number(p("X")).ToString()))
+        Assert.Equal({"1", "1"}, points.Select(Function(p) ScriptRunner.Number(p("Y")).ToString()))
         ' A holds 1, 2, 5, 6; B holds 3, 4, 7, 8.
-        Assert.Equal({"3.5", "5.5"}, points.Select(Function(p) Double.Parse(p("Z"), Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)))
+        Assert.Equal({"3.5", "5.5"}, points.Select(Function(p) ScriptRunner.Number(p("Z")).ToString(Globalization.CultureInfo.InvariantCulture)))
         Assert.True(File.Exists(folder & "points.shp"))
     End Sub
 

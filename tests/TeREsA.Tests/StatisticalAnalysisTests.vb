@@ -28,7 +28,7 @@ Public Class StatisticalAnalysisTests
         Dim stats = ScriptRunner.ReadTable(folder & "Statistics.csv")
         Assert.Equal(3, stats.Length)
         Assert.Equal({"A_P", "731", "0"}, stats(1).Take(3))
-        Assert.Equal(2194.0 / 731, Double.Parse(stats(2)(5), Globalization.CultureInfo.InvariantCulture), 6)
+        Assert.Equal(2194.0 / 731, ScriptRunner.Number(stats(2)(5)), 6)
         Assert.Equal({"Station,Year,Value", "A_P,2019,365", "A_P,2020,366", "B_P,2019,730", "B_P,2020,1464"}, File.ReadAllLines(folder & "Yearly_Values.csv"))
         ' Winter (Jan, Feb, Dec) totals: A_P 90 and 91, B_P 180 and 364; the table holds their means.
         Assert.Equal({"Station,Winter,Spring,Summer,Autumn", "A_P,90.5,92,92,91", "B_P,272,276,276,273"}, File.ReadAllLines(folder & "Seasonal_Values.csv"))

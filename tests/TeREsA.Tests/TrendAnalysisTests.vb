@@ -29,10 +29,6 @@ Public Class TrendAnalysisTests
         Return ScriptRunner.ReadTable(folder & "Trend_Analysis.csv").Skip(1).ToDictionary(Function(r) r(0))
     End Function
 
-    Private Shared Function Number(text As String) As Double
-        Return Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     <Fact>
     Public Sub MannKendallFindsTheRisingSeriesAndNotTheFlatOne()
         Dim folder As String = Nothing
