@@ -7,10 +7,9 @@ readRenviron(settings.file)
 inputDir <- Sys.getenv("inputDir")
 outputDir <- Sys.getenv("outputDir")
 sep.data <- Sys.getenv("sep.data")
-log.file <- file.path(outputDir, "IDF_Computing.log")
-write.log <- function(...) cat(..., "\n", file = log.file, append = TRUE, sep = "")
+write.log <- log.writer(file.path(outputDir, "IDF_Computing.log"))
 
-tryCatch({
+run.process(write.log, {
   durations <- as.numeric(read.expression(settings.file, "Duration"))
   durations <- durations[durations > 0]
   periods <- as.numeric(read.expression(settings.file, "ReturnPeriod"))
@@ -49,9 +48,4 @@ tryCatch({
     legend("topright", paste("T =", periods, "years"), lty = 1, col = seq_along(periods))
   }
   dev.off()
-  write.log("PROCESS COMPLETED")
-}, error = function(e) {
-  write.log("ERROR: ", conditionMessage(e))
-  write.log("PROCESS STOPPED")
-  quit(status = 1)
 })
