@@ -4,7 +4,7 @@ Imports Xunit
 Public Class DroughtAnalysisTests
 
     ' Monthly totals 2001-2010: A has 10 × (year − 2001) mm in every month of a year, B 5 mm more.
-    ' With coordinates, A stands at (1,1) and B at (9,3) in the 10 × 10 square of the shapefile.
+    ' With coordinates, A stands at (1.02,1.02) and B at (9,3) in the 10 × 10 square of the shapefile.
     Private Function Analyse(index As String, aggregation As String, fixedPeriod As String, withMaps As Boolean, ByRef folder As String) As String()()
         folder = ScriptRunner.NewFolder()
         Dim input As String = folder & "input"
@@ -19,7 +19,7 @@ Public Class DroughtAnalysisTests
             File.WriteAllLines(Path.Combine(input, station.Item1 & ".csv"), lines)
         Next
         If withMaps Then
-            File.WriteAllLines(folder & "coords.csv", {"name,X,Y,Z", "A,1,1,100", "B,9,3,200"})
+            File.WriteAllLines(folder & "coords.csv", {"name,X,Y,Z", "A,1.02,1.02,100", "B,9,3,200"})
             ScriptRunner.WriteSquares(folder & "area.shp", ("Area", 0, 0, 10))
         End If
         Dim settings As String = ScriptRunner.Settings("inputDir", input, "outputDir", folder.TrimEnd("/"c),
@@ -28,7 +28,7 @@ Public Class DroughtAnalysisTests
             String.Join(vbLf, {"North_South= ""North""", "Index= """ & index & """", "Month_Aggreg= """ & aggregation & """",
             "Fixed_Period= """ & fixedPeriod & """", "Year_Ini= ""2001""", "Year_Fin= ""2010""", "Period_Length= ""5""",
             "Netcdf= """ & If(withMaps, "YES", "NO") & """", "Plot_All= ""NO""", "Year_Ini_Plot= ""2005""", "Month_Ini_Plot= ""1""",
-            "Year_Fin_Plot= ""2005""", "Month_Fin_Plot= ""3""", "Interpolation= ""Inverse Distance Weighting""", "IDP= ""2""", ""})
+            "Year_Fin_Plot= ""2005""", "Month_Fin_Plot= ""3""", "Interpolation= ""Inverse Distance Weighting""", "IDP= ""3""", ""})
         Assert.Equal(0, ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Drought_Lib.r", TeREsA.My.Resources.Drought_Lib},
@@ -78,15 +78,18 @@ Public Class DroughtAnalysisTests
     Public Sub IdwMapsOfThePlotWindowInTheNetCdf()
         Dim folder As String = Nothing
         Dim table = Analyse("SPI", "1", "YES", True, folder)
-        ' 100 × 100 cells of 0.1 over the square; three months, January to March 2005. The cell
-        ' centred at (0.95, 0.95) lies next to A: IDW with power 2 of A's and B's SPI.
-        Dim output = ScriptRunner.RunR("nc <- ncdf4::nc_open('" & folder & "SPI_1.nc'); cat(sapply(nc$dim, function(d) d$len), " &
-                                       "ncdf4::ncvar_get(nc, 'SPI')[10, 10, 1], sep = ';')").Split(";"c)
+        ' 100 × 100 cells of 0.1 over the square; three months, January to March 2005.
+        Dim output = ScriptRunner.RunR("nc <- ncdf4::nc_open('" & folder & "SPI_1.nc'); v <- ncdf4::ncvar_get(nc, 'SPI'); " &
+                                       "cat(sapply(nc$dim, function(d) d$len), v[11, 11, 1], v[51, 21, 1], sep = ';')").Split(";"c)
         Assert.Equal({"100", "100", "3"}, output.Take(3))
-        Dim weightA As Double = 1 / (2 * 0.05 ^ 2)
-        Dim weightB As Double = 1 / (8.05 ^ 2 + 2.05 ^ 2)
-        Dim expected As Double = (weightA * Value(table, "2005-01", 1) + weightB * Value(table, "2005-01", 2)) / (weightA + weightB)
-        Assert.Equal(expected, ScriptRunner.Number(output(3)), 5)
+        Dim spiA As Double = Value(table, "2005-01", 1)
+        Dim spiB As Double = Value(table, "2005-01", 2)
+        ' A lies in the cell centred at (1.05, 1.05), which takes nearly A's value.
+        Assert.Equal(spiA, ScriptRunner.Number(output(3)), 3)
+        ' The cell centred at (5.05, 2.05): IDW with power 3 of A's and B's SPI.
+        Dim weightA As Double = 1 / (4.03 ^ 2 + 1.03 ^ 2) ^ 1.5
+        Dim weightB As Double = 1 / (3.95 ^ 2 + 0.95 ^ 2) ^ 1.5
+        Assert.Equal((weightA * spiA + weightB * spiB) / (weightA + weightB), ScriptRunner.Number(output(4)), 5)
     End Sub
 
 End Class
