@@ -53,15 +53,15 @@ read.dataset <- function(file) {
 # Writes a dataset as .dsx + .dst, or, for a .csv file, the values as that CSV and the stations
 # with their series (one row per column of the CSV) as the .txt beside it.
 write.dataset <- function(file, dataset) {
-  order <- order(match(dataset$series$station, dataset$stations$name))
+  at <- match(dataset$series$station, dataset$stations$name)
+  order <- order(at)
   series <- dataset$series[order, ]
   values <- dataset$values[, c(1, order + 1)]
   names(values) <- c("Date", paste(series$station, series$sensor, sep = "."))
   values$Date <- format(values$Date, "%Y-%m-%d %H:%M")
   if (grepl("\\.csv$", file, ignore.case = TRUE)) {
     write.table(values, file, sep = ";", row.names = FALSE, quote = FALSE)
-    at <- match(series$station, dataset$stations$name)
-    write.table(cbind(series["station"], dataset$stations[at, c("X", "Y", "Z")], series[-1]),
+    write.table(cbind(series["station"], dataset$stations[at[order], c("X", "Y", "Z")], series[-1]),
                 sub("\\.csv$", ".txt", file, ignore.case = TRUE), sep = ";", row.names = FALSE, quote = FALSE)
     return(invisible())
   }
