@@ -337,6 +337,7 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
         Task_scheduler = TaskScheduler.FromCurrentSynchronizationContext
         Dim cts As CancellationToken
         cts = New CancellationToken
+        Task.Factory.StartNew(AddressOf ReadFileInTime)
         ' CreateCumulPrecip runs on a thread-pool thread and sets bound properties from there.
         Task.Factory.StartNew(AddressOf CreateCumulPrecip)
     End Sub

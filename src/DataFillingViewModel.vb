@@ -162,6 +162,7 @@ Public Class DataFillingViewModel
             Dim nodes As XmlNodeList = xmlDoc.SelectNodes(strValue)
             If nodes.Count <> 0 Then
                 STATIONFILENAME = nodes.Item(0).InnerXml
+                If IO.File.Exists(STATIONFILENAME) Then InitializeStationTable()
             End If
 
             strValue = "/DataFilling/InputFolderName"
