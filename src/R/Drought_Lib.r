@@ -45,7 +45,8 @@ drought.index <- function(index, x, month, in.reference) {
     at <- month == m & !is.na(x)
     if (length(reference) > 0) result[at] <- fun(x[at], reference)
   }
-  result
+  # A value that is not finite (SPI of 0 mm where the reference has no zero) is missing.
+  replace(result, !is.finite(result), NA)
 }
 
 # Cell centres (X, Y) of a grid of 100 columns of square cells over the extent (xmin, xmax, ymin,

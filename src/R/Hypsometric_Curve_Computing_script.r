@@ -24,8 +24,10 @@ run.process(write.log, {
   total.area <- if (s$remove_null == "1") sum(!is.na(z)) * cell.area else length(z) * cell.area
   z <- z[!is.na(z)]
   if (length(z) == 0) stop("No elevation in ", s$dem_path)
-  elevation <- sort(unique(z))
-  area.above <- sapply(elevation, function(e) sum(z >= e)) * cell.area
+  # In the sorted values, the cells at or above an elevation start at its first position.
+  z <- sort(z)
+  elevation <- unique(z)
+  area.above <- (length(z) - match(elevation, z) + 1) * cell.area
   curve <- data.frame(Elevation = elevation, Area_Above = area.above,
                       Share_Above = signif(area.above / total.area, 8))
   write.table(curve, file.path(s$output_dir, paste0(s$basin_name, "_Hypsometric_Curve.csv")),

@@ -27,23 +27,29 @@ run.process(write.log, {
     year <- format(dates, "%Y")
     if (length(unique(year)) < 2) stop("Rainfall series ", basename(file), " has fewer than two years of data")
     step <- median(as.numeric(diff(dates), units = "hours"))
-    intensities <- data.frame(Duration = durations)
+    # A duration shorter than the time step cannot be computed from the series.
+    short <- durations < step
+    if (any(short)) write.log(station, ": durations shorter than the time step (", step, " h) left out: ",
+                              paste(durations[short], collapse = ", "), " h")
+    if (all(short)) next
+    station.durations <- durations[!short]
+    intensities <- data.frame(Duration = station.durations)
     for (T in periods) intensities[[paste0("T", T)]] <- NA
-    for (i in seq_along(durations)) {
+    for (i in seq_along(station.durations)) {
       # Rolling sum over the duration, its maximum in each year, a Gumbel fit (moments).
-      window <- max(1, round(durations[i] / step))
+      window <- max(1, round(station.durations[i] / step))
       depth <- as.numeric(stats::filter(rain, rep(1, window), sides = 1))
       maxima <- tapply(depth, year, max, na.rm = TRUE)
       maxima <- maxima[is.finite(maxima)]
       alpha <- sqrt(6) * sd(maxima) / pi
       u <- mean(maxima) - 0.5772157 * alpha
       quantile <- u - alpha * log(-log(1 - 1 / periods))
-      intensities[i, -1] <- signif(quantile / durations[i], 8)
-      write.log(station, ": ", durations[i], " h, Gumbel u = ", signif(u, 6), ", alpha = ", signif(alpha, 6))
+      intensities[i, -1] <- signif(quantile / station.durations[i], 8)
+      write.log(station, ": ", station.durations[i], " h, Gumbel u = ", signif(u, 6), ", alpha = ", signif(alpha, 6))
     }
     write.table(intensities, file.path(outputDir, paste0(station, "_IDF.csv")), sep = sep.data,
                 row.names = FALSE, quote = FALSE)
-    matplot(durations, intensities[-1], type = "b", pch = 19, lty = 1, log = "xy", main = station,
+    matplot(station.durations, intensities[-1], type = "b", pch = 19, lty = 1, log = "xy", main = station,
             xlab = "Duration [h]", ylab = "Intensity [mm/h]", col = seq_along(periods))
     legend("topright", paste("T =", periods, "years"), lty = 1, col = seq_along(periods))
   }

@@ -59,11 +59,17 @@ read.coordinates <- function(file, sep) {
   coords
 }
 
+# A period's value: the total of its values for precipitation, their mean for the other types;
+# missing (NA) where all its values are missing.
+period.value <- function(type) {
+  fun <- if (type == "Precipitation") sum else mean
+  function(v) if (all(is.na(v))) NA else fun(v, na.rm = TRUE)
+}
+
 # Yearly values of a series: totals for precipitation, means for the other types.
 yearly.values <- function(series, type) {
-  fun <- if (type == "Precipitation") sum else mean
   year <- as.integer(format(series$Date, "%Y"))
-  values <- tapply(series$Value, year, fun, na.rm = TRUE)
+  values <- tapply(series$Value, year, period.value(type))
   data.frame(Year = as.integer(names(values)), Value = as.vector(values))
 }
 

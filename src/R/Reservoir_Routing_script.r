@@ -21,7 +21,7 @@ tryCatch({
   coefficient <- as.numeric(setting("Coef_Discharge"))
   level0 <- as.numeric(setting("Initial_Level"))
   volume.curve <- read.curve(setting("Water_Level_Curve"))
-  discharge.curves <- lapply(setdiff(c(setting("Discharge_Curve_1"), setting("Discharge_Curve_2")), ""), read.curve)
+  discharge.curves <- lapply(Filter(nzchar, c(setting("Discharge_Curve_1"), setting("Discharge_Curve_2"))), read.curve)
   hydrographs <- read.curve(setting("Hydrographs"))
   range.level <- range(volume.curve[[1]])
   if (is.na(level0) || level0 < range.level[1] || level0 > range.level[2]) {

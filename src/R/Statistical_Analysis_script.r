@@ -10,7 +10,7 @@ write.log <- log.writer(file.path(s$outputDir, "Statistical_Analysis.log"))
 run.process(write.log, {
   stations <- read.stations(s$inputDir, s$Pattern, s$StationName, s$Column_Data, s$sep.data)
   write.log("Stations read: ", paste(names(stations), collapse = ", "))
-  fun <- if (s$Type_Data == "Precipitation") sum else mean
+  fun <- period.value(s$Type_Data)
   seasons <- if (s$North_South == "South") c("Summer", "Autumn", "Winter", "Spring") else
     c("Winter", "Spring", "Summer", "Autumn")
   season.of.month <- seasons[c(1, 1, 2, 2, 2, 3, 3, 3, 4, 4, 4, 1)]
@@ -18,7 +18,7 @@ run.process(write.log, {
   # Mean over the years of the values aggregated by group within each year.
   regime <- function(series, group, levels) {
     year <- format(series$Date, "%Y")
-    per.year <- tapply(series$Value, list(year, factor(group, levels)), fun, na.rm = TRUE)
+    per.year <- tapply(series$Value, list(year, factor(group, levels)), fun)
     round(colMeans(per.year, na.rm = TRUE), 4)
   }
 

@@ -12,7 +12,8 @@ write.log <- log.writer(file.path(s$outputDir, "Trend_Analysis.log"))
 run.process(write.log, {
   level <- suppressWarnings(as.numeric(s$Significance_Level))
   # Linear Regression is run without a level from the screen: 0.05 gives its verdict.
-  if (is.na(level)) level <- 0.05
+  if (s$Type_Method == "Linear Regression" && s$Significance_Level == "") level <- 0.05
+  if (is.na(level)) stop("The significance level '", s$Significance_Level, "' is not a number")
   stations <- read.stations(s$inputDir, s$Pattern, s$StationName, s$Column_Data, s$sep.data)
   results <- NULL
   pdf(file.path(s$outputDir, "Trend_Analysis.pdf"))

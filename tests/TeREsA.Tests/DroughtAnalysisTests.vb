@@ -3,7 +3,8 @@ Imports Xunit
 
 Public Class DroughtAnalysisTests
 
-    ' Monthly totals 2001-2010: A has 10 × (year − 2001) mm in every month of a year, B 5 mm more.
+    ' Monthly totals 2001-2010: A has 10 × (year − 2001) mm in every month of a year, B 5 mm more
+    ' but 0 mm in February 2006.
     ' With coordinates, A stands at (1.02,1.02) and B at (9,3) in the 10 × 10 square of the shapefile.
     Private Function Analyse(index As String, aggregation As String, fixedPeriod As String, withMaps As Boolean, ByRef folder As String) As String()()
         folder = ScriptRunner.NewFolder()
@@ -13,7 +14,7 @@ Public Class DroughtAnalysisTests
             Dim lines As New List(Of String) From {"Date,Precipitation"}
             For year As Integer = 2001 To 2010
                 For month As Integer = 1 To 12
-                    lines.Add(String.Format("{0}-{1:00}-01,{2}", year, month, 10 * (year - 2001) + station.Item2))
+                    lines.Add(String.Format("{0}-{1:00}-01,{2}", year, month, If(station.Item1 = "B" AndAlso year = 2006 AndAlso month = 2, 0, 10 * (year - 2001) + station.Item2)))
                 Next
             Next
             File.WriteAllLines(Path.Combine(input, station.Item1 & ".csv"), lines)
@@ -27,8 +28,8 @@ Public Class DroughtAnalysisTests
             "StationName", "all", "Pattern", "", "Column_Data", "Precipitation", "sep.data", ",", "Time_Interval", "Monthly") &
             String.Join(vbLf, {"North_South= ""North""", "Index= """ & index & """", "Month_Aggreg= """ & aggregation & """",
             "Fixed_Period= """ & fixedPeriod & """", "Year_Ini= ""2001""", "Year_Fin= ""2010""", "Period_Length= ""5""",
-            "Netcdf= """ & If(withMaps, "YES", "NO") & """", "Plot_All= ""NO""", "Year_Ini_Plot= ""2005""", "Month_Ini_Plot= ""1""",
-            "Year_Fin_Plot= ""2005""", "Month_Fin_Plot= ""3""", "Interpolation= ""Inverse Distance Weighting""", "IDP= ""3""", ""})
+            "Netcdf= """ & If(withMaps, "YES", "NO") & """", "Plot_All= ""NO""", "Year_Ini_Plot= ""2006""", "Month_Ini_Plot= ""1""",
+            "Year_Fin_Plot= ""2006""", "Month_Fin_Plot= ""3""", "Interpolation= ""Inverse Distance Weighting""", "IDP= ""3""", ""})
         Assert.Equal(0, ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Drought_Lib.r", TeREsA.My.Resources.Drought_Lib},
@@ -77,13 +78,17 @@ Public Class DroughtAnalysisTests
     <Fact>
     Public Sub IdwMapsOfThePlotWindowInTheNetCdf()
         Dim folder As String = Nothing
-        Dim table = Analyse("SPI", "1", "YES", True, folder)
-        ' 100 × 100 cells of 0.1 over the square; three months, January to March 2005.
+        Dim table = Analyse("SPI", "1", "NO", True, folder)
+        ' 100 × 100 cells of 0.1 over the square; three months, January to March 2006.
         Dim output = ScriptRunner.RunR("nc <- ncdf4::nc_open('" & folder & "SPI_1.nc'); v <- ncdf4::ncvar_get(nc, 'SPI'); " &
-                                       "cat(sapply(nc$dim, function(d) d$len), v[11, 11, 1], v[51, 21, 1], sep = ';')").Split(";"c)
+                                       "cat(sapply(nc$dim, function(d) d$len), v[11, 11, 1], v[51, 21, 1], v[51, 21, 2], sep = ';')").Split(";"c)
         Assert.Equal({"100", "100", "3"}, output.Take(3))
-        Dim spiA As Double = Value(table, "2005-01", 1)
-        Dim spiB As Double = Value(table, "2005-01", 2)
+        ' B's 0 mm in February 2006, with no zero in its reference 2001-2005, is missing, and
+        ' that month's map holds A's value alone.
+        Assert.Equal("NA", table.First(Function(r) r(0) = "2006-02")(2))
+        Assert.Equal(Value(table, "2006-02", 1), ScriptRunner.Number(output(5)), 5)
+        Dim spiA As Double = Value(table, "2006-01", 1)
+        Dim spiB As Double = Value(table, "2006-01", 2)
         ' A lies in the cell centred at (1.05, 1.05), which takes nearly A's value.
         Assert.Equal(spiA, ScriptRunner.Number(output(3)), 3)
         ' The cell centred at (5.05, 2.05): IDW with power 3 of A's and B's SPI.

@@ -46,6 +46,17 @@ Public Class IDFComputingTests
     End Sub
 
     <Fact>
+    Public Sub DurationShorterThanTheTimeStepIsLeftOut()
+        Dim folder As String = ScriptRunner.NewFolder()
+        Directory.CreateDirectory(folder & "input")
+        ScriptRunner.WriteDailySeries(Path.Combine(folder & "input", "Daily.csv"), "Rain", New DateTime(2001, 1, 1),
+            Enumerable.Range(0, 730).Select(Function(d) CDbl(d Mod 100)))
+        Assert.Equal(0, Compute(folder))
+        Assert.Equal({"24"}, ScriptRunner.ReadTable(folder & "Daily_IDF.csv").Skip(1).Select(Function(r) r(0)))
+        Assert.Contains("Daily: durations shorter than the time step (24 h) left out: 1 h", File.ReadAllText(folder & "IDF_Computing.log"))
+    End Sub
+
+    <Fact>
     Public Sub SeriesShorterThanTwoYearsStops()
         Dim folder As String = ScriptRunner.NewFolder()
         Directory.CreateDirectory(folder & "input")

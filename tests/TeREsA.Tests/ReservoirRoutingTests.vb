@@ -4,14 +4,14 @@ Imports Xunit
 Public Class ReservoirRoutingTests
 
     ' Prismatic reservoir: volume 100000 m3 per metre from 0 to 20 m; outflow 2 m3/s per metre;
-    ' hourly triangular inflow peaking at peak m3/s at hour 6.
-    Private Function Route(crest As String, initialLevel As String, peak As Double, ByRef folder As String) As Integer
+    ' hourly triangular inflow peaking at peak m3/s at hour 6; secondCurve, that curve chosen twice.
+    Private Function Route(crest As String, initialLevel As String, peak As Double, ByRef folder As String, Optional secondCurve As Boolean = False) As Integer
         folder = ScriptRunner.NewFolder()
         File.WriteAllLines(folder & "volume.csv", {"Level,Volume", "0,0", "20,2000000"})
         File.WriteAllLines(folder & "q1.csv", {"Level,Discharge", "0,0", "20,40"})
         File.WriteAllLines(folder & "flood.csv", {"Time,F1"}.Concat(Enumerable.Range(0, 49).Select(Function(h) h & "," & peak * Math.Max(0, 1 - Math.Abs(h - 6) / 6.0))))
         Dim settings As String = ScriptRunner.Settings("Name_Dam", "D", "Height_Dam", crest, "Initial_Level", initialLevel, "Length_Dam", "10",
-            "Water_Level_Curve", folder & "volume.csv", "Discharge_Curve_1", folder & "q1.csv", "Discharge_Curve_2", "",
+            "Water_Level_Curve", folder & "volume.csv", "Discharge_Curve_1", folder & "q1.csv", "Discharge_Curve_2", If(secondCurve, folder & "q1.csv", ""),
             "Hydrographs", folder & "flood.csv", "outputDir", folder.TrimEnd("/"c), "Coef_Discharge", "2.1") & "Method= ""Modified Puls""" & vbLf
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {{"Reservoir_Routing_script.r", TeREsA.My.Resources.Reservoir_Routing_script}},
             "Reservoir_Routing.Renviron", settings, "Reservoir_Routing_script.r --vanilla")
@@ -42,13 +42,13 @@ Public Class ReservoirRoutingTests
     End Sub
 
     <Fact>
-    Public Sub FloodAboveTheCrestAddsTheOverflow()
+    Public Sub BothDischargeCurvesAndTheOverflowAboveTheCrestAddUp()
         Dim folder As String = Nothing
-        Assert.Equal(0, Route("3", "0", 100, folder))
+        Assert.Equal(0, Route("3", "0", 100, folder, secondCurve:=True))
         Dim above = Routed(folder).Where(Function(r) r(2) > 3).ToArray()
         Assert.NotEmpty(above)
         For Each r In above
-            Assert.Equal(2 * r(2) + 2.1 * 10 * (r(2) - 3) ^ 1.5, r(3), 3)
+            Assert.Equal(2 * 2 * r(2) + 2.1 * 10 * (r(2) - 3) ^ 1.5, r(3), 3)
         Next
         Assert.Contains("crest overtopped: yes", File.ReadAllText(folder & "Reservoir_Routing.log"))
     End Sub

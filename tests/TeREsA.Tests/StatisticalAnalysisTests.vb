@@ -4,12 +4,12 @@ Imports Xunit
 Public Class StatisticalAnalysisTests
 
     ' Two years (2019, 2020) of daily values: A_P always 1, B_P 2 in 2019 and 4 in 2020; C_T is
-    ' not selected by the pattern.
-    Private Function Analyse(station As String, column As String, ByRef folder As String) As Integer
+    ' not selected by the pattern. With gap, all of A_P's 2019 is missing.
+    Private Function Analyse(station As String, column As String, ByRef folder As String, Optional gap As Boolean = False) As Integer
         folder = ScriptRunner.NewFolder()
         Dim input As String = folder & "input"
         Directory.CreateDirectory(input)
-        ScriptRunner.WriteDailySeries(Path.Combine(input, "A_P.csv"), "Precipitation", New DateTime(2019, 1, 1), Enumerable.Repeat(1.0, 731))
+        ScriptRunner.WriteDailySeries(Path.Combine(input, "A_P.csv"), "Precipitation", New DateTime(2019, 1, 1), Enumerable.Range(0, 731).Select(Function(d) If(gap AndAlso d < 365, Double.NaN, 1.0)))
         ScriptRunner.WriteDailySeries(Path.Combine(input, "B_P.csv"), "Precipitation", New DateTime(2019, 1, 1), Enumerable.Repeat(2.0, 365).Concat(Enumerable.Repeat(4.0, 366)))
         ScriptRunner.WriteDailySeries(Path.Combine(input, "C_T.csv"), "Precipitation", New DateTime(2019, 1, 1), Enumerable.Repeat(9.0, 731))
         Dim settings As String = ScriptRunner.Settings("inputDir", input, "outputDir", folder.TrimEnd("/"c), "sep.data", ",",
@@ -34,6 +34,16 @@ Public Class StatisticalAnalysisTests
         Assert.Equal({"Station,Winter,Spring,Summer,Autumn", "A_P,90.5,92,92,91", "B_P,272,276,276,273"}, File.ReadAllLines(folder & "Seasonal_Values.csv"))
         Assert.True(File.Exists(folder & "Statistical_Analysis.pdf"))
         Assert.Equal("PROCESS COMPLETED", ScriptRunner.LastLine(folder & "Statistical_Analysis.log"))
+    End Sub
+
+    <Fact>
+    Public Sub PeriodWithoutValuesIsMissingNotZero()
+        Dim folder As String = Nothing
+        Assert.Equal(0, Analyse("A_P", "Precipitation", folder, gap:=True))
+        Assert.Equal({"Station,Year,Value", "A_P,2019,NA", "A_P,2020,366"}, File.ReadAllLines(folder & "Yearly_Values.csv"))
+        ' Only 2020 counts: February 29 mm, winter 31 + 29 + 31 mm.
+        Assert.Equal("29", ScriptRunner.ReadTable(folder & "Monthly_Values.csv")(1)(2))
+        Assert.Equal("91", ScriptRunner.ReadTable(folder & "Seasonal_Values.csv")(1)(1))
     End Sub
 
     <Fact>
