@@ -19,7 +19,7 @@ read.expression <- function(file, name) {
 # Annual maxima of a series.
 annual.maxima <- function(series) {
   year <- as.integer(format(series$Date, "%Y"))
-  maxima <- tapply(series$Value, year, function(v) if (all(is.na(v))) NA else max(v, na.rm = TRUE))
+  maxima <- tapply(series$Value, year, period.value(fun = max))
   data.frame(Year = as.integer(names(maxima)), Value = as.vector(maxima))[!is.na(maxima), ]
 }
 

@@ -59,10 +59,9 @@ read.coordinates <- function(file, sep) {
   coords
 }
 
-# A period's value: the total of its values for precipitation, their mean for the other types;
-# missing (NA) where all its values are missing.
-period.value <- function(type) {
-  fun <- if (type == "Precipitation") sum else mean
+# A period's value: fun of its values (by default their total for precipitation, their mean for
+# the other types); missing (NA) where all its values are missing.
+period.value <- function(type, fun = if (type == "Precipitation") sum else mean) {
   function(v) if (all(is.na(v))) NA else fun(v, na.rm = TRUE)
 }
 
