@@ -62,13 +62,12 @@ Public Class CSVImportViewModel
 
 #Region "CLOSE PROCESS"
     ''' <summary>
-    ''' Kills every running process named Rscript, not only the one this view started; a failure on
-    ''' one process is ignored so the rest are still tried. Setting mkillProcess stops the log
-    ''' polling loop.
+    ''' Kills newProc, the run this view started; a failure is ignored. Setting mkillProcess stops
+    ''' the log polling loop.
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim rprocess() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("Rscript")
+            Dim rprocess() As System.Diagnostics.Process = {newProc}
             For i As Integer = 0 To rprocess.Length - 1
                 Try
                     rprocess(i).Kill()
@@ -142,7 +141,7 @@ Public Class CSVImportViewModel
         End Get
         Set(ByVal value As List(Of String))
             mUnitT_Enum = value
-            Me.RaisePropertyChanged("UnitZ_Enum")
+            Me.RaisePropertyChanged("UnitT_Enum")
         End Set
     End Property
 
@@ -431,70 +430,75 @@ Public Class CSVImportViewModel
         End If
         Dim newcommandarg As String
         Dim temppath As String = System.IO.Path.GetTempPath()
-
-        ' The R scripts are embedded resources and are rewritten to the temp folder on every run.
-        Dim myFile_newscript As Byte() = My.Resources.interface_RS_functions
-        My.Computer.FileSystem.WriteAllBytes(temppath & "interface_RS_functions.r", myFile_newscript, False)
-        myFile_newscript = My.Resources.CSV_Import_module_script
-        My.Computer.FileSystem.WriteAllBytes(temppath & "CSV_Import_module_script.r", myFile_newscript, False)
-
-        ' Writes R assignments with each value in double quotes. With the defaults the units line
-        ' reads data.units = c(P="MillimetersPerHour", T="DegreeCelsius",
-        ' ETP="MillimetersPerHour").
-        Using sw As StreamWriter = New StreamWriter(temppath & "csvi.Renviron", False)
-            sw.WriteLine("fName.info = """ & COORDFILENAME & """")
-            sw.WriteLine("fName.data = """ & DATAFILENAME & """")
-            sw.WriteLine("data.units = c(P=""" & UNIT_P & """, T=""" & UNIT_T & """, ETP=""" & UNIT_ETP & """)")
-            sw.WriteLine("data.interp = c(P=""" & INTERPOLMETHOD_P & """, T=""" & INTERPOLMETHOD_T & """, ETP=""" & INTERPOLMETHOD_ETP & """)")
-
-            sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
-            ' OUTPUTPATH is the dataset file chosen in SaveAs. For C:\out\set.dsx this gives
-            ' outputDir C:\out and outputName set.dsx, and the log goes to C:\out\csv_import.log.
-            sw.WriteLine("outputDir = """ & System.IO.Path.GetDirectoryName(OUTPUTPATH) & """")
-            sw.WriteLine("outputName = """ & System.IO.Path.GetFileName(OUTPUTPATH) & """")
-        End Using
-        Dim logFile As String = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\csv_import.log"
-        ' A log left by an earlier run is removed so the poller does not show it as the new run's
-        ' progress. A failed delete is ignored.
-        If File.Exists(logFile) Then
-            Try
-                File.Delete(logFile)
-            Catch ex As Exception
-            End Try
-        End If
-
         Dim oldcurrentdir As String = Directory.GetCurrentDirectory()
+        Try
+            ' The R scripts are embedded resources and are rewritten to the temp folder on every run.
+            Dim myFile_newscript As Byte() = My.Resources.interface_RS_functions
+            My.Computer.FileSystem.WriteAllBytes(temppath & "interface_RS_functions.r", myFile_newscript, False)
+            myFile_newscript = My.Resources.CSV_Import_module_script
+            My.Computer.FileSystem.WriteAllBytes(temppath & "CSV_Import_module_script.r", myFile_newscript, False)
 
-        ' Searches RFolder and all its subfolders, and uses the first Rscript.exe found.
-        Dim RPathCommand As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        newcommandarg = temppath & "CSV_Import_module_script.r --vanilla"
+            ' Writes R assignments with each value in double quotes. With the defaults the units line
+            ' reads data.units = c(P="MillimetersPerHour", T="DegreeCelsius",
+            ' ETP="MillimetersPerHour").
+            Using sw As StreamWriter = New StreamWriter(temppath & "csvi.Renviron", False)
+                sw.WriteLine("fName.info = """ & COORDFILENAME & """")
+                sw.WriteLine("fName.data = """ & DATAFILENAME & """")
+                sw.WriteLine("data.units = c(P=""" & UNIT_P & """, T=""" & UNIT_T & """, ETP=""" & UNIT_ETP & """)")
+                sw.WriteLine("data.interp = c(P=""" & INTERPOLMETHOD_P & """, T=""" & INTERPOLMETHOD_T & """, ETP=""" & INTERPOLMETHOD_ETP & """)")
 
-        If RPathCommand.Length > 0 Then
-            ' Rscript runs with the temp folder, which holds the scripts and csvi.Renviron, as the
-            ' current directory. This setting applies to the whole process, so it is restored
-            ' after the run.
-            Directory.SetCurrentDirectory(temppath)
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = RPathCommand(0)
-            newProc.StartInfo.Arguments = newcommandarg
-            newProc.Start()
-            newProc.WaitForExit()
-            Dim proc_start As Integer = newProc.ExitCode
-            Dim lines As String()
-            ' The final log replaces whatever the poller last showed. A nonzero exit code is
-            ' appended only when a log exists.
+                sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
+                ' OUTPUTPATH is the dataset file chosen in SaveAs. For C:\out\set.dsx this gives
+                ' outputDir C:\out and outputName set.dsx, and the log goes to C:\out\csv_import.log.
+                sw.WriteLine("outputDir = """ & System.IO.Path.GetDirectoryName(OUTPUTPATH) & """")
+                sw.WriteLine("outputName = """ & System.IO.Path.GetFileName(OUTPUTPATH) & """")
+            End Using
+            Dim logFile As String = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\csv_import.log"
+            ' A log left by an earlier run is removed so the poller does not show it as the new run's
+            ' progress. A failed delete is ignored.
             If File.Exists(logFile) Then
-                ResultsString = File.ReadAllText(logFile)
-                lines = ResultsString.Split(vbCr)
+                Try
+                    File.Delete(logFile)
+                Catch ex As Exception
+                End Try
+            End If
+
+            ' Searches RFolder and all its subfolders, and uses the first Rscript.exe found.
+            Dim RPathCommand As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            newcommandarg = """" & temppath & "CSV_Import_module_script.r"" --vanilla"
+
+            If RPathCommand.Length > 0 Then
+                ' Rscript runs with the temp folder, which holds the scripts and csvi.Renviron, as the
+                ' current directory. This setting applies to the whole process, so it is restored
+                ' after the run.
+                Directory.SetCurrentDirectory(temppath)
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = RPathCommand(0)
+                newProc.StartInfo.Arguments = newcommandarg
+                newProc.Start()
+                newProc.WaitForExit()
+                Dim proc_start As Integer = newProc.ExitCode
+                newProc.Dispose()
+                Dim lines As String()
+                ' The final log replaces whatever the poller last showed. A nonzero exit code is
+                ' appended also when no log exists.
+                If File.Exists(logFile) Then
+                    ResultsString = File.ReadAllText(logFile)
+                    lines = ResultsString.Split(vbCr)
+                End If
                 If proc_start <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & CStr(proc_start)
                 End If
+                Directory.SetCurrentDirectory(oldcurrentdir)
+            Else
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
             End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             Directory.SetCurrentDirectory(oldcurrentdir)
-        Else
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
         mIsNotCreating = True
         Me.RaisePropertyChanged("IsCreating")
         Exit Sub

@@ -70,14 +70,13 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
     End Sub
 
     ''' <summary>
-    ''' This kills every process named Rscript, not only the one started here. Per-process failures
-    ''' are ignored and the function always returns True. mkillProcess also ends the ReadFileInTime
-    ''' loop.
+    ''' This kills newProc, the run started here. A failure is ignored and the function always
+    ''' returns True. mkillProcess also ends the ReadFileInTime loop.
     ''' </summary>
     Public Function Close() As Boolean
         Try
             Dim myProcess() As Process
-            myProcess = Process.GetProcessesByName("Rscript")
+            myProcess = {newProc}
             Dim i As Integer
             For i = 0 To myProcess.Length - 1
                 Try
@@ -401,69 +400,76 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
         Dim R_Files_path As String
         ' GetTempPath ends with a separator, so file names are appended without one.
         R_Files_path = Path.GetTempPath()
-        Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
-        ' Both scripts are rewritten to the temp folder on every run, replacing earlier copies.
-        My.Computer.FileSystem.WriteAllBytes(R_Files_path & "MELRARIO_Lib.r", MELRARIO_Lib, False)
-        Dim CumulPrecip_script As Byte() = My.Resources.CumulPrecip_script
-        My.Computer.FileSystem.WriteAllBytes(R_Files_path & "CumulPrecip_script.r", CumulPrecip_script, False)
-        ' The settings file is overwritten each run, with one KEY = "value" line per setting.
-        Using outfile As New StreamWriter(R_Files_path & "Cumul_Precipi.Renviron", False)
-            outfile.WriteLine("log_file = """ & OUTPUTPATH & "\Cumul_Precip.log""")
-            outfile.WriteLine("inputDir = """ & INPUTFOLDERNAME & """")
-            outfile.WriteLine("outputDir = """ & OUTPUTPATH & """")
-            outfile.WriteLine("StationName = """ & StationName & """")
-            outfile.WriteLine("Pattern = """ & Pattern & """")
-            outfile.WriteLine("Date_Start = """ & DATESTART & """")
-            outfile.WriteLine("Date_End = """ & DATEEND & """")
-            outfile.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
-            outfile.WriteLine("Column_Data = """ & Column_Data & """")
-            outfile.WriteLine("Unit_Data = """ & Unit_Data & """")
-            outfile.WriteLine("Time_Interval = """ & Time_Interval & """")
-        End Using
-        Fileinfo = OUTPUTPATH & "\Cumul_Precip.log"
-        ' The old log is removed so one from an earlier run is not shown as this run's result.
-        ' Delete failures are ignored.
-        If File.Exists(Fileinfo) Then
-            Try
-                File.Delete(Fileinfo)
-            Catch ex As Exception
-            End Try
-        End If
         Dim dir As String = System.IO.Directory.GetCurrentDirectory()
-        Dim AD_check() As String
-
-        ' GetFiles throws if RFolder does not exist. The check below tests only bin\Rscript.exe,
-        ' but the program started is the first match of this recursive search.
-        AD_check = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        If File.Exists(My.Settings.RFolder + "\bin\Rscript.exe") Then
-            ' The current directory is process-wide. It points at the temp folder only for the run
-            ' and is restored below.
-            System.IO.Directory.SetCurrentDirectory(R_Files_path)
-            newProc = New Process
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = AD_check(0)
-            ' The script path is quoted so paths with spaces work. Windows file names ignore case,
-            ' so ".R" opens the ".r" file written above.
-            newProc.StartInfo.Arguments = """" & R_Files_path & "CumulPrecip_script.R""  --vanilla"
-            newProc.Start()
-            ' This blocks the background thread until R exits. Close ends the wait by killing
-            ' Rscript.
-            newProc.WaitForExit()
-            Dim ExitCode = newProc.ExitCode
+        Try
+            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
+            ' Both scripts are rewritten to the temp folder on every run, replacing earlier copies.
+            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "MELRARIO_Lib.r", MELRARIO_Lib, False)
+            Dim CumulPrecip_script As Byte() = My.Resources.CumulPrecip_script
+            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "CumulPrecip_script.r", CumulPrecip_script, False)
+            ' The settings file is overwritten each run, with one KEY = "value" line per setting.
+            Using outfile As New StreamWriter(R_Files_path & "Cumul_Precipi.Renviron", False)
+                outfile.WriteLine("log_file = """ & OUTPUTPATH & "\Cumul_Precip.log""")
+                outfile.WriteLine("inputDir = """ & INPUTFOLDERNAME & """")
+                outfile.WriteLine("outputDir = """ & OUTPUTPATH & """")
+                outfile.WriteLine("StationName = """ & StationName & """")
+                outfile.WriteLine("Pattern = """ & Pattern & """")
+                outfile.WriteLine("Date_Start = """ & DATESTART & """")
+                outfile.WriteLine("Date_End = """ & DATEEND & """")
+                outfile.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
+                outfile.WriteLine("Column_Data = """ & Column_Data & """")
+                outfile.WriteLine("Unit_Data = """ & Unit_Data & """")
+                outfile.WriteLine("Time_Interval = """ & Time_Interval & """")
+            End Using
+            Fileinfo = OUTPUTPATH & "\Cumul_Precip.log"
+            ' The old log is removed so one from an earlier run is not shown as this run's result.
+            ' Delete failures are ignored.
             If File.Exists(Fileinfo) Then
-                ResultsString = File.ReadAllText(Fileinfo)
-                Dim allLines = ResultsString.Split(ControlChars.CrLf)
+                Try
+                    File.Delete(Fileinfo)
+                Catch ex As Exception
+                End Try
+            End If
+            Dim AD_check() As String
 
-                ' A nonzero exit code is appended only when a log was found.
+            ' GetFiles throws if RFolder does not exist, and the Catch below shows the error. The
+            ' program started is the first match of this recursive search.
+            AD_check = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If AD_check.Length > 0 Then
+                ' The current directory is process-wide. It points at the temp folder only for the run
+                ' and is restored below.
+                System.IO.Directory.SetCurrentDirectory(R_Files_path)
+                newProc = New Process
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = AD_check(0)
+                ' The script path is quoted so paths with spaces work. Windows file names ignore case,
+                ' so ".R" opens the ".r" file written above.
+                newProc.StartInfo.Arguments = """" & R_Files_path & "CumulPrecip_script.R""  --vanilla"
+                newProc.Start()
+                ' This blocks the background thread until R exits. Close ends the wait by killing
+                ' Rscript.
+                newProc.WaitForExit()
+                Dim ExitCode = newProc.ExitCode
+                newProc.Dispose()
+                If File.Exists(Fileinfo) Then
+                    ResultsString = File.ReadAllText(Fileinfo)
+                    Dim allLines = ResultsString.Split(ControlChars.CrLf)
+                End If
+
+                ' A nonzero exit code is appended also when no log was found.
                 If ExitCode <> 0 Then
                     ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
                 End If
-            End If
 
+                System.IO.Directory.SetCurrentDirectory(dir)
+            Else
+                ResultsString = ControlChars.NewLine & My.Settings.RFolder + "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
+            End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(dir)
-        Else
-            ResultsString = ControlChars.NewLine & My.Settings.RFolder + "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
         ' Every run that gets past validation re-enables the command here.
         mIsNotCreating = True
         RaisePropertyChanged("IsCreating")

@@ -69,13 +69,12 @@ Public Class DataAggregationViewModel
 #Region "Util"
     'Closing event
     Public Function Close() As Boolean
-        ' Kills every process named Rscript, not only the one this screen started. A failure on
-        ' one process is ignored so the rest are still tried. Setting mkillProcess ends the
-        ' progress loop in ReadFileInTime.
+        ' Kills newProc, the run this screen started. A failure is ignored. Setting mkillProcess
+        ' ends the progress loop in ReadFileInTime.
         Try
-            'Getting processes by name
-            Dim Response As Process() = System.Diagnostics.Process.GetProcessesByName("Rscript")
-            'Killing all processes
+            'Getting this screen's process
+            Dim Response As Process() = {newProc}
+            'Killing it
             For i As Integer = 0 To Response.Length - 1
                 Try
                     Response(i).Kill()
@@ -218,7 +217,7 @@ Public Class DataAggregationViewModel
         End Get
         Set(value As String)
             mAggreg_Method = value
-            Me.RaisePropertyChanged("AGGREG_METHOD")
+            Me.RaisePropertyChanged("Aggreg_Method")
         End Set
     End Property
     Public Property Aggreg_Method_Enum As List(Of String)
@@ -326,64 +325,71 @@ Public Class DataAggregationViewModel
 
 
         Dim temp As String = System.IO.Path.GetTempPath()
-        Dim resourceInString_1 = My.Resources.Aggregation_Data_module_script
-        ' The script and its settings file are rewritten to the temp folder on every run,
-        ' overwriting any earlier copy.
-        My.Computer.FileSystem.WriteAllBytes(temp + "Aggregation_Data.r", resourceInString_1, False)
-
-        ' Each setting is written as name = "value". For example, TIME_STEP "6" becomes time.step
-        ' = "6". Only the folder and file name of OUTPUTPATH are passed, as separate settings.
-        Using sw As StreamWriter = New StreamWriter(temp & "aggregationi.Renviron", False)
-            sw.WriteLine("fName.data = " + Chr(34) + TSFILE + Chr(34))
-            sw.WriteLine("time.step = " + Chr(34) + TIME_STEP + Chr(34))
-            sw.WriteLine("aggregation.method = " + Chr(34) + Aggreg_Method + Chr(34))
-            sw.WriteLine("sep.data = " + Chr(34) + CSV_SEP_DATA + Chr(34))
-            sw.WriteLine("outputDir = " + Chr(34) + Path.GetDirectoryName(OUTPUTPATH) + Chr(34))
-            sw.WriteLine("outputName = " + Chr(34) + Path.GetFileName(OUTPUTPATH) + Chr(34))
-
-        End Using
-
-        NEW_LOG_AGG = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\aggregation.log"
-        ' A log left by an earlier run is removed so it is not read back as this run's result. If
-        ' the delete fails, it is ignored.
-        If System.IO.File.Exists(NEW_LOG_AGG) Then
-            Try
-                System.IO.File.Delete(NEW_LOG_AGG)
-            Catch ex As Exception
-            End Try
-
-        End If
-
         Dim tempCurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
-        ' Searches all subfolders of RFolder and uses the first Rscript.exe found.
-        Dim files As String() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+        Try
+            Dim resourceInString_1 = My.Resources.Aggregation_Data_module_script
+            ' The script and its settings file are rewritten to the temp folder on every run,
+            ' overwriting any earlier copy.
+            My.Computer.FileSystem.WriteAllBytes(temp + "Aggregation_Data.r", resourceInString_1, False)
 
-        If files.Length > 0 Then
-            ' The working directory is process-wide. It points at the temp folder only while the
-            ' script runs and is restored afterwards.
-            Directory.SetCurrentDirectory(temp)
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = files(0)
-            newProc.StartInfo.Arguments = temp + "Aggregation_Data.r --vanilla"
+            ' Each setting is written as name = "value". For example, TIME_STEP "6" becomes time.step
+            ' = "6". Only the folder and file name of OUTPUTPATH are passed, as separate settings.
+            Using sw As StreamWriter = New StreamWriter(temp & "aggregationi.Renviron", False)
+                sw.WriteLine("fName.data = " + Chr(34) + TSFILE + Chr(34))
+                sw.WriteLine("time.step = " + Chr(34) + TIME_STEP + Chr(34))
+                sw.WriteLine("aggregation.method = " + Chr(34) + Aggreg_Method + Chr(34))
+                sw.WriteLine("sep.data = " + Chr(34) + CSV_SEP_DATA + Chr(34))
+                sw.WriteLine("outputDir = " + Chr(34) + Path.GetDirectoryName(OUTPUTPATH) + Chr(34))
+                sw.WriteLine("outputName = " + Chr(34) + Path.GetFileName(OUTPUTPATH) + Chr(34))
 
-            newProc.Start()
-            ' Blocks this background thread until R exits.
-            newProc.WaitForExit()
-            Dim myExitCode As Integer = newProc.ExitCode
-            ' The exit code is reported only when the log exists. With no log, ResultsString stays
-            ' as last set, either empty or the last progress text.
+            End Using
+
+            NEW_LOG_AGG = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\aggregation.log"
+            ' A log left by an earlier run is removed so it is not read back as this run's result. If
+            ' the delete fails, it is ignored.
             If System.IO.File.Exists(NEW_LOG_AGG) Then
-                ResultsString = System.IO.File.ReadAllText(NEW_LOG_AGG)
+                Try
+                    System.IO.File.Delete(NEW_LOG_AGG)
+                Catch ex As Exception
+                End Try
+
+            End If
+
+            ' Searches all subfolders of RFolder and uses the first Rscript.exe found.
+            Dim files As String() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+
+            If files.Length > 0 Then
+                ' The working directory is process-wide. It points at the temp folder only while the
+                ' script runs and is restored afterwards.
+                Directory.SetCurrentDirectory(temp)
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = files(0)
+                newProc.StartInfo.Arguments = """" + temp + "Aggregation_Data.r"" --vanilla"
+
+                newProc.Start()
+                ' Blocks this background thread until R exits.
+                newProc.WaitForExit()
+                Dim myExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+                ' With no log, ResultsString stays as last set, either empty or the last progress
+                ' text, and the exit code is reported after it.
+                If System.IO.File.Exists(NEW_LOG_AGG) Then
+                    ResultsString = System.IO.File.ReadAllText(NEW_LOG_AGG)
+                End If
                 If Not myExitCode = 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & myExitCode
 
                 End If
+                System.IO.Directory.SetCurrentDirectory(tempCurrentDirectory)
+            Else
+                ResultsString = vbNewLine + My.Settings.RFolder + "\bin\Rscript.exe" + " not found. Something is wrong. Please update R folder."
             End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(tempCurrentDirectory)
-        Else
-            ResultsString = vbNewLine + My.Settings.RFolder + "\bin\Rscript.exe" + " not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - " + ex.Message
+        End Try
 
         mIsNotCreating = True
         RaisePropertyChanged("IsCreating")

@@ -51,13 +51,12 @@ Public Class DataFillingViewModel
 
 
     ''' <summary>
-    ''' This kills every process named Rscript on the machine, not only the one started here, and
-    ''' sets mkillProcess so the polling loop exits. Errors are swallowed and True is always
-    ''' returned.
+    ''' This kills newProc, the run started here, and sets mkillProcess so the polling loop exits.
+    ''' Errors are swallowed and True is always returned.
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim p() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("Rscript")
+            Dim p() As System.Diagnostics.Process = {newProc}
             For i = 0 To p.Length - 1
                 Try
                     p(i).Kill()
@@ -161,20 +160,20 @@ Public Class DataFillingViewModel
             ' unchanged.
             Dim nodes As XmlNodeList = xmlDoc.SelectNodes(strValue)
             If nodes.Count <> 0 Then
-                STATIONFILENAME = nodes.Item(0).InnerXml
+                STATIONFILENAME = nodes.Item(0).InnerText
                 If IO.File.Exists(STATIONFILENAME) Then InitializeStationTable()
             End If
 
             strValue = "/DataFilling/InputFolderName"
             nodes = xmlDoc.SelectNodes(strValue)
             If nodes.Count <> 0 Then
-                INPUTFOLDERNAME = nodes.Item(0).InnerXml
+                INPUTFOLDERNAME = nodes.Item(0).InnerText
             End If
 
             strValue = "/DataFilling/OutputFolderName"
             nodes = xmlDoc.SelectNodes(strValue)
             If nodes.Count <> 0 Then
-                OUTPUTPATH = nodes.Item(0).InnerXml
+                OUTPUTPATH = nodes.Item(0).InnerText
             End If
         End If
     End Sub
@@ -370,57 +369,59 @@ Public Class DataFillingViewModel
         Dim intColumnCount As Integer
         Dim colData As DataColumn
 
-        Dim myParser = New Microsoft.VisualBasic.FileIO.TextFieldParser(STATIONFILENAME)
-        myParser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
-        myParser.SetDelimiters(";")
-        Dim rowFields As String()
+        Using myParser As New Microsoft.VisualBasic.FileIO.TextFieldParser(STATIONFILENAME)
+            myParser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
+            myParser.SetDelimiters(";")
+            Dim rowFields As String()
 
-        Dim rowStationData As DataRow
-        Dim mySTATIONTABLE As DataTable = Nothing
-        While Not myParser.EndOfData
-            Try
-                rowFields = myParser.ReadFields()
-                If Not (rowFields Is Nothing) Then
-                    If (mySTATIONTABLE Is Nothing) Then
-                        mySTATIONTABLE = New DataTable("TextFileTable")
-                        mySTATIONTABLE.Columns.Add(New DataColumn("Selected", Type.GetType("System.Boolean")))
-                        intColumnCount = rowFields.GetUpperBound(0)
-                        For rowIndex = 1 To intColumnCount
-                            colData = New DataColumn()
-                            colData.DataType = Type.GetType("System.String")
-                            colData.ColumnName = rowFields(rowIndex).ToString
-                            colData.Caption = rowFields(rowIndex).ToString
-                            colData.ReadOnly = True
-                            colData.Unique = False
+            Dim rowStationData As DataRow
+            Dim mySTATIONTABLE As DataTable = Nothing
+            While Not myParser.EndOfData
+                Try
+                    rowFields = myParser.ReadFields()
+                    If Not (rowFields Is Nothing) Then
+                        If (mySTATIONTABLE Is Nothing) Then
+                            mySTATIONTABLE = New DataTable("TextFileTable")
+                            mySTATIONTABLE.Columns.Add(New DataColumn("Selected", Type.GetType("System.Boolean")))
+                            intColumnCount = rowFields.GetUpperBound(0)
+                            For rowIndex = 1 To intColumnCount
+                                colData = New DataColumn()
+                                colData.DataType = Type.GetType("System.String")
+                                colData.ColumnName = rowFields(rowIndex).ToString
+                                colData.Caption = rowFields(rowIndex).ToString
+                                colData.ReadOnly = True
+                                colData.Unique = False
 
-                            mySTATIONTABLE.Columns.Add(colData)
-                        Next
-                    Else
-                        rowStationData = mySTATIONTABLE.NewRow()
-                        For rowIndex = 1 To intColumnCount
-                            ' Field i goes to column i because column 0 is the Boolean Selected
-                            ' column.
-                            rowStationData((rowIndex)) = rowFields(rowIndex).ToString
-                        Next
-                        mySTATIONTABLE.Rows.Add(rowStationData)
+                                mySTATIONTABLE.Columns.Add(colData)
+                            Next
+                        Else
+                            rowStationData = mySTATIONTABLE.NewRow()
+                            For rowIndex = 1 To intColumnCount
+                                ' Field i goes to column i because column 0 is the Boolean Selected
+                                ' column.
+                                rowStationData((rowIndex)) = rowFields(rowIndex).ToString
+                            Next
+                            mySTATIONTABLE.Rows.Add(rowStationData)
+                        End If
+
                     End If
+                Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
+                    ' A malformed line is reported and skipped, and parsing continues with the next
+                    ' line.
+                    MsgBox("Line " & ex.Message & "is not valid and will be skipped.")
+                End Try
+            End While
 
-                End If
-            Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
-                ' A malformed line is reported and skipped, and parsing continues with the next
-                ' line.
-                MsgBox("Line " & ex.Message & "is not valid and will be skipped.")
-            End Try
-        End While
+            ' Every station starts selected. An empty file gives no table.
+            If mySTATIONTABLE IsNot Nothing Then
+                For Each stationrow As DataRow In mySTATIONTABLE.Rows
+                    stationrow("Selected") = True
+                Next
+            End If
 
-        ' Every station starts selected.
-        For Each stationrow As DataRow In mySTATIONTABLE.Rows
-            stationrow("Selected") = True
-        Next
-
-        myParser.Dispose()
-        mSTATIONTABLE = mySTATIONTABLE
-        RaisePropertyChanged("STATIONTABLE")
+            mSTATIONTABLE = mySTATIONTABLE
+            RaisePropertyChanged("STATIONTABLE")
+        End Using
     End Sub
 
     '''''''''''''''' MAIN PROCESS
@@ -438,91 +439,99 @@ Public Class DataFillingViewModel
             Dim tempdir As String
             ' GetTempPath ends with a backslash, so the file names are appended directly.
             tempdir = System.IO.Path.GetTempPath()
-            '' Copy files to temp dir for the process
-            Dim strfile = My.Resources.DF_functions_data_repair
-            ' The bundled scripts are written to the temp folder on every run, replacing earlier
-            ' copies.
-            My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_data_repair.r", strfile, False)
-            strfile = My.Resources.DF_functions_interface_RS
-            My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_interface_RS.r", strfile, False)
-            strfile = My.Resources.DF_functions_preliminary_analysis
-            My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_preliminary_analysis.r", strfile, False)
-            strfile = My.Resources.DF_main_analysis_repair_script
-            My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_main_analysis_repair_script.r", strfile, False)
-            ''Creating environment file
-            Using outfile As New StreamWriter(tempdir + "DF.Renviron", False)
-                outfile.WriteLine("file_functions_repair = ""DF_functions_data_repair.R""")
-                outfile.WriteLine("file_functions_interface_RS = ""DF_functions_interface_RS.R""")
-                outfile.WriteLine("file_functions_analysis = ""DF_functions_preliminary_analysis.R""")
-                outfile.WriteLine("file_report_template = ""template_report.Rmd""")
-                outfile.WriteLine("log_file = """ & OUTPUTPATH & "\DF.log""")
-                outfile.WriteLine("file_station_coords = """ & STATIONFILENAME & """")
-                outfile.WriteLine("inputDir = """ & INPUTFOLDERNAME & """")
-                outfile.WriteLine("outputDir = """ & OUTPUTPATH & """")
-                outfile.WriteLine("kNneighbors = 3 ")
-                outfile.WriteLine("kBoundary = data.frame(P=c(50,25,0),W=c(-100,20,40)) ")
-                outfile.WriteLine("date.start = as.POSIXct('2004-08-24 16:00:00',tz='GMT')")
-                outfile.WriteLine("date.end = as.POSIXct('2004-08-27 16:00:00',tz='GMT')")
-                outfile.WriteLine("kGenerateReports = 'True' ")
-                outfile.WriteLine("kBoundary = data.frame(P=c(50,25,0),W=c(-100,20,40))")
-                outfile.WriteLine("fName.dataset = ""filled.data.dsx""")
-
-            End Using
-            ' The previous run's log is deleted first so the poller and the final read only show
-            ' this run's output. A failed delete is ignored and the old text may appear.
-            lastresultFile = OUTPUTPATH + "\DF.log"
-            If (IO.File.Exists(lastresultFile)) Then
-                Try
-                    IO.File.Delete(lastresultFile)
-                Catch ex As Exception
-                End Try
-            End If
-
-            Dim mSTATIONDATASET As New DataSet()
-            ' A DataTable can belong to only one DataSet at a time. It is removed again after
-            ' writing, otherwise the Tables.Add on the next run would throw.
-            mSTATIONDATASET.Tables.Add(mSTATIONTABLE)
-            ' WRITE DATASET
-            Using writer As StreamWriter = New StreamWriter(tempdir & "selected_stations.xml", False)
-                mSTATIONDATASET.WriteXml(writer)
-            End Using
-            mSTATIONDATASET.Tables.Remove(mSTATIONTABLE)
-
             Dim folder As String = IO.Directory.GetCurrentDirectory()
+            Try
+                '' Copy files to temp dir for the process
+                Dim strfile = My.Resources.DF_functions_data_repair
+                ' The bundled scripts are written to the temp folder on every run, replacing earlier
+                ' copies.
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_data_repair.r", strfile, False)
+                strfile = My.Resources.DF_functions_interface_RS
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_interface_RS.r", strfile, False)
+                strfile = My.Resources.DF_functions_preliminary_analysis
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_preliminary_analysis.r", strfile, False)
+                strfile = My.Resources.DF_main_analysis_repair_script
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_main_analysis_repair_script.r", strfile, False)
+                ''Creating environment file
+                Using outfile As New StreamWriter(tempdir + "DF.Renviron", False)
+                    outfile.WriteLine("file_functions_repair = ""DF_functions_data_repair.R""")
+                    outfile.WriteLine("file_functions_interface_RS = ""DF_functions_interface_RS.R""")
+                    outfile.WriteLine("file_functions_analysis = ""DF_functions_preliminary_analysis.R""")
+                    outfile.WriteLine("file_report_template = ""template_report.Rmd""")
+                    outfile.WriteLine("log_file = """ & OUTPUTPATH & "\DF.log""")
+                    outfile.WriteLine("file_station_coords = """ & STATIONFILENAME & """")
+                    outfile.WriteLine("inputDir = """ & INPUTFOLDERNAME & """")
+                    outfile.WriteLine("outputDir = """ & OUTPUTPATH & """")
+                    outfile.WriteLine("kNneighbors = 3 ")
+                    outfile.WriteLine("kBoundary = data.frame(P=c(50,25,0),W=c(-100,20,40)) ")
+                    outfile.WriteLine("date.start = as.POSIXct('2004-08-24 16:00:00',tz='GMT')")
+                    outfile.WriteLine("date.end = as.POSIXct('2004-08-27 16:00:00',tz='GMT')")
+                    outfile.WriteLine("kGenerateReports = 'True' ")
+                    outfile.WriteLine("kBoundary = data.frame(P=c(50,25,0),W=c(-100,20,40))")
+                    outfile.WriteLine("fName.dataset = ""filled.data.dsx""")
 
-            Dim files = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
-            'search if exists Rscript.exe in Folder\bin
-            If (IO.File.Exists(My.Settings.RFolder & "\bin\Rscript.exe")) Then
-                ' The current directory is process-wide. It is switched to the temp folder so the
-                ' bare script names in DF.Renviron resolve there, and it is restored after R
-                ' exits.
-                IO.Directory.SetCurrentDirectory(tempdir)
-                newProc = New Process()
-                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = files(0)
-                newProc.StartInfo.Arguments = """" & tempdir & "DF_main_analysis_repair_script.r"""
-                newProc.Start()
-                ' This blocks the worker thread until R exits. Meanwhile the log is shown by
-                ' ReadFileInTime.
-                newProc.WaitForExit()
-
-                Dim ExitCode = newProc.ExitCode
-
+                End Using
+                ' The previous run's log is deleted first so the poller and the final read only show
+                ' this run's output. A failed delete is ignored and the old text may appear.
+                lastresultFile = OUTPUTPATH + "\DF.log"
                 If (IO.File.Exists(lastresultFile)) Then
-                    ResultsString = IO.File.ReadAllText(lastresultFile)
-                    Dim ar() = ResultsString.Split(vbCrLf)
-                    ' A non-zero exit code is appended after the log text. Without a log file,
-                    ' nothing is shown.
+                    Try
+                        IO.File.Delete(lastresultFile)
+                    Catch ex As Exception
+                    End Try
+                End If
+
+                ' A stations file typed in, or loaded before it existed, has no table yet.
+                If mSTATIONTABLE Is Nothing Then InitializeStationTable()
+                Dim mSTATIONDATASET As New DataSet()
+                ' A DataTable can belong to only one DataSet at a time. It is removed again after
+                ' writing, otherwise the Tables.Add on the next run would throw.
+                mSTATIONDATASET.Tables.Add(mSTATIONTABLE)
+                ' WRITE DATASET
+                Using writer As StreamWriter = New StreamWriter(tempdir & "selected_stations.xml", False)
+                    mSTATIONDATASET.WriteXml(writer)
+                End Using
+                mSTATIONDATASET.Tables.Remove(mSTATIONTABLE)
+
+                Dim files = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+                'search if exists Rscript.exe in Folder, the one that is started
+                If (files.Length > 0) Then
+                    ' The current directory is process-wide. It is switched to the temp folder so the
+                    ' bare script names in DF.Renviron resolve there, and it is restored after R
+                    ' exits.
+                    IO.Directory.SetCurrentDirectory(tempdir)
+                    newProc = New Process()
+                    newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    newProc.StartInfo.FileName = files(0)
+                    newProc.StartInfo.Arguments = """" & tempdir & "DF_main_analysis_repair_script.r"""
+                    newProc.Start()
+                    ' This blocks the worker thread until R exits. Meanwhile the log is shown by
+                    ' ReadFileInTime.
+                    newProc.WaitForExit()
+
+                    Dim ExitCode = newProc.ExitCode
+                    newProc.Dispose()
+
+                    If (IO.File.Exists(lastresultFile)) Then
+                        ResultsString = IO.File.ReadAllText(lastresultFile)
+                        Dim ar() = ResultsString.Split(vbCrLf)
+                    End If
+                    ' A non-zero exit code is appended after the log text, or alone without a log
+                    ' file.
                     If Not (ExitCode = 0) Then
                         ResultsString += "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
                     End If
+
+                    IO.Directory.SetCurrentDirectory(folder)
+
+                Else
+                    ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
                 End If
-
+            Catch ex As Exception
+                ' A missing R folder, a failed write or start ends the run with its message.
                 IO.Directory.SetCurrentDirectory(folder)
-
-            Else
-                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
-            End If
+                ResultsString += "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+            End Try
 
             mIsNotCreating = True
             RaisePropertyChanged("IsCreating")

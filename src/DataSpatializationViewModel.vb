@@ -70,10 +70,9 @@ Public Class DataSpatializationViewModel
 
     Function Close() As Boolean
         Try
-            ' This kills every process named Rscript on the machine, not only newProc. Kill
-            ' failures are ignored and the function always returns True. Setting mkillProcess ends
-            ' the polling loop in ReadFileInTime.
-            Dim instancesR As Process() = Process.GetProcessesByName("Rscript")
+            ' This kills newProc, the run started here. Kill failures are ignored and the function
+            ' always returns True. Setting mkillProcess ends the polling loop in ReadFileInTime.
+            Dim instancesR As Process() = {newProc}
             For yyy As Integer = 0 To instancesR.Length - 1
                 Try
                     instancesR(yyy).Kill()
@@ -555,12 +554,20 @@ Public Class DataSpatializationViewModel
         ValidationMessage = String.Empty
         mIsNotLoadingParam = False
         RaisePropertyChanged("IsLoadingParam")
+        ' The run goes through the creating state like Create, and the command is enabled again
+        ' when it ends.
+        mIsNotCreating = False
+        RaisePropertyChanged("IsCreating")
         mkillProcess = False
         'build the process to run Rscript
         Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf ReadFileInTime)
         Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Task.Factory.StartNew(AddressOf CreateDataSpatial)
+        Task.Factory.StartNew(AddressOf CreateDataSpatial).ContinueWith(
+            Sub(t)
+                mIsNotLoadingParam = True
+                RaisePropertyChanged("IsLoadingParam")
+            End Sub)
 
     End Sub
 #End Region
@@ -682,52 +689,50 @@ Public Class DataSpatializationViewModel
             r2mNodes = r2mDoc.SelectNodes(path)
             ' Each element is optional; a missing one leaves the current value as it is.
             If r2mNodes.Count <> 0 Then
-                SHAPEFILENAME = r2mNodes(0).InnerXml
+                SHAPEFILENAME = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/DataSetName"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                DATASET = r2mNodes(0).InnerXml
+                DATASET = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/ElevationName"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
                 ' DED is set before the interpolation methods because each method setter calls
                 ' RefreshPermissions, which reads DED to decide whether elevation can be used.
-                DED = r2mNodes(0).InnerXml
+                DED = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/StartDate"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                ' CDate parses with the current culture, and SaveInfo writes dates through the
-                ' same culture's conversion. A .dsm file therefore reads back correctly only under
-                ' the culture it was saved in.
-                STARTDATE = CDate(r2mNodes(0).InnerXml)
+                ' SaveInfo writes dates as yyyy-MM-dd HH:mm, which CDate reads under any culture.
+                STARTDATE = CDate(r2mNodes(0).InnerText)
             End If
             path = "/DataSpatialization/EndDate"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                ENDDATE = CDate(r2mNodes(0).InnerXml)
+                ENDDATE = CDate(r2mNodes(0).InnerText)
             End If
             path = "/DataSpatialization/PrecipInterpol"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                SELECTEDINTERPMETHOD_P = r2mNodes(0).InnerXml
+                SELECTEDINTERPMETHOD_P = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/TempInterpol"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                SELECTEDINTERPMETHOD_T = r2mNodes(0).InnerXml
+                SELECTEDINTERPMETHOD_T = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/ETPInterpol"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                SELECTEDINTERPMETHOD_ETP = r2mNodes(0).InnerXml
+                SELECTEDINTERPMETHOD_ETP = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/GridSize"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                INTERPGRIDSIZE = r2mNodes(0).InnerXml
+                INTERPGRIDSIZE = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/Aggregate"
             r2mNodes = r2mDoc.SelectNodes(path)
@@ -735,17 +740,17 @@ Public Class DataSpatializationViewModel
                 ' Aggregate is set after PolygonName because its setter rebuilds the station list
                 ' only when SHAPEFILENAME is not empty. It is set before StationName because
                 ' setting it to False resets the selection to "[Index]".
-                AGGREGATION = r2mNodes(0).InnerXml
+                AGGREGATION = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/StationName"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                SelectedSTATIONNAMES = r2mNodes(0).InnerXml
+                SelectedSTATIONNAMES = r2mNodes(0).InnerText
             End If
             path = "/DataSpatialization/OutputPath"
             r2mNodes = r2mDoc.SelectNodes(path)
             If r2mNodes.Count <> 0 Then
-                OUTPUTPATH = r2mNodes(0).InnerXml
+                OUTPUTPATH = r2mNodes(0).InnerText
             End If
         End If
     End Sub
@@ -790,10 +795,10 @@ Public Class DataSpatializationViewModel
                 _writer.WriteElementString("PolygonName", SHAPEFILENAME)
                 _writer.WriteElementString("DataSetName", DATASET)
                 _writer.WriteElementString("ElevationName", DED)
-                ' Written through Visual Basic's Date-to-String conversion; LoadInfo reads it back
-                ' with CDate.
-                _writer.WriteElementString("StartDate", STARTDATE)
-                _writer.WriteElementString("EndDate", ENDDATE)
+                ' Written as yyyy-MM-dd HH:mm whatever the culture; LoadInfo reads it back with
+                ' CDate.
+                _writer.WriteElementString("StartDate", STARTDATE.ToString("yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture))
+                _writer.WriteElementString("EndDate", ENDDATE.ToString("yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture))
                 _writer.WriteElementString("PrecipInterpol", SELECTEDINTERPMETHOD_P)
                 _writer.WriteElementString("TempInterpol", SELECTEDINTERPMETHOD_T)
                 _writer.WriteElementString("ETPInterpol", SELECTEDINTERPMETHOD_ETP)
@@ -842,105 +847,113 @@ Public Class DataSpatializationViewModel
         End If
         'Set ENVIRONMENTAL paths
         Dim TempScriptspath As String = IO.Path.GetTempPath()
-        Dim TempInterfacefunctions As Byte() = My.Resources.interface_RS_functions
-        My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "interface_RS_functions.r", TempInterfacefunctions, False)
-        Dim TempCreatdatsp As Byte() = My.Resources.DS_module_script
-        My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_module_script.r", TempCreatdatsp, False)
-        Dim TempPreliminaryAnalysisfunctions As Byte() = My.Resources.preliminary_analysis_functions
-        My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "preliminary_analysis_functions.r", TempPreliminaryAnalysisfunctions, False)
-        Dim TempSupportfunctions As Byte() = My.Resources.DS_support_functions
-        My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_support_functions.r", TempSupportfunctions, False)
-
-        ' The settings reach the script only through this .Renviron file in the temp folder. It is
-        ' rewritten on every run, so each run sees the current values.
-        Using sw As IO.StreamWriter = New StreamWriter(TempScriptspath + ".Renviron", False)
-            sw.WriteLine("fName.polygons = """ + SHAPEFILENAME + """")
-            sw.WriteLine("fName.dataset = """ + DATASET + """")
-            sw.WriteLine("kEPSG.data = NULL")
-            sw.WriteLine("fName.elevation = """ + DED + """")
-            sw.WriteLine("kEPSG.elevation = NULL")
-            ' A start date equal to today (the default set at construction) or to the default Date
-            ' value (the time-only literal carries the date 1 January of year 1) is written as an
-            ' empty string. Otherwise it goes out as day-month-year hour:minute without zero
-            ' padding. For example, 5 March 2010 08:30 becomes "5-3-2010 8:30".
-            If STARTDATE = Microsoft.VisualBasic.Now.Date Or STARTDATE = CDate("#12:00:00 AM#") Then
-                sw.WriteLine("date.start = """"")
-            Else
-                sw.WriteLine("date.start = """ & STARTDATE.Day & "-" & STARTDATE.Month & "-" & STARTDATE.Year & " " & STARTDATE.Hour & ":" & STARTDATE.Minute & """")
-            End If
-
-            ' Same rule as the start date: today or the default Date value gives an empty end
-            ' date.
-            If ENDDATE = Microsoft.VisualBasic.Now.Date Or ENDDATE = CDate("#12:00:00 AM#") Then
-                sw.WriteLine("date.end = """"")
-            Else
-                sw.WriteLine("date.end = """ & ENDDATE.Day & "-" & ENDDATE.Month & "-" & ENDDATE.Year & " " & ENDDATE.Hour & ":" & ENDDATE.Minute & """")
-            End If
-            sw.WriteLine("interpol.methods = c(P=""" + SELECTEDINTERPMETHOD_P + """, T=""" + SELECTEDINTERPMETHOD_T + """, ETP=""" + SELECTEDINTERPMETHOD_ETP + """)")
-            ' The Boolean fields convert to "True"/"False", which R's as.logical accepts.
-            sw.WriteLine("use.elevation = c(P=as.logical(""" & mUseDEMChecked_P & """), T=as.logical(""" & mUseDEMChecked_T & """), ETP=as.logical(""" & mUseDEMChecked_ETP & """))")
-            ' Written without quotes, so R reads the grid size as a number.
-            sw.WriteLine("gridsize = " + INTERPGRIDSIZE)
-            sw.WriteLine("kAggregate = as.logical(""" & mAGGREGATION & """)")
-            ' An empty selection falls back to "[Index]", the same entry CheckFields always puts
-            ' first.
-            If SelectedSTATIONNAMES = "" Then
-                sw.WriteLine("vs.names = ""[Index]""")
-            Else
-                sw.WriteLine("vs.names = """ + SelectedSTATIONNAMES + """")
-            End If
-            ' The output path is split into folder and file name; that folder also receives
-            ' spatialization.log.
-            sw.WriteLine("outputDir = """ + Path.GetDirectoryName(OUTPUTPATH) + """")
-            sw.WriteLine("outputName = """ + Path.GetFileName(OUTPUTPATH) + """")
-        End Using
-        'delete existent file
-        Dim fileout As String = IO.Path.Combine(IO.Path.GetDirectoryName(OUTPUTPATH), "spatialization.log")
-        ' The old log is removed so that neither the polling loop nor the final read shows a
-        ' previous run's output. A failed delete is ignored.
-        If IO.File.Exists(fileout) Then
-            Try
-                IO.File.Delete(fileout)
-            Catch ex As Exception
-
-            End Try
-
-        End If
-
         Dim prevdir As String = Directory.GetCurrentDirectory()
-        ' The first Rscript.exe found anywhere under the configured R folder is used.
-        Dim strwsdir() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        If strwsdir.Length > 0 Then
-            ' R reads .Renviron from its working directory at startup, so the current directory
-            ' must point at the temp folder before Rscript starts. The child process inherits that
-            ' directory. The current directory is process-wide, which is why it is restored after
-            ' the run.
-            Directory.SetCurrentDirectory(TempScriptspath)
+        Try
+            Dim TempInterfacefunctions As Byte() = My.Resources.interface_RS_functions
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "interface_RS_functions.r", TempInterfacefunctions, False)
+            Dim TempCreatdatsp As Byte() = My.Resources.DS_module_script
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_module_script.r", TempCreatdatsp, False)
+            Dim TempPreliminaryAnalysisfunctions As Byte() = My.Resources.preliminary_analysis_functions
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "preliminary_analysis_functions.r", TempPreliminaryAnalysisfunctions, False)
+            Dim TempSupportfunctions As Byte() = My.Resources.DS_support_functions
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_support_functions.r", TempSupportfunctions, False)
 
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = strwsdir(0)
-            newProc.StartInfo.Arguments = TempScriptspath & "DS_module_script.r"
-            newProc.Start()
-            newProc.WaitForExit()
-            Dim ExitCode As Integer = newProc.ExitCode
+            ' The settings reach the script only through this .Renviron file in the temp folder. It is
+            ' rewritten on every run, so each run sees the current values.
+            Using sw As IO.StreamWriter = New StreamWriter(TempScriptspath + ".Renviron", False)
+                sw.WriteLine("fName.polygons = """ + SHAPEFILENAME + """")
+                sw.WriteLine("fName.dataset = """ + DATASET + """")
+                sw.WriteLine("kEPSG.data = NULL")
+                sw.WriteLine("fName.elevation = """ + DED + """")
+                sw.WriteLine("kEPSG.elevation = NULL")
+                ' A start date equal to today (the default set at construction) or to the default Date
+                ' value (the time-only literal carries the date 1 January of year 1) is written as an
+                ' empty string. Otherwise it goes out as day-month-year hour:minute without zero
+                ' padding. For example, 5 March 2010 08:30 becomes "5-3-2010 8:30".
+                If STARTDATE = Microsoft.VisualBasic.Now.Date Or STARTDATE = CDate("#12:00:00 AM#") Then
+                    sw.WriteLine("date.start = """"")
+                Else
+                    sw.WriteLine("date.start = """ & STARTDATE.Day & "-" & STARTDATE.Month & "-" & STARTDATE.Year & " " & STARTDATE.Hour & ":" & STARTDATE.Minute & """")
+                End If
 
-
-            ' The exit code is reported only when the log file exists.
+                ' Same rule as the start date: today or the default Date value gives an empty end
+                ' date.
+                If ENDDATE = Microsoft.VisualBasic.Now.Date Or ENDDATE = CDate("#12:00:00 AM#") Then
+                    sw.WriteLine("date.end = """"")
+                Else
+                    sw.WriteLine("date.end = """ & ENDDATE.Day & "-" & ENDDATE.Month & "-" & ENDDATE.Year & " " & ENDDATE.Hour & ":" & ENDDATE.Minute & """")
+                End If
+                sw.WriteLine("interpol.methods = c(P=""" + SELECTEDINTERPMETHOD_P + """, T=""" + SELECTEDINTERPMETHOD_T + """, ETP=""" + SELECTEDINTERPMETHOD_ETP + """)")
+                ' The Boolean fields convert to "True"/"False", which R's as.logical accepts.
+                sw.WriteLine("use.elevation = c(P=as.logical(""" & mUseDEMChecked_P & """), T=as.logical(""" & mUseDEMChecked_T & """), ETP=as.logical(""" & mUseDEMChecked_ETP & """))")
+                ' Written without quotes, so R reads the grid size as a number.
+                sw.WriteLine("gridsize = " + INTERPGRIDSIZE)
+                sw.WriteLine("kAggregate = as.logical(""" & mAGGREGATION & """)")
+                ' An empty selection falls back to "[Index]", the same entry CheckFields always puts
+                ' first.
+                If SelectedSTATIONNAMES = "" Then
+                    sw.WriteLine("vs.names = ""[Index]""")
+                Else
+                    sw.WriteLine("vs.names = """ + SelectedSTATIONNAMES + """")
+                End If
+                ' The output path is split into folder and file name; that folder also receives
+                ' spatialization.log.
+                sw.WriteLine("outputDir = """ + Path.GetDirectoryName(OUTPUTPATH) + """")
+                sw.WriteLine("outputName = """ + Path.GetFileName(OUTPUTPATH) + """")
+            End Using
+            'delete existent file
+            Dim fileout As String = IO.Path.Combine(IO.Path.GetDirectoryName(OUTPUTPATH), "spatialization.log")
+            ' The old log is removed so that neither the polling loop nor the final read shows a
+            ' previous run's output. A failed delete is ignored.
             If IO.File.Exists(fileout) Then
-                ResultsString = IO.File.ReadAllText(fileout)
-                Dim lines() As String = ResultsString.Split(vbCr)
+                Try
+                    IO.File.Delete(fileout)
+                Catch ex As Exception
+
+                End Try
+
+            End If
+
+            ' The first Rscript.exe found anywhere under the configured R folder is used.
+            Dim strwsdir() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If strwsdir.Length > 0 Then
+                ' R reads .Renviron from its working directory at startup, so the current directory
+                ' must point at the temp folder before Rscript starts. The child process inherits that
+                ' directory. The current directory is process-wide, which is why it is restored after
+                ' the run.
+                Directory.SetCurrentDirectory(TempScriptspath)
+
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = strwsdir(0)
+                newProc.StartInfo.Arguments = """" & TempScriptspath & "DS_module_script.r"""
+                newProc.Start()
+                newProc.WaitForExit()
+                Dim ExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+
+
+                ' The exit code is reported also when no log file exists.
+                If IO.File.Exists(fileout) Then
+                    ResultsString = IO.File.ReadAllText(fileout)
+                    Dim lines() As String = ResultsString.Split(vbCr)
+                End If
 
                 If ExitCode <> 0 Then
                     ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
                 End If
+                Directory.SetCurrentDirectory(prevdir)
+            Else
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" + "not found. Something is wrong. Please update R folder."
             End If
-            Directory.SetCurrentDirectory(prevdir)
-        Else
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" + "not found. Something is wrong. Please update R folder."
-        End If
 
-        ' Reached on both branches; this also ends the ReadFileInTime loop.
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
+            Directory.SetCurrentDirectory(prevdir)
+            ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
+
+        ' Reached on every branch; this also ends the ReadFileInTime loop.
         mIsNotCreating = True
         RaisePropertyChanged("IsCreating")
     End Sub
@@ -1126,7 +1139,7 @@ Public Class DataSpatializationViewModel
         End With
 
 
-        If openFD.ShowDialog Then
+        If openFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             Return openFD.FileName
         End If
         Return defaultfile
@@ -1143,7 +1156,7 @@ Public Class DataSpatializationViewModel
             .Title = "RS GIS - Open File"
         End With
 
-        If openFD.ShowDialog Then
+        If openFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             Return openFD.FileName
         End If
         Return defaultfile
@@ -1172,7 +1185,7 @@ Public Class DataSpatializationViewModel
             .Title = "RS GIS CSV import - Save dataset as"
         End With
 
-        If openFD.ShowDialog Then
+        If openFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             Return openFD.FileName
         End If
         Return defaultpath

@@ -43,7 +43,7 @@ Partial Public Class DownloadProgress
         ' Byte counts are shown in KB with two decimals, e.g. 10240 of 81920 bytes gives "10 KB of
         ' 80KB".
         xLeng.Text = Math.Round(position / 1024, 2) & " KB of " & Math.Round(length / 1024, 2) & "KB"
-        xPercen.Text = xProgressBar.Value & " %"
+        xPercen.Text = percent & " %"
         ' The first call passes speed 0, so "Calculating..." shows until five chunks have been
         ' timed.
         If speed = 0 Then
@@ -90,65 +90,73 @@ Partial Public Class DownloadProgress
         Me.Dispatcher.Invoke(changeTextDelegate, wLength, 0, 0, 0)
 
         'Stream para manejar archivo local donde se escribirán los datos recibidos
-        Dim wLocal As New FileStream(mDestination, FileMode.Create)
+        Dim wLocal As FileStream = Nothing
 
         Dim position As Integer
         Dim timer As New Stopwatch
-        Dim speed As Double = -1
+        Dim speed As Double = 0
         Dim actualization As Integer = 0
 
-        Do While True
+        Try
+            wLocal = New FileStream(mDestination, FileMode.Create)
+            Do While True
 
-            ' This is checked once per chunk, so a cancel takes effect only after the current Read
-            ' returns.
-            If mCancelDownload Then
-                Exit Do
-            End If
+                ' This is checked once per chunk, so a cancel takes effect only after the current Read
+                ' returns.
+                If mCancelDownload Then
+                    Exit Do
+                End If
 
-            'Un bool "Cancel" es puesto en true cuando se
-            'da click en el boton de cancelar.
-            timer.Start()
+                'Un bool "Cancel" es puesto en true cuando se
+                'da click en el boton de cancelar.
+                timer.Start()
 
-            'Lee de 4096 en 4096
-            Dim Buffer(4095) As Byte
-            Dim intBytesRead As Integer
-            intBytesRead = wResp.GetResponseStream.Read(Buffer, 0, 4096)
+                'Lee de 4096 en 4096
+                Dim Buffer(4095) As Byte
+                Dim intBytesRead As Integer
+                intBytesRead = wResp.GetResponseStream.Read(Buffer, 0, 4096)
 
-            Dim percent As Int16
+                Dim percent As Int16
 
-            position = position + intBytesRead
-            ' For example, 20480 of 81920 bytes gives 25.
-            percent = ((position / wLength) * 100)
-            'Safe Threads
-            Me.Dispatcher.Invoke(changeTextDelegate, wLength, position, percent, speed)
+                position = position + intBytesRead
+                ' For example, 20480 of 81920 bytes gives 25. Without a known length it stays 0.
+                percent = If(wLength > 0, (position / wLength) * 100, 0)
+                'Safe Threads
+                Me.Dispatcher.Invoke(changeTextDelegate, wLength, position, percent, speed)
 
-            'Sail de ciclo al llegar al final del archivo
-            If intBytesRead = 0 Then
-                ' A read of 0 bytes marks the end of the stream. The progress update above has
-                ' already run once with the final position.
-                Exit Do
-            End If
+                'Sail de ciclo al llegar al final del archivo
+                If intBytesRead = 0 Then
+                    ' A read of 0 bytes marks the end of the stream. The progress update above has
+                    ' already run once with the final position.
+                    Exit Do
+                End If
 
-            wLocal.Write(Buffer, 0, intBytesRead)
+                wLocal.Write(Buffer, 0, intBytesRead)
 
-            timer.Stop()
+                timer.Stop()
 
-            actualization = actualization + 1
+                actualization = actualization + 1
 
-            'Tasa de Transferencia
-            If actualization >= 5 Then
-                ' The stopwatch only accumulates read and write time across the five chunks, and
-                ' each chunk is counted as 4096 bytes. For example, 20480 bytes in 0.5 s gives
-                ' 40960 B/s, shown as 40 KB/s.
-                speed = (5 * 4096) / (timer.ElapsedMilliseconds / 1000)
-                timer.Reset()
-                actualization = 0
-            End If
+                'Tasa de Transferencia
+                If actualization >= 5 Then
+                    ' The stopwatch only accumulates read and write time across the five chunks, and
+                    ' each chunk is counted as 4096 bytes. For example, 20480 bytes in 0.5 s gives
+                    ' 40960 B/s, shown as 40 KB/s. Under a millisecond counts as one.
+                    speed = (5 * 4096) / (Math.Max(timer.ElapsedMilliseconds, 1) / 1000)
+                    timer.Reset()
+                    actualization = 0
+                End If
 
-        Loop
-
-        wResp.GetResponseStream.Close()
-        wLocal.Close()
+            Loop
+        Catch ex As Exception
+            ' A failed read or write ends the download like a cancel: the partial file is deleted
+            ' and the window closes.
+            MessageBox.Show("An error occurred while downloading file: " & ex.Message, "TeREsA", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            mCancelDownload = True
+        Finally
+            wResp.GetResponseStream.Close()
+            If wLocal IsNot Nothing Then wLocal.Close()
+        End Try
 
         If mCancelDownload = True Then
             ' A cancelled download leaves no partial file behind.

@@ -105,16 +105,15 @@ Public Class DroughtAnalysisViewModel
         mInterpolation = mInterpolation_Enum(0)
     End Sub
     ''' <summary>
-    ''' Ends every process named Rscript, including ones this page did not start. A failure on one
-    ''' process is ignored so the rest are still ended. Setting mkillProcess stops the log poller in
-    ''' ReadFileInTime; it is never reset, so later runs do not poll the log. Always returns True.
+    ''' Ends newProc, the run this page started. A failure is ignored. Setting mkillProcess stops the
+    ''' log poller in ReadFileInTime; it is never reset, so later runs do not poll the log. Always
+    ''' returns True.
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim searchNamed As [String] = "Rscript"
-            Dim SPIprocesses() As Process = Process.GetProcessesByName(searchNamed)
-            ' Each Kill has its own Try, so a process that has already exited or cannot be ended
-            ' does not skip the others.
+            Dim SPIprocesses() As Process = {newProc}
+            ' The Kill has its own Try, so a process that has already exited or cannot be ended
+            ' does not skip setting mkillProcess.
             For i As Integer = 0 To SPIprocesses.Length - 1
                 Try
                     SPIprocesses(i).Kill()
@@ -459,7 +458,7 @@ Public Class DroughtAnalysisViewModel
         End Get
         Set(value As String)
             mTime_Interval = value
-            RaisePropertyChanged("Time_interval")
+            RaisePropertyChanged("Time_Interval")
         End Set
     End Property
     Public Property Time_Interval_Enum As List(Of String)
@@ -691,101 +690,108 @@ Public Class DroughtAnalysisViewModel
         ' GetTempPath returns a path ending in a backslash, so file names are appended without a
         ' separator.
         Dim TempFolder = System.IO.Path.GetTempPath
-
-        Dim MELRARIO_Lib = My.Resources.MELRARIO_Lib
-        ' The bundled R files are rewritten on every run (append = False), so the copies in the
-        ' temp folder always match the resources.
-        My.Computer.FileSystem.WriteAllBytes(TempFolder + "MELRARIO_Lib.r", MELRARIO_Lib, False)
-
-        Dim Drought_Lib = My.Resources.Drought_Lib
-        My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Lib.r", Drought_Lib, False)
-
-        Dim Drought_Analysis = My.Resources.Drought_Analysis_script
-        My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Analysis_script.r", Drought_Analysis, False)
-
-        ' One line per setting, in the form key = "value". Every value is written quoted, numbers
-        ' included; for example, Month_Aggreg= "1". The option lists' item text, such as "Inverse
-        ' Distance Weighting" or "NO", is written verbatim, so renaming a list item changes what
-        ' the script receives.
-        Using writer As New StreamWriter(TempFolder + "Drought_Analysisi.Renviron", False)
-
-            writer.WriteLine("inputDir = """ + INPUTPATH + """")
-            writer.WriteLine("outputDir = """ + OUTPUTPATH + """")
-            writer.WriteLine("coord_file = """ + COORDFILE + """")
-            writer.WriteLine("shape_file = """ + SHAPEFILE + """")
-            writer.WriteLine("StationName = """ + StationName + """")
-            writer.WriteLine("Pattern = """ + Pattern + """")
-            writer.WriteLine("Column_Data = """ + Column_Data + """")
-            writer.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
-            writer.WriteLine("Time_Interval = """ + Time_Interval + """")
-            writer.WriteLine("North_South= """ + North_South + """")
-            writer.WriteLine("Index= """ + Index + """")
-            writer.WriteLine("Month_Aggreg= """ + Month_Aggreg + """")
-            writer.WriteLine("Fixed_Period= """ + Fixed_Period + """")
-            writer.WriteLine("Year_Ini= """ + Year_Ini + """")
-            writer.WriteLine("Year_Fin= """ + Year_Fin + """")
-            writer.WriteLine("Period_Length= """ + Period_Length + """")
-            writer.WriteLine("Netcdf= """ + Netcdf + """")
-            writer.WriteLine("Plot_All= """ + Plot_All + """")
-            writer.WriteLine("Year_Ini_Plot= """ + Year_Ini_Plot + """")
-            writer.WriteLine("Month_Ini_Plot= """ + Month_Ini_Plot + """")
-            writer.WriteLine("Year_Fin_Plot= """ + Year_Fin_Plot + """")
-            writer.WriteLine("Month_Fin_Plot= """ + Month_Fin_Plot + """")
-            writer.WriteLine("Interpolation= """ + Interpolation + """")
-            writer.WriteLine("IDP= """ + IDP + """")
-        End Using
-
-        ' OUTPUTPATH has its trailing backslash removed, so this gives one separator. For example,
-        ' "C:\out\" becomes "C:\out\Drought_Analysis.log".
-        LogFile = OUTPUTPATH + "\Drought_Analysis.log"
-        ' An old log is removed first so that neither the poller nor the final read shows results
-        ' from an earlier run. If the delete fails, the error is ignored and the old text may be
-        ' shown until R rewrites the file.
-        If File.Exists(LogFile) Then
-            Try
-                System.IO.File.Delete(LogFile)
-            Catch ex As Exception
-
-            End Try
-        End If
-
         Dim CurrentDirect As String = System.IO.Directory.GetCurrentDirectory
-        ' Searches every subfolder of the configured R folder and uses the first Rscript.exe
-        ' returned.
-        Dim files() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
-        If files.Length > 0 Then
-            ' The process starts with the temp folder as its working directory, which is where the
-            ' .r files were just written. The previous directory is restored after the run.
-            System.IO.Directory.SetCurrentDirectory(TempFolder)
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = files(0)
-            newProc.StartInfo.Arguments = TempFolder + "Drought_Analysis_script.r --vanilla"
-            newProc.Start()
-            ' Blocks only this worker thread until R exits. The poller keeps refreshing the log in
-            ' the meantime.
-            newProc.WaitForExit()
+        Try
 
-            Dim result As Integer = newProc.ExitCode
+            Dim MELRARIO_Lib = My.Resources.MELRARIO_Lib
+            ' The bundled R files are rewritten on every run (append = False), so the copies in the
+            ' temp folder always match the resources.
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "MELRARIO_Lib.r", MELRARIO_Lib, False)
 
-            ' The final read replaces whatever the poller last showed. A nonzero exit code adds an
-            ' error line after the log text. If no log exists, the shown text stays as the poller
-            ' left it.
-            If System.IO.File.Exists(LogFile) Then
-                ResultsString = System.IO.File.ReadAllText(LogFile)
-                Dim ArrayLines As String() = ResultsString.Split(vbNewLine)
+            Dim Drought_Lib = My.Resources.Drought_Lib
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Lib.r", Drought_Lib, False)
+
+            Dim Drought_Analysis = My.Resources.Drought_Analysis_script
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Analysis_script.r", Drought_Analysis, False)
+
+            ' One line per setting, in the form key = "value". Every value is written quoted, numbers
+            ' included; for example, Month_Aggreg= "1". The option lists' item text, such as "Inverse
+            ' Distance Weighting" or "NO", is written verbatim, so renaming a list item changes what
+            ' the script receives.
+            Using writer As New StreamWriter(TempFolder + "Drought_Analysisi.Renviron", False)
+
+                writer.WriteLine("inputDir = """ + INPUTPATH + """")
+                writer.WriteLine("outputDir = """ + OUTPUTPATH + """")
+                writer.WriteLine("coord_file = """ + COORDFILE + """")
+                writer.WriteLine("shape_file = """ + SHAPEFILE + """")
+                writer.WriteLine("StationName = """ + StationName + """")
+                writer.WriteLine("Pattern = """ + Pattern + """")
+                writer.WriteLine("Column_Data = """ + Column_Data + """")
+                writer.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
+                writer.WriteLine("Time_Interval = """ + Time_Interval + """")
+                writer.WriteLine("North_South= """ + North_South + """")
+                writer.WriteLine("Index= """ + Index + """")
+                writer.WriteLine("Month_Aggreg= """ + Month_Aggreg + """")
+                writer.WriteLine("Fixed_Period= """ + Fixed_Period + """")
+                writer.WriteLine("Year_Ini= """ + Year_Ini + """")
+                writer.WriteLine("Year_Fin= """ + Year_Fin + """")
+                writer.WriteLine("Period_Length= """ + Period_Length + """")
+                writer.WriteLine("Netcdf= """ + Netcdf + """")
+                writer.WriteLine("Plot_All= """ + Plot_All + """")
+                writer.WriteLine("Year_Ini_Plot= """ + Year_Ini_Plot + """")
+                writer.WriteLine("Month_Ini_Plot= """ + Month_Ini_Plot + """")
+                writer.WriteLine("Year_Fin_Plot= """ + Year_Fin_Plot + """")
+                writer.WriteLine("Month_Fin_Plot= """ + Month_Fin_Plot + """")
+                writer.WriteLine("Interpolation= """ + Interpolation + """")
+                writer.WriteLine("IDP= """ + IDP + """")
+            End Using
+
+            ' OUTPUTPATH has its trailing backslash removed, so this gives one separator. For example,
+            ' "C:\out\" becomes "C:\out\Drought_Analysis.log".
+            LogFile = OUTPUTPATH + "\Drought_Analysis.log"
+            ' An old log is removed first so that neither the poller nor the final read shows results
+            ' from an earlier run. If the delete fails, the error is ignored and the old text may be
+            ' shown until R rewrites the file.
+            If File.Exists(LogFile) Then
+                Try
+                    System.IO.File.Delete(LogFile)
+                Catch ex As Exception
+
+                End Try
+            End If
+
+            ' Searches every subfolder of the configured R folder and uses the first Rscript.exe
+            ' returned.
+            Dim files() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+            If files.Length > 0 Then
+                ' The process starts with the temp folder as its working directory, which is where the
+                ' .r files were just written. The previous directory is restored after the run.
+                System.IO.Directory.SetCurrentDirectory(TempFolder)
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = files(0)
+                newProc.StartInfo.Arguments = """" + TempFolder + "Drought_Analysis_script.r"" --vanilla"
+                newProc.Start()
+                ' Blocks only this worker thread until R exits. The poller keeps refreshing the log in
+                ' the meantime.
+                newProc.WaitForExit()
+
+                Dim result As Integer = newProc.ExitCode
+                newProc.Dispose()
+
+                ' The final read replaces whatever the poller last showed. A nonzero exit code adds an
+                ' error line after the log text. If no log exists, the shown text stays as the poller
+                ' left it, with the error line.
+                If System.IO.File.Exists(LogFile) Then
+                    ResultsString = System.IO.File.ReadAllText(LogFile)
+                    Dim ArrayLines As String() = ResultsString.Split(vbNewLine)
+                End If
 
                 If result <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" + CStr(result)
                 End If
-            End If
 
+                System.IO.Directory.SetCurrentDirectory(CurrentDirect)
+            Else
+                ' The message names the usual bin path, although the search above covers all
+                ' subfolders.
+                ResultsString = Chr(13) + Chr(10) + My.Settings.RFolder + "\bin\Rscript.exe" + " not found. Something is wrong. Please update R folder."
+            End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(CurrentDirect)
-        Else
-            ' The message names the usual bin path, although the search above covers all
-            ' subfolders.
-            ResultsString = Chr(13) + Chr(10) + My.Settings.RFolder + "\bin\Rscript.exe" + " not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - " + ex.Message
+        End Try
 
         mIsNotCreating = True
         RaisePropertyChanged("IsCreating")

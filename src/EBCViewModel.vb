@@ -26,9 +26,9 @@ Public Class EBCViewModel : Inherits ViewModelBase
 
     Public Function Close() As Boolean
         Try
-            ' Every process named Rscript is killed, including ones not started here. This also
-            ' ends the WaitForExit in CreateEBC.
-            Dim pList() As Process = Process.GetProcessesByName("Rscript")
+            ' newProc, the run started here, is killed. This also ends the WaitForExit in
+            ' CreateEBC.
+            Dim pList() As Process = {newProc}
             For i As Integer = 0 To pList.Length - 1
                 Try
                     pList(i).Kill()
@@ -468,99 +468,107 @@ Public Class EBCViewModel : Inherits ViewModelBase
 
             ' GetTempPath ends with a separator, so file names are appended directly.
             Dim rfolder As String = System.IO.Path.GetTempPath()
-
-            Dim functions As Byte() = My.Resources.functions
-            ' The append argument is False, so each run overwrites the scripts in the temp folder.
-            My.Computer.FileSystem.WriteAllBytes(rfolder & "functions.r", functions, False)
-
-            Dim EBC As Byte() = My.Resources.EBC
-            My.Computer.FileSystem.WriteAllBytes(rfolder & "EBC.r", EBC, False)
-
-            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
-            My.Computer.FileSystem.WriteAllBytes(rfolder & "MELRARIO_Lib.r", MELRARIO_Lib, False)
-
-            Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False)
-            ' UTF-8 is written without a byte-order mark, so the first variable name is not
-            ' prefixed by BOM bytes. Paths are wrapped in double quotes so values with spaces stay
-            ' single values.
-            Using writer As IO.StreamWriter = New IO.StreamWriter(rfolder & ".Renviron", False, fileEncoding)
-                writer.WriteLine("MNT_FILENAME=""" & MNTFILENAME & """")
-                writer.WriteLine("SBV_FILENAME=""" & SBVFILENAME & """")
-                ' Validations has already ensured the index is not -1.
-                writer.WriteLine("SBV_ID_FIELD=""" & SBVIDFIELD2.Item(SelectedSBVIDFIELD) & """")
-                ' An empty value is written when the glacier option is off, even if a path is
-                ' still set.
-                writer.WriteLine("GLACIER_FILENAME=""" & If(mGlacierSBV = True, GLACIERFILENAME, "") & """")
-                writer.WriteLine("OUTPUT_NAME=""" & OUTPUTNAME & """")
-                ' The script is told to write the shapes whenever a PDF is requested, even if
-                ' shapefiles were not ticked. The block after the run deletes those polygon files
-                ' again in that case.
-                writer.WriteLine("WRITE_SHAPE=" & CStr(If(mShape Or mPDF, 1, 0)))
-                writer.WriteLine("WRITE_PDF=" & CStr(If(mPDF, 1, 0)))
-                writer.WriteLine("WRITE_PARA=" & CStr(If(mParameters, 1, 0)))
-                writer.WriteLine("DELTA_Z_MAX=" & CStr(DELTAZMAX))
-            End Using
-
-            ' Prefix of the files the script writes, e.g. C:\out\basins.
-            Dim OUT As String = Me.OUTPUTNAME & CStr(IO.Path.DirectorySeparatorChar) & IO.Path.GetFileNameWithoutExtension(Me.SBVFILENAME)
-
-            logfile = Me.OUTPUTNAME & "\EBC.log"
-
-            ' An old log is removed so that a previous run's text is not read as this run's
-            ' result.
-            If IO.File.Exists(logfile) Then
-                Try
-                    IO.File.Delete(logfile)
-                Catch ex As Exception
-
-                End Try
-            End If
-
             Dim currentfolder As String = IO.Directory.GetCurrentDirectory
-            ' RFolder is searched at any depth, and the first Rscript.exe found is used.
-            Dim files() As String = IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", IO.SearchOption.AllDirectories)
-            If files.Length > 0 Then
-                ' Rscript is started with the temp folder as its working directory, so that R
-                ' reads the .Renviron written there at startup. This must happen before Start. The
-                ' original directory is restored after the run.
-                IO.Directory.SetCurrentDirectory(rfolder)
-                newProc = New Process()
-                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = files(0)
-                newProc.StartInfo.Arguments = rfolder & "EBC.r"
-                newProc.Start()
-                newProc.WaitForExit()
+            Try
+                Dim functions As Byte() = My.Resources.functions
+                ' The append argument is False, so each run overwrites the scripts in the temp folder.
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "functions.r", functions, False)
 
+                Dim EBC As Byte() = My.Resources.EBC
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "EBC.r", EBC, False)
+
+                Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "MELRARIO_Lib.r", MELRARIO_Lib, False)
+
+                Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False)
+                ' UTF-8 is written without a byte-order mark, so the first variable name is not
+                ' prefixed by BOM bytes. Paths are wrapped in double quotes so values with spaces stay
+                ' single values.
+                Using writer As IO.StreamWriter = New IO.StreamWriter(rfolder & ".Renviron", False, fileEncoding)
+                    writer.WriteLine("MNT_FILENAME=""" & MNTFILENAME & """")
+                    writer.WriteLine("SBV_FILENAME=""" & SBVFILENAME & """")
+                    ' Validations has already ensured the index is not -1.
+                    writer.WriteLine("SBV_ID_FIELD=""" & SBVIDFIELD2.Item(SelectedSBVIDFIELD) & """")
+                    ' An empty value is written when the glacier option is off, even if a path is
+                    ' still set.
+                    writer.WriteLine("GLACIER_FILENAME=""" & If(mGlacierSBV = True, GLACIERFILENAME, "") & """")
+                    writer.WriteLine("OUTPUT_NAME=""" & OUTPUTNAME & """")
+                    ' The script is told to write the shapes whenever a PDF is requested, even if
+                    ' shapefiles were not ticked. The block after the run deletes those polygon files
+                    ' again in that case.
+                    writer.WriteLine("WRITE_SHAPE=" & CStr(If(mShape Or mPDF, 1, 0)))
+                    writer.WriteLine("WRITE_PDF=" & CStr(If(mPDF, 1, 0)))
+                    writer.WriteLine("WRITE_PARA=" & CStr(If(mParameters, 1, 0)))
+                    writer.WriteLine("DELTA_Z_MAX=" & CStr(DELTAZMAX))
+                End Using
+
+                ' Prefix of the files the script writes, e.g. C:\out\basins.
+                Dim OUT As String = Me.OUTPUTNAME & CStr(IO.Path.DirectorySeparatorChar) & IO.Path.GetFileNameWithoutExtension(Me.SBVFILENAME)
+
+                logfile = Me.OUTPUTNAME & "\EBC.log"
+
+                ' An old log is removed so that a previous run's text is not read as this run's
+                ' result.
                 If IO.File.Exists(logfile) Then
-                    ResultsString = IO.File.ReadAllText(logfile)
-                    Dim result As String() = ResultsString.Split(CChar(vbCrLf))
-                    ' CChar(vbCrLf) keeps only the carriage return, so the log is split on CR
-                    ' alone. When the log ends with a line break, the last element is the trailing
-                    ' remainder after it. Index Length - 2 is then the last written line, which
-                    ' must carry one of the two end markers.
-                    If result(result.Length - 2).Contains("PROCESS COMPLETED") = False And result(result.Length - 2).Contains("PROCESS STOPPED") = False Then
-                        ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED"
-                    End If
-
-
-                End If
-
-                ' This only happens for PDF without shapefile. For example, with output "C:\out",
-                ' subbasin file "basins.shp" and DELTAZMAX 400, it removes
-                ' C:\out\basins_400m_poly.dbf/.shp/.shx.
-                If mShape = False And mPDF = True Then
                     Try
-                        IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.dbf")
-                        IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.shp")
-                        IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.shx")
+                        IO.File.Delete(logfile)
                     Catch ex As Exception
 
                     End Try
                 End If
-            Else
-                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & " not found. Something is wrong. Please update R folder."
-            End If
-            IO.Directory.SetCurrentDirectory(currentfolder)
+
+                ' RFolder is searched at any depth, and the first Rscript.exe found is used.
+                Dim files() As String = IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", IO.SearchOption.AllDirectories)
+                If files.Length > 0 Then
+                    ' Rscript is started with the temp folder as its working directory, so that R
+                    ' reads the .Renviron written there at startup. This must happen before Start. The
+                    ' original directory is restored after the run.
+                    IO.Directory.SetCurrentDirectory(rfolder)
+                    newProc = New Process()
+                    newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    newProc.StartInfo.FileName = files(0)
+                    newProc.StartInfo.Arguments = """" & rfolder & "EBC.r"""
+                    newProc.Start()
+                    newProc.WaitForExit()
+                    newProc.Dispose()
+
+                    If IO.File.Exists(logfile) Then
+                        ResultsString = IO.File.ReadAllText(logfile)
+                        Dim result As String() = ResultsString.TrimEnd().Split(CChar(vbLf))
+                        ' The trailing line break is trimmed and the log split on line feeds, so the
+                        ' last element is the last written line (CR LF or LF endings, one line or an
+                        ' empty log alike). It must carry one of the two end markers.
+                        If result(result.Length - 1).Contains("PROCESS COMPLETED") = False And result(result.Length - 1).Contains("PROCESS STOPPED") = False Then
+                            ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED"
+                        End If
+
+
+                    Else
+                        ' R failed before it wrote the log.
+                        ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED"
+                    End If
+
+                    ' This only happens for PDF without shapefile. For example, with output "C:\out",
+                    ' subbasin file "basins.shp" and DELTAZMAX 400, it removes
+                    ' C:\out\basins_400m_poly.dbf/.shp/.shx.
+                    If mShape = False And mPDF = True Then
+                        Try
+                            IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.dbf")
+                            IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.shp")
+                            IO.File.Delete(OUT & "_" & DELTAZMAX & "m_poly.shx")
+                        Catch ex As Exception
+
+                        End Try
+                    End If
+                Else
+                    ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & " not found. Something is wrong. Please update R folder."
+                End If
+                IO.Directory.SetCurrentDirectory(currentfolder)
+            Catch ex As Exception
+                ' A missing R folder, a failed write or start ends the run with its message.
+                IO.Directory.SetCurrentDirectory(currentfolder)
+                ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+            End Try
             mIsNotCreating = True
             RaisePropertyChanged("IsCreating")
         End If

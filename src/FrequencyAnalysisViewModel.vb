@@ -53,14 +53,13 @@ Public Class FrequencyAnalysisViewModel
     End Sub
 
     ''' <summary>
-    ''' Matches by process name, so every running Rscript process is ended, not only the one started
-    ''' here. Setting mkillProcess stops the polling loop. Errors are swallowed and True is always
-    ''' returned, so closing is never blocked.
+    ''' Ends newProc, the run started here. Setting mkillProcess stops the polling loop. Errors are
+    ''' swallowed and True is always returned, so closing is never blocked.
     ''' </summary>
     Public Function Close() As Boolean
         Try
             Dim processes As Process()
-            processes = Process.GetProcessesByName("Rscript")
+            processes = {newProc}
             For p As Integer = 0 To processes.Length - 1
                 Try
                     processes(p).Kill()
@@ -255,7 +254,7 @@ Public Class FrequencyAnalysisViewModel
         End Get
         Set(value As String)
             mTime_Interval = value
-            RaisePropertyChanged("Time_interval")
+            RaisePropertyChanged("Time_Interval")
         End Set
     End Property
 
@@ -366,7 +365,7 @@ Public Class FrequencyAnalysisViewModel
         End Get
         Set(value As Boolean)
             mDist_LogNorm = value
-            RaisePropertyChanged("Dist_logNorm")
+            RaisePropertyChanged("Dist_LogNorm")
         End Set
     End Property
     Public Property Dist_GEV As Boolean
@@ -411,7 +410,7 @@ Public Class FrequencyAnalysisViewModel
         End Get
         Set(value As Boolean)
             mDist_LogPearIII = value
-            RaisePropertyChanged("Dist_LogPearIII ")
+            RaisePropertyChanged("Dist_LogPearIII")
         End Set
     End Property
 
@@ -588,111 +587,119 @@ Public Class FrequencyAnalysisViewModel
 
         '' TEMP path for:  script and renviron variables
         Dim temp = System.IO.Path.GetTempPath
-
-        '' ****** Import Data lib
-        Dim extdatalib As Byte() = My.Resources.MELRARIO_Lib
-        ' The embedded script files are rewritten into the temp folder on every run; False means
-        ' overwrite, not append.
-        My.Computer.FileSystem.WriteAllBytes(temp & "MELRARIO_Lib.r", extdatalib, False)
-
-        '' ****** Import convert script
-        Dim extscript As Byte() = My.Resources.Frequency_Analysis_script
-        My.Computer.FileSystem.WriteAllBytes(temp & "Frequency_Analysis_script.r", extscript, False)
-
-        ''*******************************************************************************
-        ''CREATE RENVIRON FILE: Renviron variables list 
-        Using writer As New System.IO.StreamWriter(temp & "Frequency_Analysisi.Renviron", False)
-            With writer
-
-                .WriteLine("inputDir = " & Chr(34) & INPUTPATH & Chr(34))
-                .WriteLine("outputDir = " & Chr(34) & OUTPUTPATH & Chr(34))
-                .WriteLine("sep.data = " & Chr(34) & CSV_SEP_DATA & Chr(34))
-
-                .WriteLine("StationName = " & Chr(34) & StationName & Chr(34))
-                .WriteLine("Pattern = " & Chr(34) & Pattern & Chr(34))
-
-                ' Always writes seven entries in a fixed order, with "0" in place of each
-                ' unchecked distribution so positions stay stable. With only Normal and GEV
-                ' checked: c("Normal", "0", "GEV", "0", "0", "0" , "0" ).
-                .WriteLine("Distribution = " & "c(" & Chr(34) & If(Dist_Norm, "Normal", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(Dist_LogNorm, "LogNormal", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(Dist_GEV, "GEV", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(Dist_Gumbel, "Gumbel", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(Dist_Exp, "Exponential", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(Dist_PearIII, "PearsonIII", "0") _
-                            & Chr(34) & " , " & Chr(34) & If(Dist_LogPearIII, "LogPearsonIII", "0") _
-                            & Chr(34) & " )")
-
-                ' Always writes eight entries in a fixed order, with "0" for each unchecked
-                ' period. With only 10 and 100 checked: c("0", "10", "0", "0", "100", "0" , "0" ,
-                ' "0" ).
-                .WriteLine("ReturnPeriod = " & "c(" & Chr(34) & If(RP_5, "5", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(RP_10, "10", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(RP_25, "25", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(RP_50, "50", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(RP_100, "100", "0") _
-                            & Chr(34) & ", " & Chr(34) & If(RP_200, "200", "0") _
-                            & Chr(34) & " , " & Chr(34) & If(RP_500, "500", "0") _
-                            & Chr(34) & " , " & Chr(34) & If(RP_1000, "1000", "0") _
-                            & Chr(34) & " )")
-
-                .WriteLine("AddReturnPeriod = " & Chr(34) & AddReturnPeriod & Chr(34))
-
-                .WriteLine("Type_Data = " & Chr(34) & Type_Data & Chr(34))
-                .WriteLine("Column_Data = " & Chr(34) & Column_Data & Chr(34))
-                .WriteLine("Display_Data = " & Chr(34) & Display_Data & Chr(34))
-                .WriteLine("Unit_Data = " & Chr(34) & Unit_Data & Chr(34))
-                .WriteLine("Time_Interval = " & Chr(34) & Time_Interval & Chr(34))
-            End With
-        End Using
-
-        ' The old log is removed so the poller and the final read show only this run's output. If
-        ' the delete fails, the previous run's log may be shown until R rewrites it.
-        Dim path_log As String = OUTPUTPATH & "\Frequency_Analysis.log"
-        If File.Exists(path_log) Then
-            Try
-                File.Delete(path_log)
-            Catch ex As Exception
-
-            End Try
-        End If
-
         Dim tempCurrent As String = System.IO.Directory.GetCurrentDirectory()
-        '' run
-        Dim myRSISext() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        If myRSISext.Length > 0 Then
-            ' The working directory is process-wide. It is switched to the temp folder for the run
-            ' and set back to tempCurrent afterwards.
-            System.IO.Directory.SetCurrentDirectory(temp)
-            newProc = New Process()
+        Try
 
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = myRSISext(0)
-            newProc.StartInfo.Arguments = temp & "Frequency_Analysis_script.r --vanilla"
+            '' ****** Import Data lib
+            Dim extdatalib As Byte() = My.Resources.MELRARIO_Lib
+            ' The embedded script files are rewritten into the temp folder on every run; False means
+            ' overwrite, not append.
+            My.Computer.FileSystem.WriteAllBytes(temp & "MELRARIO_Lib.r", extdatalib, False)
 
-            newProc.Start()
-            ' Blocks this worker thread until R finishes; ReadFileInTime updates the log view
-            ' meanwhile.
-            newProc.WaitForExit()
+            '' ****** Import convert script
+            Dim extscript As Byte() = My.Resources.Frequency_Analysis_script
+            My.Computer.FileSystem.WriteAllBytes(temp & "Frequency_Analysis_script.r", extscript, False)
 
-            Dim nExitCode As Integer = newProc.ExitCode
+            ''*******************************************************************************
+            ''CREATE RENVIRON FILE: Renviron variables list 
+            Using writer As New System.IO.StreamWriter(temp & "Frequency_Analysisi.Renviron", False)
+                With writer
 
-            Dim linesResults() As String
+                    .WriteLine("inputDir = " & Chr(34) & INPUTPATH & Chr(34))
+                    .WriteLine("outputDir = " & Chr(34) & OUTPUTPATH & Chr(34))
+                    .WriteLine("sep.data = " & Chr(34) & CSV_SEP_DATA & Chr(34))
+
+                    .WriteLine("StationName = " & Chr(34) & StationName & Chr(34))
+                    .WriteLine("Pattern = " & Chr(34) & Pattern & Chr(34))
+
+                    ' Always writes seven entries in a fixed order, with "0" in place of each
+                    ' unchecked distribution so positions stay stable. With only Normal and GEV
+                    ' checked: c("Normal", "0", "GEV", "0", "0", "0" , "0" ).
+                    .WriteLine("Distribution = " & "c(" & Chr(34) & If(Dist_Norm, "Normal", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(Dist_LogNorm, "LogNormal", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(Dist_GEV, "GEV", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(Dist_Gumbel, "Gumbel", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(Dist_Exp, "Exponential", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(Dist_PearIII, "PearsonIII", "0") _
+                                & Chr(34) & " , " & Chr(34) & If(Dist_LogPearIII, "LogPearsonIII", "0") _
+                                & Chr(34) & " )")
+
+                    ' Always writes eight entries in a fixed order, with "0" for each unchecked
+                    ' period. With only 10 and 100 checked: c("0", "10", "0", "0", "100", "0" , "0" ,
+                    ' "0" ).
+                    .WriteLine("ReturnPeriod = " & "c(" & Chr(34) & If(RP_5, "5", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(RP_10, "10", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(RP_25, "25", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(RP_50, "50", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(RP_100, "100", "0") _
+                                & Chr(34) & ", " & Chr(34) & If(RP_200, "200", "0") _
+                                & Chr(34) & " , " & Chr(34) & If(RP_500, "500", "0") _
+                                & Chr(34) & " , " & Chr(34) & If(RP_1000, "1000", "0") _
+                                & Chr(34) & " )")
+
+                    .WriteLine("AddReturnPeriod = " & Chr(34) & AddReturnPeriod & Chr(34))
+
+                    .WriteLine("Type_Data = " & Chr(34) & Type_Data & Chr(34))
+                    .WriteLine("Column_Data = " & Chr(34) & Column_Data & Chr(34))
+                    .WriteLine("Display_Data = " & Chr(34) & Display_Data & Chr(34))
+                    .WriteLine("Unit_Data = " & Chr(34) & Unit_Data & Chr(34))
+                    .WriteLine("Time_Interval = " & Chr(34) & Time_Interval & Chr(34))
+                End With
+            End Using
+
+            ' The old log is removed so the poller and the final read show only this run's output. If
+            ' the delete fails, the previous run's log may be shown until R rewrites it.
+            Dim path_log As String = OUTPUTPATH & "\Frequency_Analysis.log"
             If File.Exists(path_log) Then
-                ResultsString = File.ReadAllText(path_log) ' PRINT results
-                linesResults = ResultsString.Split(CChar(vbCr))
-                ' The exit-code notice is appended only when a log exists.
+                Try
+                    File.Delete(path_log)
+                Catch ex As Exception
+
+                End Try
+            End If
+
+            '' run
+            Dim myRSISext() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If myRSISext.Length > 0 Then
+                ' The working directory is process-wide. It is switched to the temp folder for the run
+                ' and set back to tempCurrent afterwards.
+                System.IO.Directory.SetCurrentDirectory(temp)
+                newProc = New Process()
+
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = myRSISext(0)
+                newProc.StartInfo.Arguments = """" & temp & "Frequency_Analysis_script.r"" --vanilla"
+
+                newProc.Start()
+                ' Blocks this worker thread until R finishes; ReadFileInTime updates the log view
+                ' meanwhile.
+                newProc.WaitForExit()
+
+                Dim nExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+
+                Dim linesResults() As String
+                If File.Exists(path_log) Then
+                    ResultsString = File.ReadAllText(path_log) ' PRINT results
+                    linesResults = ResultsString.Split(CChar(vbCr))
+                End If
+                ' The exit-code notice is appended also when no log exists.
                 If Not nExitCode = 0 Then
                     '' STOP
                     ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & nExitCode
                 End If
+
+                System.IO.Directory.SetCurrentDirectory(tempCurrent)
+            Else
+                ' Shown when no Rscript.exe exists anywhere under the configured R folder.
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
             End If
 
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(tempCurrent)
-        Else
-            ' Shown when no Rscript.exe exists anywhere under the configured R folder.
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
 
         ' Clearing the flag ends the polling loop and re-enables the run command.
         mIsNotCreating = True
@@ -738,7 +745,7 @@ Public Class FrequencyAnalysisViewModel
 
         Dim DialogResult As Forms.DialogResult = openFileDialog1.ShowDialog()
 
-        If DialogResult Then
+        If DialogResult = Forms.DialogResult.OK Then
             Return openFileDialog1.FileName
         Else
             '' no file selected. Place defaultfile
@@ -762,7 +769,7 @@ Public Class FrequencyAnalysisViewModel
 
         Dim DialogResult As Forms.DialogResult = openFileDialog1.ShowDialog()
 
-        If DialogResult Then
+        If DialogResult = Forms.DialogResult.OK Then
             Return openFileDialog1.FileName
         Else
             '' no file selected. Place defaultfile

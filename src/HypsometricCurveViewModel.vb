@@ -51,14 +51,12 @@ Public Class HypsometricCurveViewModel
     End Sub
 
     ''' <summary>
-    ''' Kills every process named Rscript on the machine, not only the one this view started. It
-    ''' also sets mkillProcess so the ReadFileInTime loop stops. Errors are swallowed and the result
-    ''' is always True.
+    ''' Kills newProc, the run this view started. It also sets mkillProcess so the ReadFileInTime
+    ''' loop stops. Errors are swallowed and the result is always True.
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim pro() As System.Diagnostics.Process =
-                System.Diagnostics.Process.GetProcessesByName("Rscript")
+            Dim pro() As System.Diagnostics.Process = {newProc}
             For i As Integer = 0 To pro.Length() - 1
                 Try
                     pro(i).Kill()
@@ -312,67 +310,73 @@ Public Class HypsometricCurveViewModel
 
         ' GetTempPath ends with a separator, so file names are appended directly.
         Dim pathRfiles = Path.GetTempPath()
-        Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
-        My.Computer.FileSystem.WriteAllBytes(
-                pathRfiles & "MELRARIO_Lib.r", MELRARIO_Lib, False)
-        Dim Hypsometric_Curve_Computing_script As Byte() = My.Resources.Hypsometric_Curve_Computing_script
-        My.Computer.FileSystem.WriteAllBytes(
-                pathRfiles & "Hypsometric_Curve_Computing_script.r", Hypsometric_Curve_Computing_script, False)
-
-        ' Every value is written between double quotes. For example, the defaults give cell_size_X
-        ' = "25" and remove_null = "0".
-        Using oFile_Renviron As New StreamWriter(pathRfiles & "Hypsometric_Curve.Renviron", False)
-            oFile_Renviron.WriteLine("dem_path = " & """" & INPUTFILENAME & """")
-            oFile_Renviron.WriteLine("output_dir = " & """" & OUTPUTPATH & """")
-            oFile_Renviron.WriteLine("basin_name = " & """" & Basin_Name & """")
-            oFile_Renviron.WriteLine("cell_size_X = " & """" & CELL_SIZE_X & """")
-            oFile_Renviron.WriteLine("cell_size_Y = " & """" & CELL_SIZE_Y & """")
-            oFile_Renviron.WriteLine("remove_null = " & """" & If(Remove_Null, "1", "0") & """")
-            oFile_Renviron.WriteLine("sep.data = " & """" & CSV_SEP_DATA & """")
-            oFile_Renviron.WriteLine("altitude_col = " & """" & Column_Elevation & """")
-        End Using
-
-        Dim RESULTS_FILE As String = OUTPUTPATH & "\Hypsometric_Curve.log"
-        ' Removes the previous run's log so it is not shown as this run's result. A failed delete
-        ' is ignored.
-        If File.Exists(RESULTS_FILE) = True Then
-            Try
-                File.Delete(RESULTS_FILE)
-            Catch ex As Exception
-            End Try
-        End If
         Dim currentDir As String = Directory.GetCurrentDirectory
-        Dim RSrcriptExe() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe",
-                                               SearchOption.AllDirectories)
+        Try
+            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
+            My.Computer.FileSystem.WriteAllBytes(
+                    pathRfiles & "MELRARIO_Lib.r", MELRARIO_Lib, False)
+            Dim Hypsometric_Curve_Computing_script As Byte() = My.Resources.Hypsometric_Curve_Computing_script
+            My.Computer.FileSystem.WriteAllBytes(
+                    pathRfiles & "Hypsometric_Curve_Computing_script.r", Hypsometric_Curve_Computing_script, False)
 
-        If File.Exists(My.Settings.RFolder & "\bin\Rscript.exe") Then
-            ' The current directory is process-wide. It points at the temp folder only while the
-            ' script runs and is restored afterwards.
-            Directory.SetCurrentDirectory(pathRfiles)
-            newProc = New System.Diagnostics.Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = RSrcriptExe(0)
-            newProc.StartInfo.Arguments = """" & pathRfiles & "Hypsometric_Curve_Computing_script.r" & """"
-            newProc.Start()
-            ' Blocks this background task until Rscript ends. Killing it from Close also ends the
-            ' wait.
-            newProc.WaitForExit()
-            Dim ExitCode As Integer = newProc.ExitCode
+            ' Every value is written between double quotes. For example, the defaults give cell_size_X
+            ' = "25" and remove_null = "0".
+            Using oFile_Renviron As New StreamWriter(pathRfiles & "Hypsometric_Curve.Renviron", False)
+                oFile_Renviron.WriteLine("dem_path = " & """" & INPUTFILENAME & """")
+                oFile_Renviron.WriteLine("output_dir = " & """" & OUTPUTPATH & """")
+                oFile_Renviron.WriteLine("basin_name = " & """" & Basin_Name & """")
+                oFile_Renviron.WriteLine("cell_size_X = " & """" & CELL_SIZE_X & """")
+                oFile_Renviron.WriteLine("cell_size_Y = " & """" & CELL_SIZE_Y & """")
+                oFile_Renviron.WriteLine("remove_null = " & """" & If(Remove_Null, "1", "0") & """")
+                oFile_Renviron.WriteLine("sep.data = " & """" & CSV_SEP_DATA & """")
+                oFile_Renviron.WriteLine("altitude_col = " & """" & Column_Elevation & """")
+            End Using
 
-
+            Dim RESULTS_FILE As String = OUTPUTPATH & "\Hypsometric_Curve.log"
+            ' Removes the previous run's log so it is not shown as this run's result. A failed delete
+            ' is ignored.
             If File.Exists(RESULTS_FILE) = True Then
-                ResultsString = File.ReadAllText(RESULTS_FILE)
-                Dim s As String() = ResultsString.Split(vbCrLf)
-                ' A nonzero exit code is reported only when the log exists. Without a log,
-                ' ResultsString stays empty.
+                Try
+                    File.Delete(RESULTS_FILE)
+                Catch ex As Exception
+                End Try
+            End If
+            Dim RSrcriptExe() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe",
+                                                   SearchOption.AllDirectories)
+
+            If RSrcriptExe.Length > 0 Then
+                ' The current directory is process-wide. It points at the temp folder only while the
+                ' script runs and is restored afterwards.
+                Directory.SetCurrentDirectory(pathRfiles)
+                newProc = New System.Diagnostics.Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = RSrcriptExe(0)
+                newProc.StartInfo.Arguments = """" & pathRfiles & "Hypsometric_Curve_Computing_script.r" & """"
+                newProc.Start()
+                ' Blocks this background task until Rscript ends. Killing it from Close also ends the
+                ' wait.
+                newProc.WaitForExit()
+                Dim ExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+
+
+                If File.Exists(RESULTS_FILE) = True Then
+                    ResultsString = File.ReadAllText(RESULTS_FILE)
+                    Dim s As String() = ResultsString.Split(vbCrLf)
+                End If
+                ' A nonzero exit code is reported also when the script wrote no log.
                 If (ExitCode <> 0) Then
                     ResultsString &= "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
                 End If
+                Directory.SetCurrentDirectory(currentDir)
+            Else
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
             End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             Directory.SetCurrentDirectory(currentDir)
-        Else
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString &= "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
         mIsNotCreating = True
         RaisePropertyChanged("IsCreating")
     End Sub

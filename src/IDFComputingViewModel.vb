@@ -72,13 +72,12 @@ Public Class IDFComputingViewModel
 
 
     ''' <summary>
-    ''' Kills every process named Rscript, not only newProc. A failure on one process is swallowed
-    ''' so the rest are still tried. Setting mkillProcess also ends the ReadFileInTime loop. Always
-    ''' returns True.
+    ''' Kills newProc, the run this screen started. A failure is swallowed. Setting mkillProcess
+    ''' also ends the ReadFileInTime loop. Always returns True.
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim Processes() As Process = System.Diagnostics.Process.GetProcessesByName("Rscript")
+            Dim Processes() As Process = {newProc}
 
             For i As Integer = 0 To Processes.Length - 1
                 Try
@@ -493,89 +492,95 @@ Public Class IDFComputingViewModel
 
             '' all right... grab the interface and create the files rs_functions.R in %TEMP%\
             Dim rs_functions_path As String = Path.GetTempPath()
-            Dim bytes As Byte() = My.Resources.interface_RS_functions
-            ' GetTempPath ends with a separator, so plain concatenation gives a valid file path.
-            ' Both scripts are overwritten on every run.
-            My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "interface_RS_functions.r", bytes, False)
-
-            Dim bytes2 As Byte() = My.Resources.IDF_Computing_script
-            My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "IDF_Computing_script.r", bytes2, False)
-
-
-            ' Each value is written between double quotes exactly as entered, so a double quote
-            ' inside a path or separator would change the file's syntax.
-            Using outputFile As New StreamWriter(rs_functions_path + "IDFi.Renviron", False)
-
-                outputFile.WriteLine("inputDir = """ + INPUTNAME + """")
-                outputFile.WriteLine("outputDir = """ + OUTPUTNAME + """")
-
-                ' Each slot holds its hour count when checked and 0 when not, written as a quoted
-                ' string, with a trailing unquoted 0. Slots keep their positions, so checking only
-                ' 1 and 24 writes c("1", "0", "0", "0", "0", "24", "0", "0" ,0).
-                outputFile.WriteLine("Duration = c(""" & If(Dur_1 = True, 1, 0) & """, """ & If(Dur_2 = True, 2, 0) & """, """ & If(Dur_4 = True, 4, 0) & """, """ & If(Dur_6 = True, 6, 0) & """, """ & If(Dur_12 = True, 12, 0) & """, """ & If(Dur_24 = True, 24, 0) & """, """ & If(Dur_48 = True, 48, 0) & """, """ & If(Dur_72 = True, 72, 0) & """ ,0)")
-                ' Same layout as Duration, with ten return-period slots plus the trailing 0. For
-                ' example, only RP_2 and RP_100 checked gives "2" first, "100" seventh and "0" in
-                ' every other slot.
-                outputFile.WriteLine("ReturnPeriod = c(""" & If(RP_2 = True, 2, 0) & """, """ & If(RP_5 = True, 5, 0) & """, """ & If(RP_10 = True, 10, 0) & """, """ & If(RP_20 = True, 20, 0) & """, """ & If(RP_30 = True, 30, 0) & """, """ & If(RP_50 = True, 50, 0) & """, """ & If(RP_100 = True, 100, 0) & """, """ & If(RP_300 = True, 300, 0) & """ , """ & If(RP_500 = True, 500, 0) & """ , """ & If(RP_1000 = True, 1000, 0) & """,0 )")
-                outputFile.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
-
-            End Using
-
-            Dim logFile As String = OUTPUTNAME + "\IDF_Computing.log"
-            ' An old log is removed so that a log found after the run belongs to this run. If
-            ' deletion fails, the stale log may be shown instead.
-            If File.Exists(logFile) Then
-                Try
-                    File.Delete(logFile)
-                Catch ex As Exception
-                End Try
-            End If
-
             '' save current dir
             Dim oldDir As String = Directory.GetCurrentDirectory()
+            Try
+                Dim bytes As Byte() = My.Resources.interface_RS_functions
+                ' GetTempPath ends with a separator, so plain concatenation gives a valid file path.
+                ' Both scripts are overwritten on every run.
+                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "interface_RS_functions.r", bytes, False)
 
-            '' here we know R exists
-            Dim path_Rscriptexe As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+                Dim bytes2 As Byte() = My.Resources.IDF_Computing_script
+                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "IDF_Computing_script.r", bytes2, False)
 
-            If path_Rscriptexe.Length > 0 Then
 
-                ' This changes the current directory for the whole application while R runs. It is
-                ' restored only after WaitForExit returns.
-                Directory.SetCurrentDirectory(rs_functions_path)
+                ' Each value is written between double quotes exactly as entered, so a double quote
+                ' inside a path or separator would change the file's syntax.
+                Using outputFile As New StreamWriter(rs_functions_path + "IDFi.Renviron", False)
 
-                ''usgae  in cmd: Rscript script.R args1 args2
-                newProc = New Process
-                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                ' Directory.GetFiles does not guarantee order, so with several R installs under
-                ' RFolder the first match is an arbitrary one.
-                newProc.StartInfo.FileName = path_Rscriptexe(0)
-                ' Text after the script path is passed to the script's own arguments, not to
-                ' Rscript's options.
-                newProc.StartInfo.Arguments = rs_functions_path + "IDF_Computing_script.r --vanilla"
-                newProc.Start()
-                ' Blocks this background thread until R exits or is killed by Close.
-                newProc.WaitForExit()
-                Dim exitCode As Integer = newProc.ExitCode
+                    outputFile.WriteLine("inputDir = """ + INPUTNAME + """")
+                    outputFile.WriteLine("outputDir = """ + OUTPUTNAME + """")
 
-                ''read log file & show it in results box
-                Dim ttt As String() = Nothing
+                    ' Each slot holds its hour count when checked and 0 when not, written as a quoted
+                    ' string, with a trailing unquoted 0. Slots keep their positions, so checking only
+                    ' 1 and 24 writes c("1", "0", "0", "0", "0", "24", "0", "0" ,0).
+                    outputFile.WriteLine("Duration = c(""" & If(Dur_1 = True, 1, 0) & """, """ & If(Dur_2 = True, 2, 0) & """, """ & If(Dur_4 = True, 4, 0) & """, """ & If(Dur_6 = True, 6, 0) & """, """ & If(Dur_12 = True, 12, 0) & """, """ & If(Dur_24 = True, 24, 0) & """, """ & If(Dur_48 = True, 48, 0) & """, """ & If(Dur_72 = True, 72, 0) & """ ,0)")
+                    ' Same layout as Duration, with ten return-period slots plus the trailing 0. For
+                    ' example, only RP_2 and RP_100 checked gives "2" first, "100" seventh and "0" in
+                    ' every other slot.
+                    outputFile.WriteLine("ReturnPeriod = c(""" & If(RP_2 = True, 2, 0) & """, """ & If(RP_5 = True, 5, 0) & """, """ & If(RP_10 = True, 10, 0) & """, """ & If(RP_20 = True, 20, 0) & """, """ & If(RP_30 = True, 30, 0) & """, """ & If(RP_50 = True, 50, 0) & """, """ & If(RP_100 = True, 100, 0) & """, """ & If(RP_300 = True, 300, 0) & """ , """ & If(RP_500 = True, 500, 0) & """ , """ & If(RP_1000 = True, 1000, 0) & """,0 )")
+                    outputFile.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
+
+                End Using
+
+                Dim logFile As String = OUTPUTNAME + "\IDF_Computing.log"
+                ' An old log is removed so that a log found after the run belongs to this run. If
+                ' deletion fails, the stale log may be shown instead.
                 If File.Exists(logFile) Then
-                    ResultsString = File.ReadAllText(logFile)
-                    ttt = ResultsString.Split(vbCr(0))
-                    ' The exit code is reported only when the log exists. A failed run with no log
-                    ' leaves ResultsString empty.
+                    Try
+                        File.Delete(logFile)
+                    Catch ex As Exception
+                    End Try
+                End If
+
+                '' here we know R exists
+                Dim path_Rscriptexe As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+
+                If path_Rscriptexe.Length > 0 Then
+
+                    ' This changes the current directory for the whole application while R runs. It is
+                    ' restored after WaitForExit returns, or by the Catch below when the run fails.
+                    Directory.SetCurrentDirectory(rs_functions_path)
+
+                    ''usgae  in cmd: Rscript script.R args1 args2
+                    newProc = New Process
+                    newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    ' Directory.GetFiles does not guarantee order, so with several R installs under
+                    ' RFolder the first match is an arbitrary one.
+                    newProc.StartInfo.FileName = path_Rscriptexe(0)
+                    ' Text after the script path is passed to the script's own arguments, not to
+                    ' Rscript's options.
+                    newProc.StartInfo.Arguments = """" + rs_functions_path + "IDF_Computing_script.r"" --vanilla"
+                    newProc.Start()
+                    ' Blocks this background thread until R exits or is killed by Close.
+                    newProc.WaitForExit()
+                    Dim exitCode As Integer = newProc.ExitCode
+                    newProc.Dispose()
+
+                    ''read log file & show it in results box
+                    Dim ttt As String() = Nothing
+                    If File.Exists(logFile) Then
+                        ResultsString = File.ReadAllText(logFile)
+                        ttt = ResultsString.Split(vbCr(0))
+                    End If
+                    ' The exit code is reported also when a failed run wrote no log.
                     If exitCode <> 0 Then
                         ResultsString += "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & exitCode
                     End If
+
+                    ''back to previous working directory
+                    Directory.SetCurrentDirectory(oldDir)
+
+                Else
+
+                    ResultsString = vbCrLf + My.Settings.RFolder + "\bin\Rscript.exe" + "not found. Something is wrong. Please update R folder."
                 End If
 
-                ''back to previous working directory
+            Catch ex As Exception
+                ' A missing R folder, a failed write or start ends the run with its message.
                 Directory.SetCurrentDirectory(oldDir)
-
-            Else
-
-                ResultsString = vbCrLf + My.Settings.RFolder + "\bin\Rscript.exe" + "not found. Something is wrong. Please update R folder."
-            End If
+                ResultsString += "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+            End Try
 
             ' Clearing the creating state re-enables IDFCommand and stops the polling loop.
             mIsNotCreating = True

@@ -79,14 +79,14 @@ Public Class ReservoirRoutingViewModel
     End Sub
 
     ''' <summary>
-    ''' Called when the screen closes. GetProcessesByName matches by image name, so every running
-    ''' Rscript process is ended, not only newProc. Always returns True.
+    ''' Called when the screen closes. It ends newProc, the run this screen started. Always returns
+    ''' True.
     ''' </summary>
     Public Function Close() As Boolean
         Dim allDRASW_Processes() As Process
         Try
             Dim i As Integer
-            allDRASW_Processes = System.Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
+            allDRASW_Processes = {newProc}
             For i = 0 To allDRASW_Processes.Length - 1
                 Try
                     allDRASW_Processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
@@ -494,90 +494,92 @@ Public Class ReservoirRoutingViewModel
             Dim logfilepathwithname As String
             Dim parambytes As Byte()
             Dim TempDirPath As String = Path.GetTempPath()
-
-            ' The script is embedded and rewritten to the temp folder on every run, overwriting
-            ' any earlier copy. GetTempPath ends with a backslash, so plain concatenation gives a
-            ' valid path.
-            parambytes = My.Resources.Reservoir_Routing_script
-            My.Computer.FileSystem.WriteAllBytes(TempDirPath + "Reservoir_Routing_script.r", parambytes, False)
-
-            ' One line per parameter in the form Key = "value". Numeric fields are passed as the
-            ' typed text, with no parsing here.
-            Using sw As StreamWriter = New StreamWriter(TempDirPath & "Reservoir_Routing.Renviron", False)
-                sw.WriteLine("Name_Dam = """ + Name_Dam + """")
-                sw.WriteLine("Height_Dam = """ + Height_Dam + """")
-                sw.WriteLine("Initial_Level = """ + Initial_Level + """")
-                sw.WriteLine("Length_Dam = """ + Length_Dam + """")
-                sw.WriteLine("Water_Level_Curve = """ + Water_Level_Curve + """")
-                sw.WriteLine("Discharge_Curve_1 = """ + Discharge_Curve_1 + """")
-                sw.WriteLine("Discharge_Curve_2 = """ + Discharge_Curve_2 + """")
-                sw.WriteLine("Hydrographs = """ + Hydrographs + """")
-                sw.WriteLine("outputDir = """ + OUTPUTPATH + """")
-                sw.WriteLine("Coef_Discharge = """ + Coef_Discharge + """")
-                sw.WriteLine("Method= """ + Method + """")
-            End Using ' the using statement automatically calls Dispose() which closes the stream
-            ' The log is expected in OUTPUTPATH. Deleting an old one keeps a previous run's output
-            ' from being shown, and a failed delete is ignored.
-            logfilepathwithname = OUTPUTPATH + "\Reservoir_Routing.log"
-
-            If System.IO.File.Exists(logfilepathwithname) Then
-                Try
-                    System.IO.File.Delete(logfilepathwithname)
-                Catch ex As Exception
-                End Try
-
-            End If
-
             Dim curDir As String = System.IO.Directory.GetCurrentDirectory()
+            Try
 
-            Dim rExecFileNames() As String
-            ' Searches RFolder and all its subfolders. The first match is used, so when several
-            ' copies exist the order returned by GetFiles decides which one runs.
-            rExecFileNames = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+                ' The script is embedded and rewritten to the temp folder on every run, overwriting
+                ' any earlier copy. GetTempPath ends with a backslash, so plain concatenation gives a
+                ' valid path.
+                parambytes = My.Resources.Reservoir_Routing_script
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "Reservoir_Routing_script.r", parambytes, False)
 
-            If rExecFileNames.Length > 0 Then
-                ' The temp folder holds the script and its .Renviron file, so the working
-                ' directory is switched there for the run and restored afterwards. This is the
-                ' current directory of the whole application.
-                System.IO.Directory.SetCurrentDirectory(TempDirPath)
+                ' One line per parameter in the form Key = "value". Numeric fields are passed as the
+                ' typed text, with no parsing here.
+                Using sw As StreamWriter = New StreamWriter(TempDirPath & "Reservoir_Routing.Renviron", False)
+                    sw.WriteLine("Name_Dam = """ + Name_Dam + """")
+                    sw.WriteLine("Height_Dam = """ + Height_Dam + """")
+                    sw.WriteLine("Initial_Level = """ + Initial_Level + """")
+                    sw.WriteLine("Length_Dam = """ + Length_Dam + """")
+                    sw.WriteLine("Water_Level_Curve = """ + Water_Level_Curve + """")
+                    sw.WriteLine("Discharge_Curve_1 = """ + Discharge_Curve_1 + """")
+                    sw.WriteLine("Discharge_Curve_2 = """ + Discharge_Curve_2 + """")
+                    sw.WriteLine("Hydrographs = """ + Hydrographs + """")
+                    sw.WriteLine("outputDir = """ + OUTPUTPATH + """")
+                    sw.WriteLine("Coef_Discharge = """ + Coef_Discharge + """")
+                    sw.WriteLine("Method= """ + Method + """")
+                End Using ' the using statement automatically calls Dispose() which closes the stream
+                ' The log is expected in OUTPUTPATH. Deleting an old one keeps a previous run's output
+                ' from being shown, and a failed delete is ignored.
+                logfilepathwithname = OUTPUTPATH + "\Reservoir_Routing.log"
 
-                newProc = New System.Diagnostics.Process
-                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = rExecFileNames(0)
-                newProc.StartInfo.Arguments = TempDirPath & "Reservoir_Routing_script.r" & " --vanilla"
-                newProc.Start()
-                ' Blocks this pool thread until the script ends. Close ends it early by killing
-                ' the process.
-                newProc.WaitForExit()
+                If System.IO.File.Exists(logfilepathwithname) Then
+                    Try
+                        System.IO.File.Delete(logfilepathwithname)
+                    Catch ex As Exception
+                    End Try
 
-                Dim processstatus As Integer
-                processstatus = newProc.ExitCode
+                End If
+
+                Dim rExecFileNames() As String
+                ' Searches RFolder and all its subfolders. The first match is used, so when several
+                ' copies exist the order returned by GetFiles decides which one runs.
+                rExecFileNames = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+
+                If rExecFileNames.Length > 0 Then
+                    ' The temp folder holds the script and its .Renviron file, so the working
+                    ' directory is switched there for the run and restored afterwards. This is the
+                    ' current directory of the whole application.
+                    System.IO.Directory.SetCurrentDirectory(TempDirPath)
+
+                    newProc = New System.Diagnostics.Process
+                    newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    newProc.StartInfo.FileName = rExecFileNames(0)
+                    newProc.StartInfo.Arguments = """" & TempDirPath & "Reservoir_Routing_script.r"" --vanilla"
+                    newProc.Start()
+                    ' Blocks this pool thread until the script ends. Close ends it early by killing
+                    ' the process.
+                    newProc.WaitForExit()
+
+                    Dim processstatus As Integer
+                    processstatus = newProc.ExitCode
+                    newProc.Dispose()
 
 
-                ' If the script wrote no log, ResultsString stays empty, even for a non-zero exit
-                ' code.
-                If File.Exists(logfilepathwithname) Then
-                    ResultsString = File.ReadAllText(logfilepathwithname)
+                    If File.Exists(logfilepathwithname) Then
+                        ResultsString = File.ReadAllText(logfilepathwithname)
 
-                    Dim allerrors() As String
-                    allerrors = ResultsString.Split(ControlChars.Cr)
+                        Dim allerrors() As String
+                        allerrors = ResultsString.Split(ControlChars.Cr)
+                    End If
 
-                    ' A failing exit code is only appended to the shown text. No exception is
-                    ' raised.
+                    ' A failing exit code is only appended to the shown text, also when the script
+                    ' wrote no log. No exception is raised.
                     If processstatus <> 0 Then
                         ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & processstatus
                     End If
 
 
+                    System.IO.Directory.SetCurrentDirectory(curDir)
+                Else
+                    ResultsString = ControlChars.NewLine & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
                 End If
-
-
+            Catch ex As Exception
+                ' A missing R folder, a failed write or start ends the run with its message.
                 System.IO.Directory.SetCurrentDirectory(curDir)
-            Else
-                ResultsString = ControlChars.NewLine & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
-            End If
-            ' Reached whether or not Rscript was found, so the command always becomes available
-            ' again after a run.
+                ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+            End Try
+            ' Reached whether or not Rscript was found or the run failed, so the command always
+            ' becomes available again after a run.
             mIsNotCreating = True
 
             RaisePropertyChanged("IsCreating")

@@ -61,14 +61,14 @@ Public Class SaltGaugingViewModel
     End Sub
 
     ''' <summary>
-    ''' Same as the routing screen: it ends every process named Rscript, not only newProc, and stops
+    ''' Same as the routing screen: it ends newProc, the run this screen started, and stops
     ''' ReadFileInTime. Always returns True.
     ''' </summary>
     Public Function Close() As Boolean
         Dim allDRASW_Processes() As Process
         Try
             Dim i As Integer
-            allDRASW_Processes = System.Diagnostics.Process.GetProcessesByName("Rscript") 'Dinamically looks for the process executing in the ram
+            allDRASW_Processes = {newProc}
             For i = 0 To allDRASW_Processes.Length - 1
                 Try
                     allDRASW_Processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
@@ -325,77 +325,82 @@ Public Class SaltGaugingViewModel
             Dim CREALPbytes As Byte()
             Dim parambytes As Byte()
             Dim TempDirPath As String = Path.GetTempPath()
-
-            ' The library file is written beside the script in the temp folder, overwriting any
-            ' earlier copy, before the script runs.
-            CREALPbytes = My.Resources.MELRARIO_Lib
-            My.Computer.FileSystem.WriteAllBytes(TempDirPath + "MELRARIO_Lib.r", CREALPbytes, False)
-            parambytes = My.Resources.SaltGauging_script
-            My.Computer.FileSystem.WriteAllBytes(TempDirPath + "SaltGauging_script.r", parambytes, False)
-
-
-            ' One line per parameter in the form Key = "value".
-            Using sw As StreamWriter = New StreamWriter(TempDirPath & "SaltGaugingi.Renviron", False)
-                sw.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
-                sw.WriteLine("outputDir = """ + OUTPUTDIR + """")
-                sw.WriteLine("inputDir = """ + INPUTDIR + """")
-                ' Only the file name is passed, so "C:\gauging\params.csv" gives "params.csv" and
-                ' the folder part is dropped.
-                sw.WriteLine("paramFile = """ + Path.GetFileName(PARAMFILE) + """")
-
-            End Using ' the using statement automatically calls Dispose() which closes the stream
-            ' Deleting an old log keeps a previous run's results from showing. A failed delete is
-            ' ignored.
-            logfilepathwithname = OUTPUTDIR + "\SaltGauging.log"
-
-            If System.IO.File.Exists(logfilepathwithname) Then
-                Try
-                    System.IO.File.Delete(logfilepathwithname)
-                Catch ex As Exception
-                End Try
-
-            End If
-
             Dim curDir As String = System.IO.Directory.GetCurrentDirectory()
+            Try
 
-            Dim rExecFileNames() As String
-            ' Recursive search under RFolder. The first match is used.
-            rExecFileNames = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+                ' The library file is written beside the script in the temp folder, overwriting any
+                ' earlier copy, before the script runs.
+                CREALPbytes = My.Resources.MELRARIO_Lib
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "MELRARIO_Lib.r", CREALPbytes, False)
+                parambytes = My.Resources.SaltGauging_script
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "SaltGauging_script.r", parambytes, False)
 
-            If rExecFileNames.Length > 0 Then
-                ' The working directory of the whole application is switched to the temp folder
-                ' for the run and restored afterwards.
-                System.IO.Directory.SetCurrentDirectory(TempDirPath)
 
-                newProc = New System.Diagnostics.Process
-                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = rExecFileNames(0)
-                newProc.StartInfo.Arguments = TempDirPath & "SaltGauging_script.r" & " --vanilla"
-                newProc.Start()
-                newProc.WaitForExit()
+                ' One line per parameter in the form Key = "value".
+                Using sw As StreamWriter = New StreamWriter(TempDirPath & "SaltGaugingi.Renviron", False)
+                    sw.WriteLine("sep.data = """ + CSV_SEP_DATA + """")
+                    sw.WriteLine("outputDir = """ + OUTPUTDIR + """")
+                    sw.WriteLine("inputDir = """ + INPUTDIR + """")
+                    ' Only the file name is passed, so "C:\gauging\params.csv" gives "params.csv" and
+                    ' the folder part is dropped.
+                    sw.WriteLine("paramFile = """ + Path.GetFileName(PARAMFILE) + """")
 
-                Dim processstatus As Integer
-                processstatus = newProc.ExitCode
+                End Using ' the using statement automatically calls Dispose() which closes the stream
+                ' Deleting an old log keeps a previous run's results from showing. A failed delete is
+                ' ignored.
+                logfilepathwithname = OUTPUTDIR + "\SaltGauging.log"
 
-                Dim allerrors() As String
+                If System.IO.File.Exists(logfilepathwithname) Then
+                    Try
+                        System.IO.File.Delete(logfilepathwithname)
+                    Catch ex As Exception
+                    End Try
 
-                ' If the script wrote no log, ResultsString stays empty, even for a non-zero exit
-                ' code.
-                If File.Exists(logfilepathwithname) Then
-                    ResultsString = File.ReadAllText(logfilepathwithname)
-                    allerrors = ResultsString.Split(ControlChars.Cr)
+                End If
+
+                Dim rExecFileNames() As String
+                ' Recursive search under RFolder. The first match is used.
+                rExecFileNames = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+
+                If rExecFileNames.Length > 0 Then
+                    ' The working directory of the whole application is switched to the temp folder
+                    ' for the run and restored afterwards.
+                    System.IO.Directory.SetCurrentDirectory(TempDirPath)
+
+                    newProc = New System.Diagnostics.Process
+                    newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    newProc.StartInfo.FileName = rExecFileNames(0)
+                    newProc.StartInfo.Arguments = """" & TempDirPath & "SaltGauging_script.r"" --vanilla"
+                    newProc.Start()
+                    newProc.WaitForExit()
+
+                    Dim processstatus As Integer
+                    processstatus = newProc.ExitCode
+                    newProc.Dispose()
+
+                    Dim allerrors() As String
+
+                    ' A non-zero exit code is shown also when the script wrote no log.
+                    If File.Exists(logfilepathwithname) Then
+                        ResultsString = File.ReadAllText(logfilepathwithname)
+                        allerrors = ResultsString.Split(ControlChars.Cr)
+                    End If
 
                     If processstatus <> 0 Then
                         ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & processstatus
                     End If
 
+                    System.IO.Directory.SetCurrentDirectory(curDir)
+                Else
+                    ResultsString = ControlChars.NewLine & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
                 End If
-
+            Catch ex As Exception
+                ' A missing R folder, a failed write or start ends the run with its message.
                 System.IO.Directory.SetCurrentDirectory(curDir)
-            Else
-                ResultsString = ControlChars.NewLine & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
-            End If
-            ' Reached whether or not Rscript was found, so the command is enabled again.
+                ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+            End Try
+            ' Reached whether or not Rscript was found or the run failed, so the command is enabled
+            ' again.
             mIsNotCreating = True
 
             RaisePropertyChanged("IsCreating")

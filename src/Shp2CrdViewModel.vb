@@ -46,14 +46,13 @@ Public Class Shp2CrdViewModel
     End Sub
 
     ''' <summary>
-    ''' Kills every process named Rscript on the machine, not only the one this window started. An
-    ''' error on one process is ignored so the others are still killed. The method always returns
+    ''' Kills newProc, the run this window started. An error is ignored. The method always returns
     ''' True.
     ''' </summary>
     Public Function Close() As Boolean
         Try
             'extra - KILL the R engine if active when you close the window
-            Dim ps() As Process = Process.GetProcessesByName("Rscript")
+            Dim ps() As Process = {newProc}
             For I = 0 To ps.Length - 1
                 Try
                     ps(I).Kill()
@@ -296,71 +295,77 @@ Public Class Shp2CrdViewModel
 
         'output file to check
         Dim applocation As String = System.IO.Path.GetTempPath
-        'load rscript
-        'WRITE THE FILE INSIDE TEMPORARY FOLDERS FOR THE PRORGAM
-        Dim rs_interface_file As Byte() = My.Resources.interface_RS_functions
-        ' The bundled scripts are rewritten to the temp folder on every run, overwriting any
-        ' earlier copies.
-        My.Computer.FileSystem.WriteAllBytes(applocation & "interface_RS_functions.r", rs_interface_file, False)
-        Dim rs_module_file As Byte() = My.Resources.Shp2Crd_module_script
-        My.Computer.FileSystem.WriteAllBytes(applocation & "Shp2Crd_module_script.r", rs_module_file, False)
-        Dim DS As Byte() = My.Resources.DS_support_functions
-        My.Computer.FileSystem.WriteAllBytes(applocation & "DS_support_functions.r", DS, False)
-        Dim MELRARIO As Byte() = My.Resources.MELRARIO_Lib
-        My.Computer.FileSystem.WriteAllBytes(applocation & "MELRARIO_Lib.r", MELRARIO, False)
-
-
-        ' Each line has the form key = "path". The DEM entry is written even when it is empty,
-        ' because the elevation file is optional. For example, an OUTPUTPATH of C:\out\res.shp
-        ' gives outputDir "C:\out" and outputName "res.shp".
-        Using writer As StreamWriter = New StreamWriter(applocation & "shp2crd.Renviron", False)
-            writer.WriteLine("fName.polygons = " & Chr(34) & SHAPEFILENAME & Chr(34))
-            writer.WriteLine("fName.elevation = " & Chr(34) & DEDFILENAME & Chr(34))
-            writer.WriteLine("outputDir = " & Chr(34) & System.IO.Path.GetDirectoryName(OUTPUTPATH) & Chr(34))
-            writer.WriteLine("outputName = " & Chr(34) & System.IO.Path.GetFileName(OUTPUTPATH) & Chr(34))
-        End Using
-
-        ' The log goes next to the output file. A log from an earlier run is deleted first so that
-        ' the poller does not show old text. If the delete fails, the run still goes ahead.
-        Dim logfile As String = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\shp2crd.log"
-        If System.IO.File.Exists(logfile) Then
-            Try
-                System.IO.File.Delete(logfile)
-            Catch ex As Exception
-            End Try
-        End If
-
-        'launch the process*****
         Dim dircur As String = System.IO.Directory.GetCurrentDirectory()
-        ' Searches RFolder and all of its subfolders, and uses the first Rscript.exe found.
-        Dim rptfiles() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
-        If rptfiles.Length > 0 Then
-            ' The script runs with the temp folder as its working directory, the same folder the
-            ' .r and .Renviron files were written to. The previous directory is restored after the
-            ' script exits.
-            System.IO.Directory.SetCurrentDirectory(applocation)
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = rptfiles(0)
-            newProc.StartInfo.Arguments = applocation & "Shp2Crd_module_script.r"
+        Try
+            'load rscript
+            'WRITE THE FILE INSIDE TEMPORARY FOLDERS FOR THE PRORGAM
+            Dim rs_interface_file As Byte() = My.Resources.interface_RS_functions
+            ' The bundled scripts are rewritten to the temp folder on every run, overwriting any
+            ' earlier copies.
+            My.Computer.FileSystem.WriteAllBytes(applocation & "interface_RS_functions.r", rs_interface_file, False)
+            Dim rs_module_file As Byte() = My.Resources.Shp2Crd_module_script
+            My.Computer.FileSystem.WriteAllBytes(applocation & "Shp2Crd_module_script.r", rs_module_file, False)
+            Dim DS As Byte() = My.Resources.DS_support_functions
+            My.Computer.FileSystem.WriteAllBytes(applocation & "DS_support_functions.r", DS, False)
+            Dim MELRARIO As Byte() = My.Resources.MELRARIO_Lib
+            My.Computer.FileSystem.WriteAllBytes(applocation & "MELRARIO_Lib.r", MELRARIO, False)
 
-            newProc.Start()
-            ' This blocks the worker thread until R exits.
-            newProc.WaitForExit()
-            Dim ExitCode As Integer = newProc.ExitCode
-            ' The exit code is reported only when a log file exists. Without a log, ResultsString
-            ' stays empty.
+
+            ' Each line has the form key = "path". The DEM entry is written even when it is empty,
+            ' because the elevation file is optional. For example, an OUTPUTPATH of C:\out\res.shp
+            ' gives outputDir "C:\out" and outputName "res.shp".
+            Using writer As StreamWriter = New StreamWriter(applocation & "shp2crd.Renviron", False)
+                writer.WriteLine("fName.polygons = " & Chr(34) & SHAPEFILENAME & Chr(34))
+                writer.WriteLine("fName.elevation = " & Chr(34) & DEDFILENAME & Chr(34))
+                writer.WriteLine("outputDir = " & Chr(34) & System.IO.Path.GetDirectoryName(OUTPUTPATH) & Chr(34))
+                writer.WriteLine("outputName = " & Chr(34) & System.IO.Path.GetFileName(OUTPUTPATH) & Chr(34))
+            End Using
+
+            ' The log goes next to the output file. A log from an earlier run is deleted first so that
+            ' the poller does not show old text. If the delete fails, the run still goes ahead.
+            Dim logfile As String = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\shp2crd.log"
             If System.IO.File.Exists(logfile) Then
-                ResultsString = System.IO.File.ReadAllText(logfile)
-                Dim lines As String() = ResultsString.Split(vbCrLf)
+                Try
+                    System.IO.File.Delete(logfile)
+                Catch ex As Exception
+                End Try
+            End If
+
+            'launch the process*****
+            ' Searches RFolder and all of its subfolders, and uses the first Rscript.exe found.
+            Dim rptfiles() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+            If rptfiles.Length > 0 Then
+                ' The script runs with the temp folder as its working directory, the same folder the
+                ' .r and .Renviron files were written to. The previous directory is restored after the
+                ' script exits.
+                System.IO.Directory.SetCurrentDirectory(applocation)
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = rptfiles(0)
+                newProc.StartInfo.Arguments = """" & applocation & "Shp2Crd_module_script.r"""
+
+                newProc.Start()
+                ' This blocks the worker thread until R exits.
+                newProc.WaitForExit()
+                Dim ExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+                ' The exit code is reported also when no log file exists.
+                If System.IO.File.Exists(logfile) Then
+                    ResultsString = System.IO.File.ReadAllText(logfile)
+                    Dim lines As String() = ResultsString.Split(vbCrLf)
+                End If
                 If ExitCode <> 0 Then 'R defaults to an exit code of 0 on successful run
                     ResultsString &= "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
                 End If
+                System.IO.Directory.SetCurrentDirectory(dircur)
+            Else
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
             End If
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(dircur)
-        Else
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & "not found. Something is wrong. Please update R folder."
-        End If
+            ResultsString &= "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
 
 
         mIsNotCreating = True

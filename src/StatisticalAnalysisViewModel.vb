@@ -82,8 +82,7 @@ Public Class StatisticalAnalysisViewModel
     End Sub
 
     ''' <summary>
-    ''' Kills every process named Rscript, not only the one started by this page. It always returns
-    ''' True, even if listing or killing fails.
+    ''' Kills newProc, the run started by this page. It always returns True, even if killing fails.
     ''' </summary>
     Public Function Close() As Boolean
 
@@ -91,11 +90,11 @@ Public Class StatisticalAnalysisViewModel
             Dim processKil As System.Diagnostics.Process()
             Dim i As Integer
 
-            processKil = System.Diagnostics.Process.GetProcessesByName("Rscript")
+            processKil = {newProc}
             For i = 0 To processKil.Length - 1 Step 1
 
-                ' Each kill has its own Try, so a process that has already exited or refuses to
-                ' die does not stop the rest.
+                ' The kill has its own Try, so a process that has already exited or refuses to
+                ' die does not skip setting mkillProcess.
                 Try
                     processKil(i).Kill()
                 Catch ex As Exception
@@ -349,7 +348,7 @@ Public Class StatisticalAnalysisViewModel
         End Get
         Set(value As String)
             mTime_Interval = value
-            RaisePropertyChanged("Time_interval")
+            RaisePropertyChanged("Time_Interval")
         End Set
     End Property
 
@@ -512,89 +511,96 @@ Public Class StatisticalAnalysisViewModel
 
         ' GetTempPath ends with a backslash, so file names are appended without a separator.
         Dim temp_scrip_path As String = System.IO.Path.GetTempPath()
-        Dim lib_MELRARIO_file As String = temp_scrip_path & "MELRARIO_Lib.r"
-        Dim code_file As String = temp_scrip_path & "Statistical_Analysis_script.r"
-        Dim renview_file As String = temp_scrip_path & "Statistical_Analysisi.Renviron"
-
-        Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
-
-        ' append is False, so each run replaces the files left by the previous run.
-        My.Computer.FileSystem.WriteAllBytes(lib_MELRARIO_file, MELRARIO_Lib, False)
-
-        Dim Statistical_Analysis_script As Byte() = My.Resources.Statistical_Analysis_script
-
-        My.Computer.FileSystem.WriteAllBytes(code_file, Statistical_Analysis_script, False)
-
-        ' Each setting is written as name = "value", with the value placed between quotes exactly
-        ' as entered.
-        Using sw As StreamWriter = New StreamWriter(renview_file, False)
-            sw.WriteLine("inputDir = """ & INPUTPATH & """")
-            sw.WriteLine("outputDir = """ & OUTPUTPATH & """")
-            sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
-            sw.WriteLine("coord_file = """ & COORDFILE & """")
-            sw.WriteLine("shape_file = """ & SHAPEFILE & """")
-            sw.WriteLine("StationName = """ & StationName & """")
-            sw.WriteLine("Pattern = """ & Pattern & """")
-            sw.WriteLine("Type_Data = """ & Type_Data & """")
-            sw.WriteLine("Column_Data = """ & Column_Data & """")
-            sw.WriteLine("Unit_Data = """ & Unit_Data & """")
-            sw.WriteLine("Time_Interval = """ & Time_Interval & """")
-            sw.WriteLine("North_South= """ & North_South & """")
-        End Using
-
-        ' Any old log is deleted first, so neither the poller nor the final read shows a previous
-        ' run. If the delete fails, the old text can appear until the script overwrites it.
-        Result_File_String = OUTPUTPATH & "\Statistical_Analysis.log"
-
-        If System.IO.File.Exists(Result_File_String) Then
-            Try
-                System.IO.File.Delete(Result_File_String)
-            Catch ex As Exception
-
-            End Try
-        End If
-
-
         ' The current directory is process-wide. It is switched to the temp folder only while
         ' Rscript runs, so the script starts beside the files written above, and it is restored
         ' afterwards.
         Dim CurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
+        Try
+            Dim lib_MELRARIO_file As String = temp_scrip_path & "MELRARIO_Lib.r"
+            Dim code_file As String = temp_scrip_path & "Statistical_Analysis_script.r"
+            Dim renview_file As String = temp_scrip_path & "Statistical_Analysisi.Renviron"
 
-        ' The search covers all subfolders of RFolder, and the first Rscript.exe found is used.
-        Dim listOfRfiles() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        If listOfRfiles.Length > 0 Then
+            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
 
-            System.IO.Directory.SetCurrentDirectory(temp_scrip_path)
+            ' append is False, so each run replaces the files left by the previous run.
+            My.Computer.FileSystem.WriteAllBytes(lib_MELRARIO_file, MELRARIO_Lib, False)
 
-            newProc = New System.Diagnostics.Process
+            Dim Statistical_Analysis_script As Byte() = My.Resources.Statistical_Analysis_script
 
-            newProc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
-            newProc.StartInfo.FileName = listOfRfiles(0)
-            newProc.StartInfo.Arguments = temp_scrip_path & "Statistical_Analysis_script.r --vanilla"
+            My.Computer.FileSystem.WriteAllBytes(code_file, Statistical_Analysis_script, False)
 
-            newProc.Start()
-            ' This blocks until Rscript ends, whether it finishes or is killed by Close.
-            newProc.WaitForExit()
-            Dim ExitCode As Integer = newProc.ExitCode
+            ' Each setting is written as name = "value", with the value placed between quotes exactly
+            ' as entered.
+            Using sw As StreamWriter = New StreamWriter(renview_file, False)
+                sw.WriteLine("inputDir = """ & INPUTPATH & """")
+                sw.WriteLine("outputDir = """ & OUTPUTPATH & """")
+                sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
+                sw.WriteLine("coord_file = """ & COORDFILE & """")
+                sw.WriteLine("shape_file = """ & SHAPEFILE & """")
+                sw.WriteLine("StationName = """ & StationName & """")
+                sw.WriteLine("Pattern = """ & Pattern & """")
+                sw.WriteLine("Type_Data = """ & Type_Data & """")
+                sw.WriteLine("Column_Data = """ & Column_Data & """")
+                sw.WriteLine("Unit_Data = """ & Unit_Data & """")
+                sw.WriteLine("Time_Interval = """ & Time_Interval & """")
+                sw.WriteLine("North_South= """ & North_South & """")
+            End Using
 
-            ' The log is read once more after exit, so the final text replaces whatever the poller
-            ' last showed. The exit code is appended only when a log exists.
+            ' Any old log is deleted first, so neither the poller nor the final read shows a previous
+            ' run. If the delete fails, the old text can appear until the script overwrites it.
+            Result_File_String = OUTPUTPATH & "\Statistical_Analysis.log"
+
             If System.IO.File.Exists(Result_File_String) Then
-                ResultsString = System.IO.File.ReadAllText(Result_File_String)
-                Dim ResultsStringArray() As String = ResultsString.Split(Chr(13))
+                Try
+                    System.IO.File.Delete(Result_File_String)
+                Catch ex As Exception
+
+                End Try
+            End If
+
+
+            ' The search covers all subfolders of RFolder, and the first Rscript.exe found is used.
+            Dim listOfRfiles() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If listOfRfiles.Length > 0 Then
+
+                System.IO.Directory.SetCurrentDirectory(temp_scrip_path)
+
+                newProc = New System.Diagnostics.Process
+
+                newProc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
+                newProc.StartInfo.FileName = listOfRfiles(0)
+                newProc.StartInfo.Arguments = """" & temp_scrip_path & "Statistical_Analysis_script.r"" --vanilla"
+
+                newProc.Start()
+                ' This blocks until Rscript ends, whether it finishes or is killed by Close.
+                newProc.WaitForExit()
+                Dim ExitCode As Integer = newProc.ExitCode
+                newProc.Dispose()
+
+                ' The log is read once more after exit, so the final text replaces whatever the poller
+                ' last showed. The exit code is appended also when no log exists.
+                If System.IO.File.Exists(Result_File_String) Then
+                    ResultsString = System.IO.File.ReadAllText(Result_File_String)
+                    Dim ResultsStringArray() As String = ResultsString.Split(Chr(13))
+                End If
                 If ExitCode <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
 
                 End If
+
+                System.IO.Directory.SetCurrentDirectory(CurrentDirectory)
+
+            Else
+                ' The text names bin\Rscript.exe, but any Rscript.exe under RFolder would have been
+                ' accepted.
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & " not found. Something is wrong. Please update " & "R folder."
             End If
 
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             System.IO.Directory.SetCurrentDirectory(CurrentDirectory)
-
-        Else
-            ' The text names bin\Rscript.exe, but any Rscript.exe under RFolder would have been
-            ' accepted.
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exe" & " not found. Something is wrong. Please update " & "R folder."
-        End If
+            ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
 
         ' Clearing the flag ends the poll loop and lets CanStatisticalAnalysis enable the command
         ' again.

@@ -350,10 +350,12 @@ Public Class TeREsAViewModel
                         If (d.DialogResult.GetValueOrDefault) Then
                             Try
                                 Process.Start(tempfile)
+                                CheckVersion = True
+                                Exit Function
                             Catch ex As Exception
+                                ' The installer did not start: TeREsA stays open and says why.
+                                MsgBox(ex.Message, MsgBoxStyle.Critical, _appName)
                             End Try
-                            CheckVersion = True
-                            Exit Function
                         End If
                         d = Nothing
                     Else
@@ -364,6 +366,11 @@ Public Class TeREsAViewModel
                 End If
             End If
         Catch ex As Exception
+            ' Offline or a malformed version file: only the check the user asked for says so.
+            If HArdCheck = True Then MsgBox(ex.Message, MsgBoxStyle.Exclamation, _appName)
+        Finally
+            reg.Close()
+            webClient.Dispose()
         End Try
         CheckVersion = False
     End Function

@@ -67,10 +67,9 @@ Public Class TrendAnalysisViewModel
 
     Public Function Close() As Boolean
         Try
-            ' This ends every process named Rscript, not only newProc. A Kill that fails, for
-            ' example because the process has already exited, is swallowed so the remaining ones
-            ' are still tried.
-            Dim procname() = Process.GetProcessesByName("Rscript")
+            ' This ends newProc, the run this screen started. A Kill that fails, for example
+            ' because the process has already exited, is swallowed so mkillProcess is still set.
+            Dim procname() = {newProc}
 
             For position = 0 To procname.Length - 1
                 Try
@@ -612,93 +611,101 @@ Public Class TrendAnalysisViewModel
 
         ' GetTempPath ends with a backslash, so file names can be appended directly.
         Dim dataPath As String = Path.GetTempPath()
-
-        ' The scripts are rewritten from the embedded resources on every run, replacing any
-        ' earlier copy in the temp folder.
-        My.Computer.FileSystem.WriteAllBytes(dataPath & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
-        My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Lib.r", My.Resources.Trend_Lib, False)
-        My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Analysis_script.r", My.Resources.Trend_Analysis_script, False)
-
-        '       Dump the contents into the Trend_Analysisi.Renviron file
-        Using sw As New StreamWriter(dataPath & "Trend_Analysisi.Renviron", False)
-
-            ' Each value is written as key = "value", one per line, in the temp folder next to the
-            ' scripts. Rscript runs with that folder as its working directory.
-            sw.WriteLine("inputDir = """ & INPUTPATH & """")
-            sw.WriteLine("outputDir = """ & OUTPUTPATH & """")
-
-            sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
-            sw.WriteLine("coord_file = """ & COORDFILE & """")
-            sw.WriteLine("shape_file = """ & SHAPEFILE & """")
-            sw.WriteLine("StationName = """ & StationName & """")
-            sw.WriteLine("Pattern = """ & Pattern & """")
-
-            sw.WriteLine("Type_Method = """ & Type_Method & """")
-
-
-            sw.WriteLine("Significance_Level = """ & Significance_Level & """")
-            sw.WriteLine("Type_Data = """ & Type_Data & """")
-            sw.WriteLine("Column_Data = """ & Column_Data & """")
-            sw.WriteLine("Unit_Data = """ & Unit_Data & """")
-            sw.WriteLine("Time_Interval = """ & Time_Interval & """")
-            sw.WriteLine("North_South= """ & North_South & """")
-
-        End Using
-
-        ' The previous run's log is removed so neither the poller nor the final read shows stale
-        ' text from it.
-        outputLogFile = OUTPUTPATH & "\Trend_Analysis.log"
-        If File.Exists(outputLogFile) Then
-            Try
-                File.Delete(outputLogFile)
-            Catch ex As Exception
-                ' do nothing here . If the file colule'nt be deleted t, it will be overwritten.
-            End Try
-        End If
-
-        ' Run r scrpt
         Dim originaPath As String = Directory.GetCurrentDirectory()
+        Try
 
-        'Check for Rcript.exe
-        Dim resultsFiles As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-        Dim exitcode As Integer
+            ' The scripts are rewritten from the embedded resources on every run, replacing any
+            ' earlier copy in the temp folder.
+            My.Computer.FileSystem.WriteAllBytes(dataPath & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Lib.r", My.Resources.Trend_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Analysis_script.r", My.Resources.Trend_Analysis_script, False)
 
-        If resultsFiles.Length > 0 Then
+            '       Dump the contents into the Trend_Analysisi.Renviron file
+            Using sw As New StreamWriter(dataPath & "Trend_Analysisi.Renviron", False)
 
-            ' The current directory is process-wide. It is restored after Rscript exits, but only
-            ' in this branch.
-            Directory.SetCurrentDirectory(dataPath)
+                ' Each value is written as key = "value", one per line, in the temp folder next to the
+                ' scripts. Rscript runs with that folder as its working directory.
+                sw.WriteLine("inputDir = """ & INPUTPATH & """")
+                sw.WriteLine("outputDir = """ & OUTPUTPATH & """")
 
-            newProc = New Process()
-            newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
+                sw.WriteLine("coord_file = """ & COORDFILE & """")
+                sw.WriteLine("shape_file = """ & SHAPEFILE & """")
+                sw.WriteLine("StationName = """ & StationName & """")
+                sw.WriteLine("Pattern = """ & Pattern & """")
 
-            newProc.StartInfo.FileName = resultsFiles(0)
-            newProc.StartInfo.Arguments = """" & dataPath & "Trend_Analysis_script.r"" --vanilla"
-            newProc.Start()
-            ' This blocks the background task until R finishes. A run ended by Close returns here
-            ' and reports its exit code like any other.
-            newProc.WaitForExit()
-            exitcode = newProc.ExitCode
+                sw.WriteLine("Type_Method = """ & Type_Method & """")
 
+
+                sw.WriteLine("Significance_Level = """ & Significance_Level & """")
+                sw.WriteLine("Type_Data = """ & Type_Data & """")
+                sw.WriteLine("Column_Data = """ & Column_Data & """")
+                sw.WriteLine("Unit_Data = """ & Unit_Data & """")
+                sw.WriteLine("Time_Interval = """ & Time_Interval & """")
+                sw.WriteLine("North_South= """ & North_South & """")
+
+            End Using
+
+            ' The previous run's log is removed so neither the poller nor the final read shows stale
+            ' text from it.
+            outputLogFile = OUTPUTPATH & "\Trend_Analysis.log"
             If File.Exists(outputLogFile) Then
-                ' A full read after exit picks up lines written after the poller's last one-second
-                ' tick.
-                ResultsString = File.ReadAllText(outputLogFile)
-
-                Dim filelines() As String = ResultsString.Split(Chr(13))
-                If exitcode <> 0 Then
-                    ' A nonzero exit code is appended after the log text. If no log file exists,
-                    ' the exit code is not shown at all.
-                    ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & exitcode
-                End If
+                Try
+                    File.Delete(outputLogFile)
+                Catch ex As Exception
+                    ' do nothing here . If the file colule'nt be deleted t, it will be overwritten.
+                End Try
             End If
 
+            ' Run r scrpt
+
+            'Check for Rcript.exe
+            Dim resultsFiles As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            Dim exitcode As Integer
+
+            If resultsFiles.Length > 0 Then
+
+                ' The current directory is process-wide. It is restored after Rscript exits, or by
+                ' the Catch below when the run fails.
+                Directory.SetCurrentDirectory(dataPath)
+
+                newProc = New Process()
+                newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+
+                newProc.StartInfo.FileName = resultsFiles(0)
+                newProc.StartInfo.Arguments = """" & dataPath & "Trend_Analysis_script.r"" --vanilla"
+                newProc.Start()
+                ' This blocks the background task until R finishes. A run ended by Close returns here
+                ' and reports its exit code like any other.
+                newProc.WaitForExit()
+                exitcode = newProc.ExitCode
+                newProc.Dispose()
+
+                If File.Exists(outputLogFile) Then
+                    ' A full read after exit picks up lines written after the poller's last one-second
+                    ' tick.
+                    ResultsString = File.ReadAllText(outputLogFile)
+
+                    Dim filelines() As String = ResultsString.Split(Chr(13))
+                End If
+                If exitcode <> 0 Then
+                    ' A nonzero exit code is appended after the log text, also when no log file
+                    ' exists.
+                    ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & exitcode
+                End If
+
+                Directory.SetCurrentDirectory(originaPath)
+            Else
+                ' This is shown only when no Rscript.exe exists anywhere under RFolder. The path in
+                ' the text is the expected location, not the one searched.
+                ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exenot found. Something is wrong. Please update R folder."
+            End If
+
+        Catch ex As Exception
+            ' A missing R folder, a failed write or start ends the run with its message.
             Directory.SetCurrentDirectory(originaPath)
-        Else
-            ' This is shown only when no Rscript.exe exists anywhere under RFolder. The path in
-            ' the text is the expected location, not the one searched.
-            ResultsString = vbCrLf & My.Settings.RFolder & "\bin\Rscript.exenot found. Something is wrong. Please update R folder."
-        End If
+            ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
+        End Try
 
         ' Ends the poller loop and re-enables the command.
         mIsNotCreating = True

@@ -16,7 +16,7 @@ Public Class CumulPrecipTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"CumulPrecip_script.r", TeREsA.My.Resources.CumulPrecip_script}},
-            "Cumul_Precipi.Renviron", settings, "CumulPrecip_script.r  --vanilla")
+            "Cumul_Precipi.Renviron", settings, """" & folder & "CumulPrecip_script.r""  --vanilla")
     End Function
 
     <Fact>

@@ -18,7 +18,7 @@ Public Class DataAggregationTests
             "outputDir = """ & folder.TrimEnd("/"c) & """" & vbLf &
             "outputName = ""out.csv""" & vbLf
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {{"Aggregation_Data.r", TeREsA.My.Resources.Aggregation_Data_module_script}},
-                                "aggregationi.Renviron", settings, "Aggregation_Data.r --vanilla")
+                                "aggregationi.Renviron", settings, """" & folder & "Aggregation_Data.r"" --vanilla")
     End Function
 
     <Fact>

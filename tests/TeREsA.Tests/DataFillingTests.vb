@@ -39,7 +39,7 @@ Public Class DataFillingTests
             {"DF_functions_interface_RS.r", TeREsA.My.Resources.DF_functions_interface_RS},
             {"DF_functions_preliminary_analysis.r", TeREsA.My.Resources.DF_functions_preliminary_analysis},
             {"DF_main_analysis_repair_script.r", TeREsA.My.Resources.DF_main_analysis_repair_script}},
-            "DF.Renviron", settings, "DF_main_analysis_repair_script.r"))
+            "DF.Renviron", settings, """" & folder & "DF_main_analysis_repair_script.r"""))
         Assert.Equal("PROCESS COMPLETED", ScriptRunner.LastLine(folder & "DF.log"))
         Assert.Equal({"A", "B", "C"}, XDocument.Load(folder & "filled.data.dsx").Root.Elements("station").Select(Function(s) s.Attribute("name").Value))
         Return ScriptRunner.ReadTable(folder & "filled.data.dst", ";"c)

@@ -25,7 +25,7 @@ Public Class DataSpatializationTests
             {"DS_module_script.r", TeREsA.My.Resources.DS_module_script},
             {"preliminary_analysis_functions.r", TeREsA.My.Resources.preliminary_analysis_functions},
             {"DS_support_functions.r", TeREsA.My.Resources.DS_support_functions}},
-            ".Renviron", settings, "DS_module_script.r")
+            ".Renviron", settings, """" & folder & "DS_module_script.r""")
     End Function
 
     <Fact>

@@ -34,7 +34,7 @@ Public Class DroughtAnalysisTests
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Drought_Lib.r", TeREsA.My.Resources.Drought_Lib},
             {"Drought_Analysis_script.r", TeREsA.My.Resources.Drought_Analysis_script}},
-            "Drought_Analysisi.Renviron", settings, "Drought_Analysis_script.r --vanilla"))
+            "Drought_Analysisi.Renviron", settings, """" & folder & "Drought_Analysis_script.r"" --vanilla"))
         Assert.Equal("PROCESS COMPLETED", ScriptRunner.LastLine(folder & "Drought_Analysis.log"))
         Assert.True(File.Exists(folder & index & "_" & aggregation & ".pdf"))
         Return ScriptRunner.ReadTable(folder & index & "_" & aggregation & ".csv")

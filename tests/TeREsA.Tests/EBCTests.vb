@@ -16,7 +16,7 @@ Public Class EBCTests
             "OUTPUT_NAME=""" & folder & "out""" & vbLf & "WRITE_SHAPE=1" & vbLf & "WRITE_PDF=1" & vbLf & "WRITE_PARA=1" & vbLf & "DELTA_Z_MAX=400" & vbLf
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"functions.r", TeREsA.My.Resources.functions}, {"EBC.r", TeREsA.My.Resources.EBC},
-            {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib}}, ".Renviron", settings, "EBC.r")
+            {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib}}, ".Renviron", settings, """" & folder & "EBC.r""")
     End Function
 
     <Fact>

@@ -28,7 +28,7 @@ Public Class FrequencyAnalysisTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Frequency_Analysis_script.r", TeREsA.My.Resources.Frequency_Analysis_script}},
-            "Frequency_Analysisi.Renviron", settings, "Frequency_Analysis_script.r --vanilla")
+            "Frequency_Analysisi.Renviron", settings, """" & folder & "Frequency_Analysis_script.r"" --vanilla")
     End Function
 
     <Fact>

@@ -12,7 +12,7 @@ Public Class HypsometricCurveTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Hypsometric_Curve_Computing_script.r", TeREsA.My.Resources.Hypsometric_Curve_Computing_script}},
-            "Hypsometric_Curve.Renviron", settings, "Hypsometric_Curve_Computing_script.r")
+            "Hypsometric_Curve.Renviron", settings, """" & folder & "Hypsometric_Curve_Computing_script.r""")
     End Function
 
     <Fact>

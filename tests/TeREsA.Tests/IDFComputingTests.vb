@@ -22,7 +22,7 @@ Public Class IDFComputingTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"interface_RS_functions.r", TeREsA.My.Resources.interface_RS_functions},
             {"IDF_Computing_script.r", TeREsA.My.Resources.IDF_Computing_script}},
-            "IDFi.Renviron", settings, "IDF_Computing_script.r --vanilla")
+            "IDFi.Renviron", settings, """" & folder & "IDF_Computing_script.r"" --vanilla")
     End Function
 
     <Fact>

@@ -14,7 +14,7 @@ Public Class ReservoirRoutingTests
             "Water_Level_Curve", folder & "volume.csv", "Discharge_Curve_1", folder & "q1.csv", "Discharge_Curve_2", If(secondCurve, folder & "q1.csv", ""),
             "Hydrographs", folder & "flood.csv", "outputDir", folder.TrimEnd("/"c), "Coef_Discharge", "2.1") & "Method= ""Modified Puls""" & vbLf
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {{"Reservoir_Routing_script.r", TeREsA.My.Resources.Reservoir_Routing_script}},
-            "Reservoir_Routing.Renviron", settings, "Reservoir_Routing_script.r --vanilla")
+            "Reservoir_Routing.Renviron", settings, """" & folder & "Reservoir_Routing_script.r"" --vanilla")
     End Function
 
     ' Rows of F1_Routing.csv as (time, inflow, level, outflow).

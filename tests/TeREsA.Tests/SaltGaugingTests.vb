@@ -19,7 +19,7 @@ Public Class SaltGaugingTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"SaltGauging_script.r", TeREsA.My.Resources.SaltGauging_script}},
-            "SaltGaugingi.Renviron", settings, "SaltGauging_script.r --vanilla")
+            "SaltGaugingi.Renviron", settings, """" & folder & "SaltGauging_script.r"" --vanilla")
     End Function
 
     <Fact>

@@ -8,23 +8,27 @@ Imports System.IO
 ''' </summary>
 Public Module ScriptRunner
 
-    ''' <summary>A fresh folder that stands for the temp folder (ends with a separator).</summary>
+    ''' <summary>
+    ''' A fresh folder that stands for the temp folder (ends with a separator); its name holds a
+    ''' space, as a Windows user name can.
+    ''' </summary>
     Public Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "teresa_" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "teresa run_" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(folder)
         Return folder
     End Function
 
     ''' <summary>
     ''' Writes each script under its name, the settings text under settingsName, runs Rscript with
-    ''' the arguments (the script's path in folder and what follows it) and returns the exit code.
+    ''' the arguments as the view model writes them (the script's path in folder and what follows
+    ''' it) and returns the exit code.
     ''' </summary>
     Public Function Run(folder As String, scripts As Dictionary(Of String, Byte()), settingsName As String, settings As String, arguments As String) As Integer
         For Each script In scripts
             File.WriteAllBytes(folder & script.Key, script.Value)
         Next
         File.WriteAllText(folder & settingsName, settings, New Text.UTF8Encoding(False))
-        Dim info As New ProcessStartInfo("Rscript", folder & arguments)
+        Dim info As New ProcessStartInfo("Rscript", arguments)
         info.WorkingDirectory = folder
         info.UseShellExecute = False
         info.RedirectStandardOutput = True

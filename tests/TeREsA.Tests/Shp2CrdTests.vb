@@ -15,7 +15,7 @@ Public Class Shp2CrdTests
             {"Shp2Crd_module_script.r", TeREsA.My.Resources.Shp2Crd_module_script},
             {"DS_support_functions.r", TeREsA.My.Resources.DS_support_functions},
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib}},
-            "shp2crd.Renviron", settings, "Shp2Crd_module_script.r"))
+            "shp2crd.Renviron", settings, """" & folder & "Shp2Crd_module_script.r"""))
         Assert.Equal("PROCESS COMPLETED", ScriptRunner.LastLine(folder & "shp2crd.log"))
         Return ScriptRunner.ReadDbf(folder & "points.dbf")
     End Function

@@ -18,7 +18,7 @@ Public Class StatisticalAnalysisTests
         Return ScriptRunner.Run(folder, New Dictionary(Of String, Byte()) From {
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Statistical_Analysis_script.r", TeREsA.My.Resources.Statistical_Analysis_script}},
-            "Statistical_Analysisi.Renviron", settings, "Statistical_Analysis_script.r --vanilla")
+            "Statistical_Analysisi.Renviron", settings, """" & folder & "Statistical_Analysis_script.r"" --vanilla")
     End Function
 
     <Fact>

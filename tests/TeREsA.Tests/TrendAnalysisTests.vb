@@ -23,7 +23,7 @@ Public Class TrendAnalysisTests
             {"MELRARIO_Lib.r", TeREsA.My.Resources.MELRARIO_Lib},
             {"Trend_Lib.r", TeREsA.My.Resources.Trend_Lib},
             {"Trend_Analysis_script.r", TeREsA.My.Resources.Trend_Analysis_script}},
-            "Trend_Analysisi.Renviron", settings, "Trend_Analysis_script.r --vanilla")
+            "Trend_Analysisi.Renviron", settings, """" & folder & "Trend_Analysis_script.r"" --vanilla")
     End Function
 
     ' Runs the trend scripts and returns the rows of Trend_Analysis.csv by station.
