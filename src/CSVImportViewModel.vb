@@ -335,14 +335,10 @@ Public Class CSVImportViewModel
         ' mIsNotCreating is False and would exit at once otherwise.
         mIsNotCreating = False
         Me.RaisePropertyChanged("IsCreating")
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t1 As System.Threading.CancellationToken
         ' The log poller and the R run start as two independent tasks; the poller ends when
         ' CreateDataSpatial sets mIsNotCreating back to True.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim t2 As System.Threading.CancellationToken
-        Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateDataSpatial)
     End Sub
 
@@ -480,12 +476,10 @@ Public Class CSVImportViewModel
                 newProc.WaitForExit()
                 Dim proc_start As Integer = newProc.ExitCode
                 newProc.Dispose()
-                Dim lines As String()
                 ' The final log replaces whatever the poller last showed. A nonzero exit code is
                 ' appended also when no log exists.
                 If File.Exists(logFile) Then
                     ResultsString = File.ReadAllText(logFile)
-                    lines = ResultsString.Split(vbCr)
                 End If
                 If proc_start <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & CStr(proc_start)

@@ -332,10 +332,6 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
         ' run cannot start.
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
-        Dim Task_scheduler As TaskScheduler
-        Task_scheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim cts As CancellationToken
-        cts = New CancellationToken
         Task.Factory.StartNew(AddressOf ReadFileInTime)
         ' CreateCumulPrecip runs on a thread-pool thread and sets bound properties from there.
         Task.Factory.StartNew(AddressOf CreateCumulPrecip)
@@ -453,7 +449,6 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
                 newProc.Dispose()
                 If File.Exists(Fileinfo) Then
                     ResultsString = File.ReadAllText(Fileinfo)
-                    Dim allLines = ResultsString.Split(ControlChars.CrLf)
                 End If
 
                 ' A nonzero exit code is appended also when no log was found.

@@ -297,13 +297,11 @@ Public Class DataAggregationViewModel
         RaisePropertyChanged("IsCreating")
 
 
-        Dim Sched As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' Both tasks run off the UI thread. The polling task and the blocking R run proceed in
         ' parallel.
-        Dim t1 = Task.Factory.StartNew(New Action(AddressOf ReadFileInTime))
+        Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim Mainchainscheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t2 = Task.Factory.StartNew(New Action(AddressOf AggregateTimeSeries))
+        Task.Factory.StartNew(AddressOf AggregateTimeSeries)
 
 
 

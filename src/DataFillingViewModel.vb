@@ -294,12 +294,10 @@ Public Class DataFillingViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim uiScheduler1 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' Two worker tasks run side by side. This one polls DF.log, and the other runs Rscript and
         ' blocks. The poller stops when CreateDataSpatial sets mIsNotCreating back to True or when
         ' Close sets mkillProcess.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateDataSpatial)
 
     End Sub
@@ -514,7 +512,6 @@ Public Class DataFillingViewModel
 
                     If (IO.File.Exists(lastresultFile)) Then
                         ResultsString = IO.File.ReadAllText(lastresultFile)
-                        Dim ar() = ResultsString.Split(vbCrLf)
                     End If
                     ' A non-zero exit code is appended after the log text, or alone without a log
                     ' file.

@@ -512,11 +512,9 @@ Public Class DataSpatializationViewModel
         ' Reset here so that a stop from a previous run does not end the new polling loop at once.
         mkillProcess = False
         'build the process to run Rscript
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' Both tasks run on thread-pool threads, and CreateDataSpatial blocks in WaitForExit, so
         ' the UI thread is not held while R runs.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
-        Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateDataSpatial)
     End Sub
 
@@ -532,7 +530,6 @@ Public Class DataSpatializationViewModel
         If mIsNotCreating = False Then Return True Else Return False
     End Function
     Private Sub StopCreating(ByVal param As [Object])
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' Runs the parameterless overload on a thread-pool thread.
         Task.Factory.StartNew(AddressOf StopCreating)
 
@@ -560,9 +557,7 @@ Public Class DataSpatializationViewModel
         RaisePropertyChanged("IsCreating")
         mkillProcess = False
         'build the process to run Rscript
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf ReadFileInTime)
-        Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateDataSpatial).ContinueWith(
             Sub(t)
                 mIsNotLoadingParam = True
@@ -936,7 +931,6 @@ Public Class DataSpatializationViewModel
                 ' The exit code is reported also when no log file exists.
                 If IO.File.Exists(fileout) Then
                     ResultsString = IO.File.ReadAllText(fileout)
-                    Dim lines() As String = ResultsString.Split(vbCr)
                 End If
 
                 If ExitCode <> 0 Then

@@ -657,14 +657,10 @@ Public Class DroughtAnalysisViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim scheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim CT1 As New System.Threading.CancellationToken
         ' Two independent tasks are started: one polls the log and one runs the analysis. Neither
         ' waits for the other. The analysis task sets mIsNotCreating back to True when it
         ' finishes, and that ends the poller.
         System.Threading.Tasks.Task.Factory.StartNew(AddressOf ReadFileInTime)
-        Dim scheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim CT2 As New System.Threading.CancellationToken
         System.Threading.Tasks.Task.Factory.StartNew(AddressOf DroughtAnalysisTimeSeries)
     End Sub
 
@@ -774,7 +770,6 @@ Public Class DroughtAnalysisViewModel
                 ' left it, with the error line.
                 If System.IO.File.Exists(LogFile) Then
                     ResultsString = System.IO.File.ReadAllText(LogFile)
-                    Dim ArrayLines As String() = ResultsString.Split(vbNewLine)
                 End If
 
                 If result <> 0 Then

@@ -352,13 +352,11 @@ Public Class EBCViewModel : Inherits ViewModelBase
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' Both tasks run on the thread pool. CreateEBC blocks in WaitForExit, while this task
         ' keeps refreshing ResultsString from the progress log.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
 
-        Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf CreateEBC)
     End Sub
 

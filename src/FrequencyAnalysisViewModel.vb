@@ -537,11 +537,9 @@ Public Class FrequencyAnalysisViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim scheduleUI As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(Sub() ReadFileInTime())
 
-        '' run R script on a new hilo
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
+        '' run R script on a new thread
         Task.Factory.StartNew(Sub() FrequencyAnalysisTimeSeries())
 
     End Sub
@@ -678,10 +676,8 @@ Public Class FrequencyAnalysisViewModel
                 Dim nExitCode As Integer = newProc.ExitCode
                 newProc.Dispose()
 
-                Dim linesResults() As String
                 If File.Exists(path_log) Then
                     ResultsString = File.ReadAllText(path_log) ' PRINT results
-                    linesResults = ResultsString.Split(CChar(vbCr))
                 End If
                 ' The exit-code notice is appended also when no log exists.
                 If Not nExitCode = 0 Then

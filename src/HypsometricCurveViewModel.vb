@@ -238,11 +238,9 @@ Public Class HypsometricCurveViewModel
         ' at once. It also disables CreateCommand through CanCreate.
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
-        Dim uIScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' ReadFileInTime polls the log while HypsometricCurve runs the script. Both run off the UI
         ' thread.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
-        uIScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf HypsometricCurve)
     End Sub
 
@@ -362,7 +360,6 @@ Public Class HypsometricCurveViewModel
 
                 If File.Exists(RESULTS_FILE) = True Then
                     ResultsString = File.ReadAllText(RESULTS_FILE)
-                    Dim s As String() = ResultsString.Split(vbCrLf)
                 End If
                 ' A nonzero exit code is reported also when the script wrote no log.
                 If (ExitCode <> 0) Then

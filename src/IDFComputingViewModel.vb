@@ -461,12 +461,8 @@ Public Class IDFComputingViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim token As New CancellationToken()
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim uiScheduler2 As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim token2 As New CancellationToken()
         ' Both tasks run on the thread pool, so IDFTimeSeries and ReadFileInTime set ResultsString
         ' and raise property changes from background threads.
         Task.Factory.StartNew(AddressOf IDFTimeSeries)
@@ -558,10 +554,8 @@ Public Class IDFComputingViewModel
                     newProc.Dispose()
 
                     ''read log file & show it in results box
-                    Dim ttt As String() = Nothing
                     If File.Exists(logFile) Then
                         ResultsString = File.ReadAllText(logFile)
-                        ttt = ResultsString.Split(vbCr(0))
                     End If
                     ' The exit code is reported also when a failed run wrote no log.
                     If exitCode <> 0 Then

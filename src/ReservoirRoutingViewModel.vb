@@ -466,12 +466,10 @@ Public Class ReservoirRoutingViewModel
 
         RaisePropertyChanged("IsCreating")
 
-        Dim uiScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t1 = Task.Factory.StartNew(AddressOf ReadFileInTime)
+        Task.Factory.StartNew(AddressOf ReadFileInTime)
 
 
-        uiScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t2 = Task.Factory.StartNew(AddressOf ReservoirRoutingFloods)
+        Task.Factory.StartNew(AddressOf ReservoirRoutingFloods)
 
     End Sub
 
@@ -558,8 +556,6 @@ Public Class ReservoirRoutingViewModel
                     If File.Exists(logfilepathwithname) Then
                         ResultsString = File.ReadAllText(logfilepathwithname)
 
-                        Dim allerrors() As String
-                        allerrors = ResultsString.Split(ControlChars.Cr)
                     End If
 
                     ' A failing exit code is only appended to the shown text, also when the script

@@ -232,11 +232,9 @@ Public Class SaltGaugingViewModel
 
         RaisePropertyChanged("IsCreating")
 
-        Dim uiScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t1 = Task.Factory.StartNew(AddressOf ReadFileInTime)
+        Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        uiScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim t2 = Task.Factory.StartNew(AddressOf CreateSaltGaugingFunction)
+        Task.Factory.StartNew(AddressOf CreateSaltGaugingFunction)
 
     End Sub
 
@@ -378,12 +376,10 @@ Public Class SaltGaugingViewModel
                     processstatus = newProc.ExitCode
                     newProc.Dispose()
 
-                    Dim allerrors() As String
 
                     ' A non-zero exit code is shown also when the script wrote no log.
                     If File.Exists(logfilepathwithname) Then
                         ResultsString = File.ReadAllText(logfilepathwithname)
-                        allerrors = ResultsString.Split(ControlChars.Cr)
                     End If
 
                     If processstatus <> 0 Then

@@ -203,10 +203,8 @@ Public Class Shp2CrdViewModel
         ValidationMessage = String.Empty
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
-        Dim UIScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim TaskUIScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(AddressOf InterpretShp)
 
     End Sub
@@ -284,7 +282,6 @@ Public Class Shp2CrdViewModel
 
     Sub InterpretShp()
         ResultsString = String.Empty
-        Dim res_text As String
         Dim validation As String = Validations()
         If Not validation = String.Empty Then
             ValidationMessage = validation
@@ -352,7 +349,6 @@ Public Class Shp2CrdViewModel
                 ' The exit code is reported also when no log file exists.
                 If System.IO.File.Exists(logfile) Then
                     ResultsString = System.IO.File.ReadAllText(logfile)
-                    Dim lines As String() = ResultsString.Split(vbCrLf)
                 End If
                 If ExitCode <> 0 Then 'R defaults to an exit code of 0 on successful run
                     ResultsString &= "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode

@@ -483,12 +483,10 @@ Public Class StatisticalAnalysisViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim scheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         ' The log poller and the analysis run as two thread-pool tasks side by side. The analysis
         ' task blocks in WaitForExit, so the UI thread stays free.
         Task.Factory.StartNew(Sub() ReadFileInTime())
 
-        Dim ui As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
         Task.Factory.StartNew(Sub() StatisticalAnalysisTimeSeries())
 
     End Sub
@@ -581,7 +579,6 @@ Public Class StatisticalAnalysisViewModel
                 ' last showed. The exit code is appended also when no log exists.
                 If System.IO.File.Exists(Result_File_String) Then
                     ResultsString = System.IO.File.ReadAllText(Result_File_String)
-                    Dim ResultsStringArray() As String = ResultsString.Split(Chr(13))
                 End If
                 If ExitCode <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode

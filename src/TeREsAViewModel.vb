@@ -49,8 +49,6 @@ Public Class TeREsAViewModel
 
         ResetViewModels()
 
-        Dim scheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
-        Dim cancel As System.Threading.CancellationToken = New System.Threading.CancellationToken()
 
         System.Threading.Tasks.Task.Factory.StartNew(AddressOf CheckRFolder)
         

@@ -575,15 +575,11 @@ Public Class TrendAnalysisViewModel
         mIsNotCreating = False
         RaisePropertyChanged("IsCreating")
 
-        Dim uiTask2 As System.Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
 
-        Dim t As CancellationToken
         ' The log poller and the R run go on two separate background tasks so the UI stays
         ' responsive. The run task blocks until Rscript exits.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Dim uiTask As System.Threading.Tasks.TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext
-        Dim m As CancellationToken
         Task.Factory.StartNew(AddressOf TrendAnalysisTimeSeries)
 
     End Sub
@@ -686,7 +682,6 @@ Public Class TrendAnalysisViewModel
                     ' tick.
                     ResultsString = File.ReadAllText(outputLogFile)
 
-                    Dim filelines() As String = ResultsString.Split(Chr(13))
                 End If
                 If exitcode <> 0 Then
                     ' A nonzero exit code is appended after the log text, also when no log file
