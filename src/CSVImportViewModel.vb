@@ -429,10 +429,8 @@ Public Class CSVImportViewModel
         Dim oldcurrentdir As String = Directory.GetCurrentDirectory()
         Try
             ' The R scripts are embedded resources and are rewritten to the temp folder on every run.
-            Dim myFile_newscript As Byte() = My.Resources.interface_RS_functions
-            My.Computer.FileSystem.WriteAllBytes(temppath & "interface_RS_functions.r", myFile_newscript, False)
-            myFile_newscript = My.Resources.CSV_Import_module_script
-            My.Computer.FileSystem.WriteAllBytes(temppath & "CSV_Import_module_script.r", myFile_newscript, False)
+            My.Computer.FileSystem.WriteAllBytes(temppath & "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(temppath & "CSV_Import_module_script.r", My.Resources.CSV_Import_module_script, False)
 
             ' Writes R assignments with each value in double quotes. With the defaults the units line
             ' reads data.units = c(P="MillimetersPerHour", T="DegreeCelsius",

@@ -398,11 +398,9 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
         R_Files_path = Path.GetTempPath()
         Dim dir As String = System.IO.Directory.GetCurrentDirectory()
         Try
-            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
             ' Both scripts are rewritten to the temp folder on every run, replacing earlier copies.
-            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "MELRARIO_Lib.r", MELRARIO_Lib, False)
-            Dim CumulPrecip_script As Byte() = My.Resources.CumulPrecip_script
-            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "CumulPrecip_script.r", CumulPrecip_script, False)
+            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(R_Files_path & "CumulPrecip_script.r", My.Resources.CumulPrecip_script, False)
             ' The settings file is overwritten each run, with one KEY = "value" line per setting.
             Using outfile As New StreamWriter(R_Files_path & "Cumul_Precipi.Renviron", False)
                 outfile.WriteLine("log_file = """ & OUTPUTPATH & "\Cumul_Precip.log""")

@@ -325,10 +325,9 @@ Public Class DataAggregationViewModel
         Dim temp As String = System.IO.Path.GetTempPath()
         Dim tempCurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
         Try
-            Dim resourceInString_1 = My.Resources.Aggregation_Data_module_script
             ' The script and its settings file are rewritten to the temp folder on every run,
             ' overwriting any earlier copy.
-            My.Computer.FileSystem.WriteAllBytes(temp + "Aggregation_Data.r", resourceInString_1, False)
+            My.Computer.FileSystem.WriteAllBytes(temp + "Aggregation_Data.r", My.Resources.Aggregation_Data_module_script, False)
 
             ' Each setting is written as name = "value". For example, TIME_STEP "6" becomes time.step
             ' = "6". Only the folder and file name of OUTPUTPATH are passed, as separate settings.

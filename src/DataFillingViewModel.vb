@@ -440,16 +440,12 @@ Public Class DataFillingViewModel
             Dim folder As String = IO.Directory.GetCurrentDirectory()
             Try
                 '' Copy files to temp dir for the process
-                Dim strfile = My.Resources.DF_functions_data_repair
                 ' The bundled scripts are written to the temp folder on every run, replacing earlier
                 ' copies.
-                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_data_repair.r", strfile, False)
-                strfile = My.Resources.DF_functions_interface_RS
-                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_interface_RS.r", strfile, False)
-                strfile = My.Resources.DF_functions_preliminary_analysis
-                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_preliminary_analysis.r", strfile, False)
-                strfile = My.Resources.DF_main_analysis_repair_script
-                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_main_analysis_repair_script.r", strfile, False)
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_data_repair.r", My.Resources.DF_functions_data_repair, False)
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_interface_RS.r", My.Resources.DF_functions_interface_RS, False)
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_functions_preliminary_analysis.r", My.Resources.DF_functions_preliminary_analysis, False)
+                My.Computer.FileSystem.WriteAllBytes(tempdir & "DF_main_analysis_repair_script.r", My.Resources.DF_main_analysis_repair_script, False)
                 ''Creating environment file
                 Using outfile As New StreamWriter(tempdir + "DF.Renviron", False)
                     outfile.WriteLine("file_functions_repair = ""DF_functions_data_repair.R""")

@@ -844,14 +844,10 @@ Public Class DataSpatializationViewModel
         Dim TempScriptspath As String = IO.Path.GetTempPath()
         Dim prevdir As String = Directory.GetCurrentDirectory()
         Try
-            Dim TempInterfacefunctions As Byte() = My.Resources.interface_RS_functions
-            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "interface_RS_functions.r", TempInterfacefunctions, False)
-            Dim TempCreatdatsp As Byte() = My.Resources.DS_module_script
-            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_module_script.r", TempCreatdatsp, False)
-            Dim TempPreliminaryAnalysisfunctions As Byte() = My.Resources.preliminary_analysis_functions
-            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "preliminary_analysis_functions.r", TempPreliminaryAnalysisfunctions, False)
-            Dim TempSupportfunctions As Byte() = My.Resources.DS_support_functions
-            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_support_functions.r", TempSupportfunctions, False)
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_module_script.r", My.Resources.DS_module_script, False)
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "preliminary_analysis_functions.r", My.Resources.preliminary_analysis_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(TempScriptspath & "DS_support_functions.r", My.Resources.DS_support_functions, False)
 
             ' The settings reach the script only through this .Renviron file in the temp folder. It is
             ' rewritten on every run, so each run sees the current values.

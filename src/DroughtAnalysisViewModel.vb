@@ -689,16 +689,13 @@ Public Class DroughtAnalysisViewModel
         Dim CurrentDirect As String = System.IO.Directory.GetCurrentDirectory
         Try
 
-            Dim MELRARIO_Lib = My.Resources.MELRARIO_Lib
             ' The bundled R files are rewritten on every run (append = False), so the copies in the
             ' temp folder always match the resources.
-            My.Computer.FileSystem.WriteAllBytes(TempFolder + "MELRARIO_Lib.r", MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
-            Dim Drought_Lib = My.Resources.Drought_Lib
-            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Lib.r", Drought_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Lib.r", My.Resources.Drought_Lib, False)
 
-            Dim Drought_Analysis = My.Resources.Drought_Analysis_script
-            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Analysis_script.r", Drought_Analysis, False)
+            My.Computer.FileSystem.WriteAllBytes(TempFolder + "Drought_Analysis_script.r", My.Resources.Drought_Analysis_script, False)
 
             ' One line per setting, in the form key = "value". Every value is written quoted, numbers
             ' included; for example, Month_Aggreg= "1". The option lists' item text, such as "Inverse

@@ -468,15 +468,12 @@ Public Class EBCViewModel : Inherits ViewModelBase
             Dim rfolder As String = System.IO.Path.GetTempPath()
             Dim currentfolder As String = IO.Directory.GetCurrentDirectory
             Try
-                Dim functions As Byte() = My.Resources.functions
                 ' The append argument is False, so each run overwrites the scripts in the temp folder.
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "functions.r", functions, False)
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "functions.r", My.Resources.functions, False)
 
-                Dim EBC As Byte() = My.Resources.EBC
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "EBC.r", EBC, False)
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "EBC.r", My.Resources.EBC, False)
 
-                Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "MELRARIO_Lib.r", MELRARIO_Lib, False)
+                My.Computer.FileSystem.WriteAllBytes(rfolder & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
                 Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False)
                 ' UTF-8 is written without a byte-order mark, so the first variable name is not

@@ -589,14 +589,12 @@ Public Class FrequencyAnalysisViewModel
         Try
 
             '' ****** Import Data lib
-            Dim extdatalib As Byte() = My.Resources.MELRARIO_Lib
             ' The embedded script files are rewritten into the temp folder on every run; False means
             ' overwrite, not append.
-            My.Computer.FileSystem.WriteAllBytes(temp & "MELRARIO_Lib.r", extdatalib, False)
+            My.Computer.FileSystem.WriteAllBytes(temp & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
             '' ****** Import convert script
-            Dim extscript As Byte() = My.Resources.Frequency_Analysis_script
-            My.Computer.FileSystem.WriteAllBytes(temp & "Frequency_Analysis_script.r", extscript, False)
+            My.Computer.FileSystem.WriteAllBytes(temp & "Frequency_Analysis_script.r", My.Resources.Frequency_Analysis_script, False)
 
             ''*******************************************************************************
             ''CREATE RENVIRON FILE: Renviron variables list 

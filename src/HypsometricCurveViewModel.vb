@@ -310,12 +310,10 @@ Public Class HypsometricCurveViewModel
         Dim pathRfiles = Path.GetTempPath()
         Dim currentDir As String = Directory.GetCurrentDirectory
         Try
-            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
             My.Computer.FileSystem.WriteAllBytes(
-                    pathRfiles & "MELRARIO_Lib.r", MELRARIO_Lib, False)
-            Dim Hypsometric_Curve_Computing_script As Byte() = My.Resources.Hypsometric_Curve_Computing_script
+                    pathRfiles & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
             My.Computer.FileSystem.WriteAllBytes(
-                    pathRfiles & "Hypsometric_Curve_Computing_script.r", Hypsometric_Curve_Computing_script, False)
+                    pathRfiles & "Hypsometric_Curve_Computing_script.r", My.Resources.Hypsometric_Curve_Computing_script, False)
 
             ' Every value is written between double quotes. For example, the defaults give cell_size_X
             ' = "25" and remove_null = "0".

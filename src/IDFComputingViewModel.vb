@@ -491,13 +491,11 @@ Public Class IDFComputingViewModel
             '' save current dir
             Dim oldDir As String = Directory.GetCurrentDirectory()
             Try
-                Dim bytes As Byte() = My.Resources.interface_RS_functions
                 ' GetTempPath ends with a separator, so plain concatenation gives a valid file path.
                 ' Both scripts are overwritten on every run.
-                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "interface_RS_functions.r", bytes, False)
+                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
 
-                Dim bytes2 As Byte() = My.Resources.IDF_Computing_script
-                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "IDF_Computing_script.r", bytes2, False)
+                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "IDF_Computing_script.r", My.Resources.IDF_Computing_script, False)
 
 
                 ' Each value is written between double quotes exactly as entered, so a double quote

@@ -490,7 +490,6 @@ Public Class ReservoirRoutingViewModel
             RaisePropertyChanged("IsCreating")
         Else
             Dim logfilepathwithname As String
-            Dim parambytes As Byte()
             Dim TempDirPath As String = Path.GetTempPath()
             Dim curDir As String = System.IO.Directory.GetCurrentDirectory()
             Try
@@ -498,8 +497,7 @@ Public Class ReservoirRoutingViewModel
                 ' The script is embedded and rewritten to the temp folder on every run, overwriting
                 ' any earlier copy. GetTempPath ends with a backslash, so plain concatenation gives a
                 ' valid path.
-                parambytes = My.Resources.Reservoir_Routing_script
-                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "Reservoir_Routing_script.r", parambytes, False)
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "Reservoir_Routing_script.r", My.Resources.Reservoir_Routing_script, False)
 
                 ' One line per parameter in the form Key = "value". Numeric fields are passed as the
                 ' typed text, with no parsing here.

@@ -320,18 +320,14 @@ Public Class SaltGaugingViewModel
             RaisePropertyChanged("IsCreating")
         Else
             Dim logfilepathwithname As String
-            Dim CREALPbytes As Byte()
-            Dim parambytes As Byte()
             Dim TempDirPath As String = Path.GetTempPath()
             Dim curDir As String = System.IO.Directory.GetCurrentDirectory()
             Try
 
                 ' The library file is written beside the script in the temp folder, overwriting any
                 ' earlier copy, before the script runs.
-                CREALPbytes = My.Resources.MELRARIO_Lib
-                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "MELRARIO_Lib.r", CREALPbytes, False)
-                parambytes = My.Resources.SaltGauging_script
-                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "SaltGauging_script.r", parambytes, False)
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+                My.Computer.FileSystem.WriteAllBytes(TempDirPath + "SaltGauging_script.r", My.Resources.SaltGauging_script, False)
 
 
                 ' One line per parameter in the form Key = "value".

@@ -296,16 +296,12 @@ Public Class Shp2CrdViewModel
         Try
             'load rscript
             'WRITE THE FILE INSIDE TEMPORARY FOLDERS FOR THE PRORGAM
-            Dim rs_interface_file As Byte() = My.Resources.interface_RS_functions
             ' The bundled scripts are rewritten to the temp folder on every run, overwriting any
             ' earlier copies.
-            My.Computer.FileSystem.WriteAllBytes(applocation & "interface_RS_functions.r", rs_interface_file, False)
-            Dim rs_module_file As Byte() = My.Resources.Shp2Crd_module_script
-            My.Computer.FileSystem.WriteAllBytes(applocation & "Shp2Crd_module_script.r", rs_module_file, False)
-            Dim DS As Byte() = My.Resources.DS_support_functions
-            My.Computer.FileSystem.WriteAllBytes(applocation & "DS_support_functions.r", DS, False)
-            Dim MELRARIO As Byte() = My.Resources.MELRARIO_Lib
-            My.Computer.FileSystem.WriteAllBytes(applocation & "MELRARIO_Lib.r", MELRARIO, False)
+            My.Computer.FileSystem.WriteAllBytes(applocation & "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(applocation & "Shp2Crd_module_script.r", My.Resources.Shp2Crd_module_script, False)
+            My.Computer.FileSystem.WriteAllBytes(applocation & "DS_support_functions.r", My.Resources.DS_support_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(applocation & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
 
             ' Each line has the form key = "path". The DEM entry is written even when it is empty,

@@ -518,14 +518,12 @@ Public Class StatisticalAnalysisViewModel
             Dim code_file As String = temp_scrip_path & "Statistical_Analysis_script.r"
             Dim renview_file As String = temp_scrip_path & "Statistical_Analysisi.Renviron"
 
-            Dim MELRARIO_Lib As Byte() = My.Resources.MELRARIO_Lib
 
             ' append is False, so each run replaces the files left by the previous run.
-            My.Computer.FileSystem.WriteAllBytes(lib_MELRARIO_file, MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(lib_MELRARIO_file, My.Resources.MELRARIO_Lib, False)
 
-            Dim Statistical_Analysis_script As Byte() = My.Resources.Statistical_Analysis_script
 
-            My.Computer.FileSystem.WriteAllBytes(code_file, Statistical_Analysis_script, False)
+            My.Computer.FileSystem.WriteAllBytes(code_file, My.Resources.Statistical_Analysis_script, False)
 
             ' Each setting is written as name = "value", with the value placed between quotes exactly
             ' as entered.
