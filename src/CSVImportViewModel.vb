@@ -458,17 +458,17 @@ Public Class CSVImportViewModel
             End If
 
             ' Searches RFolder and all its subfolders, and uses the first Rscript.exe found.
-            Dim RPathCommand As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            Dim files As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
             newcommandarg = """" & temppath & "CSV_Import_module_script.r"" --vanilla"
 
-            If RPathCommand.Length > 0 Then
+            If files.Length > 0 Then
                 ' Rscript runs with the temp folder, which holds the scripts and csvi.Renviron, as the
                 ' current directory. This setting applies to the whole process, so it is restored
                 ' after the run.
                 Directory.SetCurrentDirectory(temppath)
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = RPathCommand(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = newcommandarg
                 newProc.Start()
                 newProc.WaitForExit()

@@ -385,7 +385,7 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
     Public Sub CreateCumulPrecip()
         ResultsString = ""
         Dim Msg As String = Validations()
-        Dim Fileinfo As String
+        Dim logFile As String
         ' On a validation failure the flag is restored, so the command enables again.
         If Msg <> String.Empty Then
             ValidationMessage = Msg
@@ -415,27 +415,27 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
                 outfile.WriteLine("Unit_Data = """ & Unit_Data & """")
                 outfile.WriteLine("Time_Interval = """ & Time_Interval & """")
             End Using
-            Fileinfo = OUTPUTPATH & "\Cumul_Precip.log"
+            logFile = OUTPUTPATH & "\Cumul_Precip.log"
             ' The old log is removed so one from an earlier run is not shown as this run's result.
             ' Delete failures are ignored.
-            If File.Exists(Fileinfo) Then
+            If File.Exists(logFile) Then
                 Try
-                    File.Delete(Fileinfo)
+                    File.Delete(logFile)
                 Catch ex As Exception
                 End Try
             End If
-            Dim AD_check() As String
+            Dim files() As String
 
             ' GetFiles throws if RFolder does not exist, and the Catch below shows the error. The
             ' program started is the first match of this recursive search.
-            AD_check = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-            If AD_check.Length > 0 Then
+            files = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If files.Length > 0 Then
                 ' The current directory is process-wide. It points at the temp folder only for the run
                 ' and is restored below.
                 System.IO.Directory.SetCurrentDirectory(R_Files_path)
                 newProc = New Process
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = AD_check(0)
+                newProc.StartInfo.FileName = files(0)
                 ' The script path is quoted so paths with spaces work. Windows file names ignore case,
                 ' so ".R" opens the ".r" file written above.
                 newProc.StartInfo.Arguments = """" & R_Files_path & "CumulPrecip_script.R""  --vanilla"
@@ -445,8 +445,8 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
                 newProc.WaitForExit()
                 Dim ExitCode = newProc.ExitCode
                 newProc.Dispose()
-                If File.Exists(Fileinfo) Then
-                    ResultsString = File.ReadAllText(Fileinfo)
+                If File.Exists(logFile) Then
+                    ResultsString = File.ReadAllText(logFile)
                 End If
 
                 ' A nonzero exit code is appended also when no log was found.
@@ -489,27 +489,25 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
     ''' Close is called. Read errors are ignored, since the log may be locked while it is written.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim datenow As DateTime = DateTime.Now
-        datenow = datenow.AddSeconds(1)
-        Dim Fileinfo As String
+        Dim nextRead As DateTime = DateTime.Now
+        nextRead = nextRead.AddSeconds(1)
+        Dim logFile As String
 
         While mIsNotCreating = False
             If mkillProcess = True Then
                 Exit While
             End If
-
-            Dim currentDay As DateTime = DateTime.Now
-            If currentDay > datenow Then
-                Fileinfo = OUTPUTPATH & "\Cumul_Precip.log"
-                If File.Exists(Fileinfo) Then
+            If DateTime.Now > nextRead Then
+                logFile = OUTPUTPATH & "\Cumul_Precip.log"
+                If File.Exists(logFile) Then
                     Try
-                        ResultsString = File.ReadAllText(Fileinfo)
+                        ResultsString = File.ReadAllText(logFile)
                     Catch ex As Exception
 
                     End Try
 
                 End If
-                datenow = datenow.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
     End Sub

@@ -73,11 +73,11 @@ Public Class DataAggregationViewModel
         ' ends the progress loop in ReadFileInTime.
         Try
             'Getting this screen's process
-            Dim Response As Process() = {newProc}
+            Dim processes As Process() = {newProc}
             'Killing it
-            For i As Integer = 0 To Response.Length - 1
+            For i As Integer = 0 To processes.Length - 1
                 Try
-                    Response(i).Kill()
+                    processes(i).Kill()
                 Catch ex As Exception
 
                 End Try
@@ -245,11 +245,11 @@ Public Class DataAggregationViewModel
     End Function
 
     Private Sub OpenTSFILE(param As Object)
-        Dim newWS As String = Me.OpenFile_csv(Me.TSFILE)
+        Dim newFile As String = Me.OpenFile_csv(Me.TSFILE)
         ' The dialog returns the current file on cancel. The comparison avoids a change
         ' notification when nothing changed.
-        If Me.TSFILE <> newWS Then
-            Me.TSFILE = newWS
+        If Me.TSFILE <> newFile Then
+            Me.TSFILE = newFile
         End If
     End Sub
 
@@ -310,7 +310,7 @@ Public Class DataAggregationViewModel
     Public Sub AggregateTimeSeries()
         ' Clears the previous run's log so it is not shown under this run.
         ResultsString = ""
-        Dim NEW_LOG_AGG As String
+        Dim logFile As String
         Dim m_Validations As String = Validations()
         If Not m_Validations = String.Empty Then
             ValidationMessage = m_Validations
@@ -341,12 +341,12 @@ Public Class DataAggregationViewModel
 
             End Using
 
-            NEW_LOG_AGG = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\aggregation.log"
+            logFile = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\aggregation.log"
             ' A log left by an earlier run is removed so it is not read back as this run's result. If
             ' the delete fails, it is ignored.
-            If System.IO.File.Exists(NEW_LOG_AGG) Then
+            If System.IO.File.Exists(logFile) Then
                 Try
-                    System.IO.File.Delete(NEW_LOG_AGG)
+                    System.IO.File.Delete(logFile)
                 Catch ex As Exception
                 End Try
 
@@ -371,8 +371,8 @@ Public Class DataAggregationViewModel
                 newProc.Dispose()
                 ' With no log, ResultsString stays as last set, either empty or the last progress
                 ' text, and the exit code is reported after it.
-                If System.IO.File.Exists(NEW_LOG_AGG) Then
-                    ResultsString = System.IO.File.ReadAllText(NEW_LOG_AGG)
+                If System.IO.File.Exists(logFile) Then
+                    ResultsString = System.IO.File.ReadAllText(logFile)
                 End If
                 If Not myExitCode = 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & myExitCode
@@ -434,28 +434,27 @@ Public Class DataAggregationViewModel
     ''' folder as progress.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim NEW_LOG_AGG_TEMP2 As String
-        Dim timeout As DateTime = DateTime.Now
-        timeout = timeout.AddSeconds(1)
+        Dim logFile As String
+        Dim nextRead As DateTime = DateTime.Now
+        nextRead = nextRead.AddSeconds(1)
         While mIsNotCreating = False
             If mkillProcess = True Then
                 Exit While
             End If
-            Dim counter As DateTime = DateTime.Now
-            If counter > timeout Then
-                NEW_LOG_AGG_TEMP2 = System.IO.Path.GetDirectoryName(OUTPUTPATH) + "\aggregation.log"
-                If System.IO.File.Exists(NEW_LOG_AGG_TEMP2) Then
+            If DateTime.Now > nextRead Then
+                logFile = System.IO.Path.GetDirectoryName(OUTPUTPATH) + "\aggregation.log"
+                If System.IO.File.Exists(logFile) Then
                     Try
                         ' The file may still be open for writing by R. A failed read is skipped
                         ' and retried on the next tick.
-                        ResultsString = System.IO.File.ReadAllText(NEW_LOG_AGG_TEMP2)
+                        ResultsString = System.IO.File.ReadAllText(logFile)
                     Catch ex As Exception
                     End Try
 
                 End If
                 ' Advancing from the previous deadline keeps the ticks one second apart, even when
                 ' a read takes time.
-                timeout = timeout.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
 
         End While

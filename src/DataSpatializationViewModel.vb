@@ -73,9 +73,9 @@ Public Class DataSpatializationViewModel
             ' This kills newProc, the run started here. Kill failures are ignored and the function
             ' always returns True. Setting mkillProcess ends the polling loop in ReadFileInTime.
             Dim instancesR As Process() = {newProc}
-            For yyy As Integer = 0 To instancesR.Length - 1
+            For i As Integer = 0 To instancesR.Length - 1
                 Try
-                    instancesR(yyy).Kill()
+                    instancesR(i).Kill()
                 Catch ex As Exception
 
                 End Try
@@ -762,16 +762,16 @@ Public Class DataSpatializationViewModel
     End Function
     Private Sub SaveInfo(ByVal param As [Object])
         Dim sFile As String
-        Dim ofd As New System.Windows.Forms.SaveFileDialog
-        With ofd
+        Dim saveFD As New System.Windows.Forms.SaveFileDialog
+        With saveFD
             .AddExtension = True
             .DefaultExt = ".dsm"
             .Filter = "Data Spatialization File (*.dsm)|*.dsm|All Files (*.*)|*.*"
             .FilterIndex = 0
             .Title = "Export Data Spatialization Configuration"
         End With
-        If ofd.ShowDialog = System.Windows.Forms.DialogResult.OK Then
-            sFile = ofd.FileName
+        If saveFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+            sFile = saveFD.FileName
         Else
             Return
         End If
@@ -906,8 +906,8 @@ Public Class DataSpatializationViewModel
             End If
 
             ' The first Rscript.exe found anywhere under the configured R folder is used.
-            Dim strwsdir() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-            If strwsdir.Length > 0 Then
+            Dim files() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If files.Length > 0 Then
                 ' R reads .Renviron from its working directory at startup, so the current directory
                 ' must point at the temp folder before Rscript starts. The child process inherits that
                 ' directory. The current directory is process-wide, which is why it is restored after
@@ -916,7 +916,7 @@ Public Class DataSpatializationViewModel
 
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = strwsdir(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = """" & TempScriptspath & "DS_module_script.r"""
                 newProc.Start()
                 newProc.WaitForExit()
@@ -1084,8 +1084,8 @@ Public Class DataSpatializationViewModel
 
 
     Public Sub ReadFileInTime()
-        Dim savedtime As DateTime = DateTime.Now
-        savedtime = savedtime.AddSeconds(1)
+        Dim nextRead As DateTime = DateTime.Now
+        nextRead = nextRead.AddSeconds(1)
         ' Polls until the run ends (mIsNotCreating back to True) or a stop is requested. The next
         ' read time advances one second from the previous target, so reads stay at one-second
         ' steps. A failed read, for example while R holds the log, is ignored and retried on the
@@ -1094,7 +1094,7 @@ Public Class DataSpatializationViewModel
             If mkillProcess = True Then
                 Exit While
             End If
-            If DateTime.Now > savedtime Then
+            If DateTime.Now > nextRead Then
                 'read file
                 Dim fileout As String = IO.Path.Combine(IO.Path.GetDirectoryName(OUTPUTPATH), "spatialization.log")
                 If IO.File.Exists(fileout) Then
@@ -1104,7 +1104,7 @@ Public Class DataSpatializationViewModel
 
                     End Try
                 End If
-                savedtime = savedtime.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
     End Sub
@@ -1153,19 +1153,19 @@ Public Class DataSpatializationViewModel
     End Function
 
     Function OpenDirectory(ByVal defaultpath As String) As String
-        Dim openFD As New FolderBrowserDialog
-        With openFD
+        Dim folderFD As New FolderBrowserDialog
+        With folderFD
             .Description = "Output Directory"
         End With
-        If openFD.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Return openFD.SelectedPath
+        If folderFD.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+            Return folderFD.SelectedPath
         End If
         Return defaultpath
     End Function
 
     Function SaveAs(ByVal defaultpath As String) As String
-        Dim openFD As New SaveFileDialog
-        With openFD
+        Dim saveFD As New SaveFileDialog
+        With saveFD
             .AddExtension = True
             .DefaultExt = "dsx"
             .Filter = "RS Database (*.dsx) + text file (*.dst)|*.dsx" _
@@ -1175,8 +1175,8 @@ Public Class DataSpatializationViewModel
             .Title = "RS GIS CSV import - Save dataset as"
         End With
 
-        If openFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
-            Return openFD.FileName
+        If saveFD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+            Return saveFD.FileName
         End If
         Return defaultpath
     End Function
@@ -1209,12 +1209,12 @@ Public Class DataSpatializationViewModel
                 Using (cmd)
                     cmd.CommandText = "SELECT * FROM " & System.IO.Path.GetFileName(dbffile)
                     conn.Open()
-                    Dim atabledata As New DataTable
+                    Dim table As New DataTable
                     ' Only the column names are used; they become the selectable station-name
                     ' fields.
-                    atabledata.Load(cmd.ExecuteReader)
-                    For xyz = 0 To atabledata.Columns.Count - 1
-                        lstAtt.Add(atabledata.Columns(xyz).ColumnName)
+                    table.Load(cmd.ExecuteReader)
+                    For i = 0 To table.Columns.Count - 1
+                        lstAtt.Add(table.Columns(i).ColumnName)
                     Next
                 End Using
             End Using

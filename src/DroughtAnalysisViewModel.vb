@@ -111,12 +111,12 @@ Public Class DroughtAnalysisViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim SPIprocesses() As Process = {newProc}
+            Dim processes() As Process = {newProc}
             ' The Kill has its own Try, so a process that has already exited or cannot be ended
             ' does not skip setting mkillProcess.
-            For i As Integer = 0 To SPIprocesses.Length - 1
+            For i As Integer = 0 To processes.Length - 1
                 Try
-                    SPIprocesses(i).Kill()
+                    processes(i).Kill()
                 Catch ex As Exception
 
                 End Try

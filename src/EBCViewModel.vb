@@ -465,21 +465,21 @@ Public Class EBCViewModel : Inherits ViewModelBase
 
 
             ' GetTempPath ends with a separator, so file names are appended directly.
-            Dim rfolder As String = System.IO.Path.GetTempPath()
+            Dim tempFolder As String = System.IO.Path.GetTempPath()
             Dim currentfolder As String = IO.Directory.GetCurrentDirectory
             Try
                 ' The append argument is False, so each run overwrites the scripts in the temp folder.
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "functions.r", My.Resources.functions, False)
+                My.Computer.FileSystem.WriteAllBytes(tempFolder & "functions.r", My.Resources.functions, False)
 
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "EBC.r", My.Resources.EBC, False)
+                My.Computer.FileSystem.WriteAllBytes(tempFolder & "EBC.r", My.Resources.EBC, False)
 
-                My.Computer.FileSystem.WriteAllBytes(rfolder & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+                My.Computer.FileSystem.WriteAllBytes(tempFolder & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
                 Dim fileEncoding As System.Text.Encoding = New System.Text.UTF8Encoding(False)
                 ' UTF-8 is written without a byte-order mark, so the first variable name is not
                 ' prefixed by BOM bytes. Paths are wrapped in double quotes so values with spaces stay
                 ' single values.
-                Using writer As IO.StreamWriter = New IO.StreamWriter(rfolder & ".Renviron", False, fileEncoding)
+                Using writer As IO.StreamWriter = New IO.StreamWriter(tempFolder & ".Renviron", False, fileEncoding)
                     writer.WriteLine("MNT_FILENAME=""" & MNTFILENAME & """")
                     writer.WriteLine("SBV_FILENAME=""" & SBVFILENAME & """")
                     ' Validations has already ensured the index is not -1.
@@ -518,11 +518,11 @@ Public Class EBCViewModel : Inherits ViewModelBase
                     ' Rscript is started with the temp folder as its working directory, so that R
                     ' reads the .Renviron written there at startup. This must happen before Start. The
                     ' original directory is restored after the run.
-                    IO.Directory.SetCurrentDirectory(rfolder)
+                    IO.Directory.SetCurrentDirectory(tempFolder)
                     newProc = New Process()
                     newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                     newProc.StartInfo.FileName = files(0)
-                    newProc.StartInfo.Arguments = """" & rfolder & "EBC.r"""
+                    newProc.StartInfo.Arguments = """" & tempFolder & "EBC.r"""
                     newProc.Start()
                     newProc.WaitForExit()
                     newProc.Dispose()
@@ -647,9 +647,7 @@ Public Class EBCViewModel : Inherits ViewModelBase
             If mkillProcess = True Then
                 Exit Do
             End If
-            Dim tt As Integer = DateTime.Compare(DateTime.Now, nextRead)
-
-            If tt > 0 Then
+            If DateTime.Compare(DateTime.Now, nextRead) > 0 Then
                 ' The progress log is named after the subbasin file and the height limit. For
                 ' example, "basins.shp" with 400 gives OUTPUTNAME\basins_400EBC.log. This is a
                 ' different file from the EBC.log read after the run.
@@ -670,11 +668,7 @@ Public Class EBCViewModel : Inherits ViewModelBase
         OpenFileDialog.Filter = "TIFF file (*.tif)|*.tif|GRID file (*.grd)|*.grd|BITMAP file (*.bmp)|*.bmp|DAT file (*.dat)|*.dat|GIF file (*.gif)|*.gif|IMAGE file (*.img)|*.img|ASCII file (*.asc)|*.asc|ASCII file (*.txt)|*.txt|XYZ file (*.xyz)|*.xyz|CSV file (*.csv)|*.csv|All Files (*.*)|*.*"
         OpenFileDialog.FilterIndex = 0
         OpenFileDialog.Title = "RS GIS - Open File"
-
-        ' The dialog result is compared as an unsigned value against OK. Any other result keeps
-        ' the previous path.
-        Dim b As UInteger = CType(OpenFileDialog.ShowDialog(), UInteger) 'Convert the type
-        If b = CUInt(Windows.Forms.DialogResult.OK) Then
+        If OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Return OpenFileDialog.FileName
         Else
             Return defaultfile
@@ -695,8 +689,7 @@ Public Class EBCViewModel : Inherits ViewModelBase
         OpenFileDialog.FilterIndex = 0
         OpenFileDialog.Title = "RS GIS - Open File"
 
-        Dim b As UInteger = CType(OpenFileDialog.ShowDialog(), UInteger) 'Convert the type
-        If b = CUInt(Windows.Forms.DialogResult.OK) Then
+        If OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Return OpenFileDialog.FileName
         Else
             Return defaultfile
@@ -711,7 +704,7 @@ Public Class EBCViewModel : Inherits ViewModelBase
     ''' <returns>The name oif the fields of the dbf</returns>
     Private Function CheckFields(ByVal file As String) As List(Of String)
 
-        Dim xzz As New List(Of String)
+        Dim fields As New List(Of String)
         ' The column list is read from the .dbf next to the shapefile. For example,
         ' C:\data\basins.shp gives C:\data\basins.dbf. A missing .dbf yields an empty list.
         file = IO.Path.GetDirectoryName(file) & "\" & IO.Path.GetFileNameWithoutExtension(file) & ".dbf"
@@ -724,13 +717,13 @@ Public Class EBCViewModel : Inherits ViewModelBase
             IO.File.Copy(file, rdbf, True)
 
             ' http://www.connectionstrings.com/textfile-dsn/
-            Dim Str As OleDbConnectionStringBuilder = New OleDbConnectionStringBuilder()
-            Str.DataSource = IO.Path.GetDirectoryName(rdbf)
-            Str.Provider = "Microsoft.Jet.OLEDB.4.0"
-            Str.Add("Extended Properties", "dBase III")
+            Dim builder As OleDbConnectionStringBuilder = New OleDbConnectionStringBuilder()
+            builder.DataSource = IO.Path.GetDirectoryName(rdbf)
+            builder.Provider = "Microsoft.Jet.OLEDB.4.0"
+            builder.Add("Extended Properties", "dBase III")
 
             Using connection As OleDbConnection = New OleDbConnection()
-                connection.ConnectionString = Str.ConnectionString
+                connection.ConnectionString = builder.ConnectionString
                 Using command As OleDbCommand = New OleDbCommand()
                     command.Connection = connection
                     ' All rows are loaded, but only the column names are returned.
@@ -739,12 +732,12 @@ Public Class EBCViewModel : Inherits ViewModelBase
                     Dim table As DataTable = New DataTable
                     table.Load(command.ExecuteReader())
                     For i As Integer = 0 To table.Columns.Count - 1
-                        xzz.Add(table.Columns(i).ColumnName)
+                        fields.Add(table.Columns(i).ColumnName)
                     Next
                 End Using
             End Using
         End If
-        Return xzz
+        Return fields
     End Function
 
     Private Function CanHelp(ByVal param As Object) As Boolean

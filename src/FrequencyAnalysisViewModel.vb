@@ -655,15 +655,15 @@ Public Class FrequencyAnalysisViewModel
             End If
 
             '' run
-            Dim myRSISext() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
-            If myRSISext.Length > 0 Then
+            Dim files() = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            If files.Length > 0 Then
                 ' The working directory is process-wide. It is switched to the temp folder for the run
                 ' and set back to tempCurrent afterwards.
                 System.IO.Directory.SetCurrentDirectory(temp)
                 newProc = New Process()
 
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = myRSISext(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = """" & temp & "Frequency_Analysis_script.r"" --vanilla"
 
                 newProc.Start()

@@ -337,16 +337,16 @@ Public Class HypsometricCurveViewModel
                 Catch ex As Exception
                 End Try
             End If
-            Dim RSrcriptExe() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe",
+            Dim files() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe",
                                                    SearchOption.AllDirectories)
 
-            If RSrcriptExe.Length > 0 Then
+            If files.Length > 0 Then
                 ' The current directory is process-wide. It points at the temp folder only while the
                 ' script runs and is restored afterwards.
                 Directory.SetCurrentDirectory(pathRfiles)
                 newProc = New System.Diagnostics.Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = RSrcriptExe(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = """" & pathRfiles & "Hypsometric_Curve_Computing_script.r" & """"
                 newProc.Start()
                 ' Blocks this background task until Rscript ends. Killing it from Close also ends the

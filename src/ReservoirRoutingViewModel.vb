@@ -83,13 +83,13 @@ Public Class ReservoirRoutingViewModel
     ''' True.
     ''' </summary>
     Public Function Close() As Boolean
-        Dim allDRASW_Processes() As Process
+        Dim processes() As Process
         Try
             Dim i As Integer
-            allDRASW_Processes = {newProc}
-            For i = 0 To allDRASW_Processes.Length - 1
+            processes = {newProc}
+            For i = 0 To processes.Length - 1
                 Try
-                    allDRASW_Processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
+                    processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
                 Catch ex As Exception
                 End Try
 

@@ -326,15 +326,15 @@ Public Class Shp2CrdViewModel
 
             'launch the process*****
             ' Searches RFolder and all of its subfolders, and uses the first Rscript.exe found.
-            Dim rptfiles() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
-            If rptfiles.Length > 0 Then
+            Dim files() As String = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
+            If files.Length > 0 Then
                 ' The script runs with the temp folder as its working directory, the same folder the
                 ' .r and .Renviron files were written to. The previous directory is restored after the
                 ' script exits.
                 System.IO.Directory.SetCurrentDirectory(applocation)
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                newProc.StartInfo.FileName = rptfiles(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = """" & applocation & "Shp2Crd_module_script.r"""
 
                 newProc.Start()

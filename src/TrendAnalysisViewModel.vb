@@ -69,11 +69,11 @@ Public Class TrendAnalysisViewModel
         Try
             ' This ends newProc, the run this screen started. A Kill that fails, for example
             ' because the process has already exited, is swallowed so mkillProcess is still set.
-            Dim procname() = {newProc}
+            Dim processes() = {newProc}
 
-            For position = 0 To procname.Length - 1
+            For position = 0 To processes.Length - 1
                 Try
-                    procname(position).Kill()
+                    processes(position).Kill()
                 Catch ex As Exception
 
                 End Try
@@ -656,10 +656,10 @@ Public Class TrendAnalysisViewModel
             ' Run r scrpt
 
             'Check for Rcript.exe
-            Dim resultsFiles As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
+            Dim files As String() = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
             Dim exitcode As Integer
 
-            If resultsFiles.Length > 0 Then
+            If files.Length > 0 Then
 
                 ' The current directory is process-wide. It is restored after Rscript exits, or by
                 ' the Catch below when the run fails.
@@ -668,7 +668,7 @@ Public Class TrendAnalysisViewModel
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
 
-                newProc.StartInfo.FileName = resultsFiles(0)
+                newProc.StartInfo.FileName = files(0)
                 newProc.StartInfo.Arguments = """" & dataPath & "Trend_Analysis_script.r"" --vanilla"
                 newProc.Start()
                 ' This blocks the background task until R finishes. A run ended by Close returns here
