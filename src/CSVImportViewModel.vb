@@ -336,10 +336,10 @@ Public Class CSVImportViewModel
         mIsNotCreating = False
         Me.RaisePropertyChanged("IsCreating")
         ' The log poller and the R run start as two independent tasks; the poller ends when
-        ' CreateDataSpatial sets mIsNotCreating back to True.
+        ' CreateCSVImport sets mIsNotCreating back to True.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
 
-        Task.Factory.StartNew(AddressOf CreateDataSpatial)
+        Task.Factory.StartNew(AddressOf CreateCSVImport)
     End Sub
 
 #End Region
@@ -415,7 +415,7 @@ Public Class CSVImportViewModel
     ''' Runs on a background task and blocks it until Rscript exits. Every exit path must reset
     ''' mIsNotCreating, or Create stays disabled and the poller never stops.
     ''' </summary>
-    Public Sub CreateDataSpatial()
+    Public Sub CreateCSVImport()
         ResultsString = ""
         Dim validator As String = Validations()
         If validator <> String.Empty Then

@@ -140,38 +140,38 @@ Public Class DataFillingViewModel
         If (dlg.ShowDialog() = Windows.Forms.DialogResult.OK) Then
             ' The file's text is tried as a document location by Load and then parsed as markup by
             ' LoadXml. The file is rejected only when both throw.
-            Dim sourceDir As String = My.Computer.FileSystem.ReadAllText(dlg.FileName)
+            Dim inputText As String = My.Computer.FileSystem.ReadAllText(dlg.FileName)
             Dim xmlDoc As New XmlDocument
             ' With no resolver, external DTDs and entities are not fetched while loading.
             xmlDoc.XmlResolver = Nothing
             Try
-                xmlDoc.Load(sourceDir)
+                xmlDoc.Load(inputText)
             Catch ex As Exception
                 Try
-                    xmlDoc.LoadXml(sourceDir)
+                    xmlDoc.LoadXml(inputText)
                 Catch ex2 As Exception
                     MsgBox("The file is not valid.")
                     Return
                 End Try
             End Try
 
-            Dim strValue As String = "/DataFilling/StationFileName"
+            Dim nodePath As String = "/DataFilling/StationFileName"
             ' Only the first matching element is used. A missing element leaves the current value
             ' unchanged.
-            Dim nodes As XmlNodeList = xmlDoc.SelectNodes(strValue)
+            Dim nodes As XmlNodeList = xmlDoc.SelectNodes(nodePath)
             If nodes.Count <> 0 Then
                 STATIONFILENAME = nodes.Item(0).InnerText
                 If IO.File.Exists(STATIONFILENAME) Then InitializeStationTable()
             End If
 
-            strValue = "/DataFilling/InputFolderName"
-            nodes = xmlDoc.SelectNodes(strValue)
+            nodePath = "/DataFilling/InputFolderName"
+            nodes = xmlDoc.SelectNodes(nodePath)
             If nodes.Count <> 0 Then
                 INPUTFOLDERNAME = nodes.Item(0).InnerText
             End If
 
-            strValue = "/DataFilling/OutputFolderName"
-            nodes = xmlDoc.SelectNodes(strValue)
+            nodePath = "/DataFilling/OutputFolderName"
+            nodes = xmlDoc.SelectNodes(nodePath)
             If nodes.Count <> 0 Then
                 OUTPUTPATH = nodes.Item(0).InnerText
             End If
@@ -201,21 +201,21 @@ Public Class DataFillingViewModel
 
         'Show the Save File dialog. If the user clicks OK, save the 
         'configuration to the chosen file.
-        Dim sourceDir As String
+        Dim fileName As String
         If (dlg.ShowDialog() = Windows.Forms.DialogResult.OK) Then
-            sourceDir = dlg.FileName
+            fileName = dlg.FileName
 
         Else
             Return
         End If
 
-        If Not (sourceDir.Equals("")) Then
+        If Not (fileName.Equals("")) Then
             Dim settings As New XmlWriterSettings
             settings.Indent = True
 
             ' Disposing the writer closes the open DataFilling element and the document. An
             ' existing file is overwritten.
-            Using writer As XmlWriter = XmlWriter.Create(sourceDir, settings)
+            Using writer As XmlWriter = XmlWriter.Create(fileName, settings)
                 writer.WriteStartDocument()
                 writer.WriteStartElement("DataFilling")
 
@@ -295,10 +295,10 @@ Public Class DataFillingViewModel
         RaisePropertyChanged("IsCreating")
 
         ' Two worker tasks run side by side. This one polls DF.log, and the other runs Rscript and
-        ' blocks. The poller stops when CreateDataSpatial sets mIsNotCreating back to True or when
+        ' blocks. The poller stops when CreateDataFilling sets mIsNotCreating back to True or when
         ' Close sets mkillProcess.
         Task.Factory.StartNew(AddressOf ReadFileInTime)
-        Task.Factory.StartNew(AddressOf CreateDataSpatial)
+        Task.Factory.StartNew(AddressOf CreateDataFilling)
 
     End Sub
 
@@ -423,10 +423,10 @@ Public Class DataFillingViewModel
     End Sub
 
     '''''''''''''''' MAIN PROCESS
-    Public Sub CreateDataSpatial()
+    Public Sub CreateDataFilling()
         ResultsString = ""
 
-        Dim lastresultFile As String
+        Dim logFile As String
         Dim validMessage As String = Validations()
         If (validMessage <> String.Empty) Then
             ValidationMessage = validMessage
@@ -467,25 +467,25 @@ Public Class DataFillingViewModel
                 End Using
                 ' The previous run's log is deleted first so the poller and the final read only show
                 ' this run's output. A failed delete is ignored and the old text may appear.
-                lastresultFile = OUTPUTPATH + "\DF.log"
-                If (IO.File.Exists(lastresultFile)) Then
+                logFile = OUTPUTPATH + "\DF.log"
+                If (IO.File.Exists(logFile)) Then
                     Try
-                        IO.File.Delete(lastresultFile)
+                        IO.File.Delete(logFile)
                     Catch ex As Exception
                     End Try
                 End If
 
                 ' A stations file typed in, or loaded before it existed, has no table yet.
                 If mSTATIONTABLE Is Nothing Then InitializeStationTable()
-                Dim mSTATIONDATASET As New DataSet()
+                Dim stationDataSet As New DataSet()
                 ' A DataTable can belong to only one DataSet at a time. It is removed again after
                 ' writing, otherwise the Tables.Add on the next run would throw.
-                mSTATIONDATASET.Tables.Add(mSTATIONTABLE)
+                stationDataSet.Tables.Add(mSTATIONTABLE)
                 ' WRITE DATASET
                 Using writer As StreamWriter = New StreamWriter(tempdir & "selected_stations.xml", False)
-                    mSTATIONDATASET.WriteXml(writer)
+                    stationDataSet.WriteXml(writer)
                 End Using
-                mSTATIONDATASET.Tables.Remove(mSTATIONTABLE)
+                stationDataSet.Tables.Remove(mSTATIONTABLE)
 
                 Dim files = System.IO.Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", System.IO.SearchOption.AllDirectories)
                 'search if exists Rscript.exe in Folder, the one that is started
@@ -506,8 +506,8 @@ Public Class DataFillingViewModel
                     Dim ExitCode = newProc.ExitCode
                     newProc.Dispose()
 
-                    If (IO.File.Exists(lastresultFile)) Then
-                        ResultsString = IO.File.ReadAllText(lastresultFile)
+                    If (IO.File.Exists(logFile)) Then
+                        ResultsString = IO.File.ReadAllText(logFile)
                     End If
                     ' A non-zero exit code is appended after the log text, or alone without a log
                     ' file.
@@ -559,23 +559,23 @@ Public Class DataFillingViewModel
     ''' that fails, for example while R holds the file, keeps the previous text.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim lastresultFile As String
-        Dim nextsecond As Date = Date.Now
-        nextsecond = nextsecond.AddSeconds(1)
+        Dim logFile As String
+        Dim nextRead As Date = Date.Now
+        nextRead = nextRead.AddSeconds(1)
         While Not mIsNotCreating
             If (mkillProcess) Then
                 Exit While
             End If
-            If (Date.Compare(Date.Now, nextsecond) > 0) Then
-                lastresultFile = OUTPUTPATH & "\DF.log"
-                If (IO.File.Exists(lastresultFile)) Then
+            If (Date.Compare(Date.Now, nextRead) > 0) Then
+                logFile = OUTPUTPATH & "\DF.log"
+                If (IO.File.Exists(logFile)) Then
                     Try
-                        ResultsString = IO.File.ReadAllText(lastresultFile)
+                        ResultsString = IO.File.ReadAllText(logFile)
                     Catch ex As Exception
                     End Try
                 End If
                 ' The deadline advances from the previous deadline, not from the current time.
-                nextsecond = nextsecond.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
     End Sub

@@ -588,8 +588,8 @@ Public Class DroughtAnalysisViewModel
         Return True
     End Function
     Private Sub OpenInput(ByVal param As Object)
-        Dim mIE As New TeREsA.ImportExport
-        INPUTPATH = mIE.OpenDirectory(INPUTPATH)
+        Dim importExport As New TeREsA.ImportExport
+        INPUTPATH = importExport.OpenDirectory(INPUTPATH)
     End Sub
     Public ReadOnly Property OpenOutputCommand As System.Windows.Input.ICommand
         Get
@@ -600,8 +600,8 @@ Public Class DroughtAnalysisViewModel
         Return True
     End Function
     Private Sub OpenOutput(ByVal param As Object)
-        Dim mIE As New TeREsA.ImportExport
-        OUTPUTPATH = mIE.OpenDirectory(OUTPUTPATH)
+        Dim importExport As New TeREsA.ImportExport
+        OUTPUTPATH = importExport.OpenDirectory(OUTPUTPATH)
     End Sub
 
     Public ReadOnly Property OpenCOORDFILECommand As System.Windows.Input.ICommand
@@ -853,15 +853,13 @@ Public Class DroughtAnalysisViewModel
     ''' change.
     ''' </summary>
     Public Function OpenFile_csv(defaultfile As String) As String
-        Dim modalResult As Boolean?
         Dim openFileDialog As New System.Windows.Forms.OpenFileDialog()
         openFileDialog.AddExtension = True
         openFileDialog.Filter = "CSV file |*.csv|Data file |*.dat|All Files (*.*) |*.*"
         openFileDialog.FilterIndex = 0
         openFileDialog.Title = "Open Coordinates File"
 
-        modalResult = (openFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK)
-        If (modalResult = True) Then
+        If openFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             Return openFileDialog.FileName
         Else
             Return defaultfile
@@ -869,15 +867,13 @@ Public Class DroughtAnalysisViewModel
     End Function
 
     Public Function OpenFile_shp(defaultfile As String) As String
-        Dim modalResult As Boolean?
         Dim openFileDialog As New System.Windows.Forms.OpenFileDialog()
         openFileDialog.AddExtension = True
         openFileDialog.Filter = "Shape format |*.shp|Index format |*.shx|Attribute format |*.dbf|All Files (*.*) |*.*"
         openFileDialog.FilterIndex = 0
         openFileDialog.Title = "Open ShapeFile"
 
-        modalResult = (openFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK)
-        If (modalResult = True) Then
+        If openFileDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             Return openFileDialog.FileName
         Else
             Return defaultfile
@@ -891,13 +887,13 @@ Public Class DroughtAnalysisViewModel
     ''' retried on the next tick.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim auxDateTime As DateTime = Now
-        auxDateTime = auxDateTime.AddSeconds(1)
+        Dim nextRead As DateTime = Now
+        nextRead = nextRead.AddSeconds(1)
         While Not mIsNotCreating
             ' Close sets this flag to stop polling even when a run is still marked active.
             If mkillProcess Then Exit While
 
-            If DateTime.Compare(DateTime.Now, auxDateTime) > 0 Then
+            If DateTime.Compare(DateTime.Now, nextRead) > 0 Then
                 Dim LogFile As String = OUTPUTPATH + "\Drought_Analysis.log"
                 If File.Exists(LogFile) Then
                     Try
@@ -906,7 +902,7 @@ Public Class DroughtAnalysisViewModel
 
                     End Try
                 End If
-                auxDateTime = auxDateTime.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
     End Sub

@@ -737,9 +737,7 @@ Public Class FrequencyAnalysisViewModel
         openFileDialog1.FilterIndex = 0
         openFileDialog1.Title = "RS GIS - Open File"
 
-        Dim DialogResult As Forms.DialogResult = openFileDialog1.ShowDialog()
-
-        If DialogResult = Forms.DialogResult.OK Then
+        If openFileDialog1.ShowDialog() = Forms.DialogResult.OK Then
             Return openFileDialog1.FileName
         Else
             '' no file selected. Place defaultfile
@@ -761,9 +759,7 @@ Public Class FrequencyAnalysisViewModel
         openFileDialog1.FilterIndex = 0
         openFileDialog1.Title = "RS GIS - Open File"
 
-        Dim DialogResult As Forms.DialogResult = openFileDialog1.ShowDialog()
-
-        If DialogResult = Forms.DialogResult.OK Then
+        If openFileDialog1.ShowDialog() = Forms.DialogResult.OK Then
             Return openFileDialog1.FileName
         Else
             '' no file selected. Place defaultfile
@@ -780,8 +776,8 @@ Public Class FrequencyAnalysisViewModel
     ''' time.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim endTime As DateTime = DateTime.Now
-        endTime = endTime.AddSeconds(1)
+        Dim nextRead As DateTime = DateTime.Now
+        nextRead = nextRead.AddSeconds(1)
         While Not mIsNotCreating
             '' ********** Kill task
             If mkillProcess Then
@@ -789,7 +785,7 @@ Public Class FrequencyAnalysisViewModel
             End If
 
             '' ******** Read local results file every second
-            If DateTime.Now > endTime Then
+            If DateTime.Now > nextRead Then
                 ' Same file as the log in FrequencyAnalysisTimeSeries, since Windows file names
                 ' are not case-sensitive.
                 Dim path_log As String = OUTPUTPATH & "\frequency_analysis.log"
@@ -802,7 +798,7 @@ Public Class FrequencyAnalysisViewModel
 
                     End Try
                 End If
-                endTime = endTime.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
 

@@ -269,10 +269,10 @@ Public Class HypsometricCurveViewModel
         Return True
     End Function
     Private Sub OpenINPUTFILE(ByVal param As Object)
-        Dim filen As String = Me.OpenFile_csv(INPUTFILENAME)
+        Dim newFile As String = Me.OpenFile_csv(INPUTFILENAME)
         ' Assigns only on change, which avoids a needless change notification.
-        If INPUTFILENAME <> filen Then
-            INPUTFILENAME = filen
+        If INPUTFILENAME <> newFile Then
+            INPUTFILENAME = newFile
         End If
     End Sub
 
@@ -328,12 +328,12 @@ Public Class HypsometricCurveViewModel
                 oFile_Renviron.WriteLine("altitude_col = " & """" & Column_Elevation & """")
             End Using
 
-            Dim RESULTS_FILE As String = OUTPUTPATH & "\Hypsometric_Curve.log"
+            Dim logFile As String = OUTPUTPATH & "\Hypsometric_Curve.log"
             ' Removes the previous run's log so it is not shown as this run's result. A failed delete
             ' is ignored.
-            If File.Exists(RESULTS_FILE) = True Then
+            If File.Exists(logFile) = True Then
                 Try
-                    File.Delete(RESULTS_FILE)
+                    File.Delete(logFile)
                 Catch ex As Exception
                 End Try
             End If
@@ -356,8 +356,8 @@ Public Class HypsometricCurveViewModel
                 newProc.Dispose()
 
 
-                If File.Exists(RESULTS_FILE) = True Then
-                    ResultsString = File.ReadAllText(RESULTS_FILE)
+                If File.Exists(logFile) = True Then
+                    ResultsString = File.ReadAllText(logFile)
                 End If
                 ' A nonzero exit code is reported also when the script wrote no log.
                 If (ExitCode <> 0) Then
@@ -401,25 +401,25 @@ Public Class HypsometricCurveViewModel
     End Function
 
     Public Sub ReadFileInTime()
-        Dim final As DateTime = DateTime.Now
-        final = final.AddSeconds(1)
+        Dim nextRead As DateTime = DateTime.Now
+        nextRead = nextRead.AddSeconds(1)
         ' Runs until HypsometricCurve resets mIsNotCreating or Close sets mkillProcess. About once
         ' a second it copies the log into ResultsString so the view shows progress.
         While mIsNotCreating = False
             If mkillProcess Then
                 Exit While
             End If
-            If DateTime.Compare(DateTime.Now, final) > 0 Then
-                Dim RESULTS_FILE As String = OUTPUTPATH & "\Hypsometric_Curve.log"
-                If File.Exists(RESULTS_FILE) = True Then
+            If DateTime.Compare(DateTime.Now, nextRead) > 0 Then
+                Dim logFile As String = OUTPUTPATH & "\Hypsometric_Curve.log"
+                If File.Exists(logFile) = True Then
                     ' Read failures, for example while the script holds the file, are ignored and
                     ' retried on the next tick.
                     Try
-                        ResultsString = File.ReadAllText(RESULTS_FILE)
+                        ResultsString = File.ReadAllText(logFile)
                     Catch ex As Exception
                     End Try
                 End If
-                final = final.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
 
         End While
@@ -430,11 +430,11 @@ Public Class HypsometricCurveViewModel
     ''' shares the input file's base name. When that file is missing, only "[Index]" is returned.
     ''' </summary>
     Private Function CheckFields(dbfFile As String) As List(Of String)
-        Dim filelist As New List(Of String)
-        filelist.Add("[Index]")
+        Dim fields As New List(Of String)
+        fields.Add("[Index]")
         dbfFile = Path.GetDirectoryName(dbfFile) & "\" & Path.GetFileNameWithoutExtension(dbfFile) & ".dbf"
         If File.Exists(dbfFile) = False Then
-            Return filelist
+            Return fields
         End If
 
         ' The table is copied to a fixed temp name and queried there, and any earlier copy is
@@ -453,11 +453,11 @@ Public Class HypsometricCurveViewModel
                 ' The whole table is loaded just to read its column names.
                 dt.Load(cmd.ExecuteReader())
                 For cc As Integer = 0 To dt.Columns.Count - 1
-                    filelist.Add(dt.Columns(cc).ColumnName)
+                    fields.Add(dt.Columns(cc).ColumnName)
                 Next
             End Using
         End Using
-        Return filelist
+        Return fields
     End Function
 
     Public Function OpenFile_csv(ByVal defaultfile As String) As String
@@ -467,8 +467,7 @@ Public Class HypsometricCurveViewModel
 
         ofd.FilterIndex = 0
         ofd.Title = "DEM - Open File"
-        Dim rest = ofd.ShowDialog()
-        If rest = Forms.DialogResult.OK Then
+        If ofd.ShowDialog() = Forms.DialogResult.OK Then
             Return ofd.FileName
         Else
             ' On cancel the current selection is kept.

@@ -406,8 +406,8 @@ Public Class IDFComputingViewModel
     End Function
 
     Private Sub OpenInput(ByVal param As Object)
-        Dim io As TeREsA.ImportExport = New ImportExport
-        INPUTNAME = io.OpenDirectory(INPUTNAME)
+        Dim importExport As New ImportExport
+        INPUTNAME = importExport.OpenDirectory(INPUTNAME)
     End Sub
 
     Public ReadOnly Property OpenOutputCommand() As ICommand
@@ -423,8 +423,8 @@ Public Class IDFComputingViewModel
     End Function
 
     Private Sub OpenOutput(ByVal param As Object)
-        Dim io As TeREsA.ImportExport = New ImportExport
-        OUTPUTNAME = io.OpenDirectory(OUTPUTNAME)
+        Dim importExport As New ImportExport
+        OUTPUTNAME = importExport.OpenDirectory(OUTPUTNAME)
     End Sub
 
     Public ReadOnly Property IDFCommand() As ICommand
@@ -487,20 +487,20 @@ Public Class IDFComputingViewModel
         Else
 
             '' all right... grab the interface and create the files rs_functions.R in %TEMP%\
-            Dim rs_functions_path As String = Path.GetTempPath()
+            Dim tempPath As String = Path.GetTempPath()
             '' save current dir
             Dim oldDir As String = Directory.GetCurrentDirectory()
             Try
                 ' GetTempPath ends with a separator, so plain concatenation gives a valid file path.
                 ' Both scripts are overwritten on every run.
-                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
+                My.Computer.FileSystem.WriteAllBytes(tempPath + "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
 
-                My.Computer.FileSystem.WriteAllBytes(rs_functions_path + "IDF_Computing_script.r", My.Resources.IDF_Computing_script, False)
+                My.Computer.FileSystem.WriteAllBytes(tempPath + "IDF_Computing_script.r", My.Resources.IDF_Computing_script, False)
 
 
                 ' Each value is written between double quotes exactly as entered, so a double quote
                 ' inside a path or separator would change the file's syntax.
-                Using outputFile As New StreamWriter(rs_functions_path + "IDFi.Renviron", False)
+                Using outputFile As New StreamWriter(tempPath + "IDFi.Renviron", False)
 
                     outputFile.WriteLine("inputDir = """ + INPUTNAME + """")
                     outputFile.WriteLine("outputDir = """ + OUTPUTNAME + """")
@@ -534,7 +534,7 @@ Public Class IDFComputingViewModel
 
                     ' This changes the current directory for the whole application while R runs. It is
                     ' restored after WaitForExit returns, or by the Catch below when the run fails.
-                    Directory.SetCurrentDirectory(rs_functions_path)
+                    Directory.SetCurrentDirectory(tempPath)
 
                     ''usgae  in cmd: Rscript script.R args1 args2
                     newProc = New Process
@@ -544,7 +544,7 @@ Public Class IDFComputingViewModel
                     newProc.StartInfo.FileName = path_Rscriptexe(0)
                     ' Text after the script path is passed to the script's own arguments, not to
                     ' Rscript's options.
-                    newProc.StartInfo.Arguments = """" + rs_functions_path + "IDF_Computing_script.r"" --vanilla"
+                    newProc.StartInfo.Arguments = """" + tempPath + "IDF_Computing_script.r"" --vanilla"
                     newProc.Start()
                     ' Blocks this background thread until R exits or is killed by Close.
                     newProc.WaitForExit()
@@ -631,9 +631,9 @@ Public Class IDFComputingViewModel
 
     Public Sub ReadFileInTime()
         '' Add start time 
-        Dim time As DateTime = DateTime.Now
+        Dim nextRead As DateTime = DateTime.Now
         '' Add one second
-        time = time.AddSeconds(1)
+        nextRead = nextRead.AddSeconds(1)
 
         '' Check the time until the computation ends or the process is killed
         While Not mIsNotCreating
@@ -644,7 +644,7 @@ Public Class IDFComputingViewModel
 
 
             '' If time of now pass to the assigned timer then  execute your code and add one second to the assigned timer.
-            If (DateTime.Now > time) Then
+            If (DateTime.Now > nextRead) Then
 
 
                 'Code the time jast passed the timer. 
@@ -656,7 +656,7 @@ Public Class IDFComputingViewModel
                     End Try
                 End If
 
-                time = time.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
 
         End While

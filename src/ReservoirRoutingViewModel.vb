@@ -151,8 +151,7 @@ Public Class ReservoirRoutingViewModel
     ''' key is missing or the resource is not an ImageSource, and that clears HelpImage.
     ''' </summary>
     Private Sub HelpImageComm(ByVal param As Object)
-        Dim image_source As String = param.ToString()
-        Me.HelpImage = TryCast(Application.Current.Resources(image_source), Windows.Media.ImageSource)
+        Me.HelpImage = TryCast(Application.Current.Resources(param.ToString()), Windows.Media.ImageSource)
     End Sub
 
     ''' <summary>
@@ -428,10 +427,8 @@ Public Class ReservoirRoutingViewModel
     ''' OUTPUTPATH is kept.
     ''' </summary>
     Private Sub OpenOutput(ByVal param As Object)
-        Dim o As New ImportExport()
-        Dim t As String = o.OpenDirectory(OUTPUTPATH)
-
-        OUTPUTPATH = t
+        Dim importExport As New ImportExport()
+        OUTPUTPATH = importExport.OpenDirectory(OUTPUTPATH)
     End Sub
 
     Public ReadOnly Property ReservoirRoutingCommand As System.Windows.Input.ICommand
@@ -666,7 +663,7 @@ Public Class ReservoirRoutingViewModel
     ''' ResultsString shows progress. It ends when the run finishes or when Close sets mkillProcess.
     ''' </summary>
     Sub ReadFileInTime()
-        Dim file1 As String
+        Dim logFile As String
         Dim NextRunTime As DateTime = DateTime.Now
         NextRunTime = NextRunTime.AddSeconds(1)
 
@@ -677,13 +674,13 @@ Public Class ReservoirRoutingViewModel
             End If
 
             If DateTime.Compare(DateTime.Now, NextRunTime) > 0 Then
-                file1 = OUTPUTPATH + "\Reservoir_Routing.log"
+                logFile = OUTPUTPATH + "\Reservoir_Routing.log"
 
-                If File.Exists(file1) Then
+                If File.Exists(logFile) Then
                     Try
                         ' A failed read, for example while the file is being written, is skipped
                         ' and retried on the next tick.
-                        ResultsString = File.ReadAllText(file1)
+                        ResultsString = File.ReadAllText(logFile)
                     Catch ex As Exception
                     End Try
 

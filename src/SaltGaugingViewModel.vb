@@ -249,9 +249,8 @@ Public Class SaltGaugingViewModel
     End Function
 
     Private Sub OpenOUTPUTDIR(ByVal param As Object)
-        Dim o As New ImportExport()
-        Dim t As String = o.OpenDirectory(OUTPUTDIR)
-        OUTPUTDIR = t
+        Dim importExport As New ImportExport()
+        OUTPUTDIR = importExport.OpenDirectory(OUTPUTDIR)
     End Sub
 
     Public ReadOnly Property OpenINPUTDIRCommand As System.Windows.Input.ICommand
@@ -265,9 +264,8 @@ Public Class SaltGaugingViewModel
     End Function
 
     Private Sub OpenINPUTDIR(ByVal param As Object)
-        Dim o As New ImportExport()
-        Dim t As String = o.OpenDirectory(INPUTDIR)
-        INPUTDIR = t
+        Dim importExport As New ImportExport()
+        INPUTDIR = importExport.OpenDirectory(INPUTDIR)
     End Sub
 
     Public ReadOnly Property OpenPARAMFILECommand As System.Windows.Input.ICommand
@@ -284,8 +282,7 @@ Public Class SaltGaugingViewModel
     ''' The dialog returns the current value on cancel, so PARAMFILE is unchanged then.
     ''' </summary>
     Private Sub OpenPARAMFILE(ByVal param As Object)
-        Dim t As String = OpenFile_param(PARAMFILE)
-        PARAMFILE = t
+        PARAMFILE = OpenFile_param(PARAMFILE)
     End Sub
 
     Private Function CanHelp(ByVal param As Object) As Boolean
@@ -300,8 +297,7 @@ Public Class SaltGaugingViewModel
     End Property
 
     Private Sub HelpImageComm(ByVal param As Object)
-        Dim image_source As String = param.ToString()
-        Me.HelpImage = TryCast(Application.Current.Resources(image_source), Windows.Media.ImageSource)
+        Me.HelpImage = TryCast(Application.Current.Resources(param.ToString()), Windows.Media.ImageSource)
     End Sub
 
     ''' <summary>
@@ -435,7 +431,7 @@ Public Class SaltGaugingViewModel
     ''' when the run finishes or when Close sets mkillProcess.
     ''' </summary>
     Sub ReadFileInTime()
-        Dim file1 As String
+        Dim logFile As String
         Dim NextRunTime As DateTime = DateTime.Now
         NextRunTime = NextRunTime.AddSeconds(1)
 
@@ -447,11 +443,11 @@ Public Class SaltGaugingViewModel
             End If
 
             If DateTime.Compare(DateTime.Now, NextRunTime) > 0 Then
-                file1 = OUTPUTDIR + "\SaltGauging.log"
+                logFile = OUTPUTDIR + "\SaltGauging.log"
 
-                If File.Exists(file1) Then
+                If File.Exists(logFile) Then
                     Try
-                        ResultsString = File.ReadAllText(file1)
+                        ResultsString = File.ReadAllText(logFile)
                     Catch ex As Exception
                     End Try
 

@@ -234,9 +234,9 @@ Public Class Shp2CrdViewModel
     End Function
 
     Private Sub OpenSHAPEFILE(ByVal param As Object)
-        Dim FILENAME = OpenFile_shp(SHAPEFILENAME)
-        If Not SHAPEFILENAME = FILENAME Then
-            SHAPEFILENAME = FILENAME
+        Dim newFile = OpenFile_shp(SHAPEFILENAME)
+        If Not SHAPEFILENAME = newFile Then
+            SHAPEFILENAME = newFile
         End If
     End Sub
 
@@ -251,9 +251,9 @@ Public Class Shp2CrdViewModel
     End Function
 
     Private Sub OpenDED(ByVal param As Object)
-        Dim FILENAME = OpenFile_dem(DEDFILENAME)
-        If Not DEDFILENAME = FILENAME Then
-            DEDFILENAME = FILENAME
+        Dim newFile = OpenFile_dem(DEDFILENAME)
+        If Not DEDFILENAME = newFile Then
+            DEDFILENAME = newFile
         End If
     End Sub
 
@@ -291,23 +291,23 @@ Public Class Shp2CrdViewModel
         End If
 
         'output file to check
-        Dim applocation As String = System.IO.Path.GetTempPath
+        Dim tempPath As String = System.IO.Path.GetTempPath
         Dim dircur As String = System.IO.Directory.GetCurrentDirectory()
         Try
             'load rscript
             'WRITE THE FILE INSIDE TEMPORARY FOLDERS FOR THE PRORGAM
             ' The bundled scripts are rewritten to the temp folder on every run, overwriting any
             ' earlier copies.
-            My.Computer.FileSystem.WriteAllBytes(applocation & "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
-            My.Computer.FileSystem.WriteAllBytes(applocation & "Shp2Crd_module_script.r", My.Resources.Shp2Crd_module_script, False)
-            My.Computer.FileSystem.WriteAllBytes(applocation & "DS_support_functions.r", My.Resources.DS_support_functions, False)
-            My.Computer.FileSystem.WriteAllBytes(applocation & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "interface_RS_functions.r", My.Resources.interface_RS_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "Shp2Crd_module_script.r", My.Resources.Shp2Crd_module_script, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "DS_support_functions.r", My.Resources.DS_support_functions, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
 
 
             ' Each line has the form key = "path". The DEM entry is written even when it is empty,
             ' because the elevation file is optional. For example, an OUTPUTPATH of C:\out\res.shp
             ' gives outputDir "C:\out" and outputName "res.shp".
-            Using writer As StreamWriter = New StreamWriter(applocation & "shp2crd.Renviron", False)
+            Using writer As StreamWriter = New StreamWriter(tempPath & "shp2crd.Renviron", False)
                 writer.WriteLine("fName.polygons = " & Chr(34) & SHAPEFILENAME & Chr(34))
                 writer.WriteLine("fName.elevation = " & Chr(34) & DEDFILENAME & Chr(34))
                 writer.WriteLine("outputDir = " & Chr(34) & System.IO.Path.GetDirectoryName(OUTPUTPATH) & Chr(34))
@@ -331,11 +331,11 @@ Public Class Shp2CrdViewModel
                 ' The script runs with the temp folder as its working directory, the same folder the
                 ' .r and .Renviron files were written to. The previous directory is restored after the
                 ' script exits.
-                System.IO.Directory.SetCurrentDirectory(applocation)
+                System.IO.Directory.SetCurrentDirectory(tempPath)
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 newProc.StartInfo.FileName = files(0)
-                newProc.StartInfo.Arguments = """" & applocation & "Shp2Crd_module_script.r"""
+                newProc.StartInfo.Arguments = """" & tempPath & "Shp2Crd_module_script.r"""
 
                 newProc.Start()
                 ' This blocks the worker thread until R exits.
@@ -388,13 +388,13 @@ Public Class Shp2CrdViewModel
     ''' mkillProcess.
     ''' </summary>
     Sub ReadFileInTime()
-        Dim wait_time As DateTime = Date.Now
-        wait_time = wait_time.AddSeconds(1)
+        Dim nextRead As DateTime = Date.Now
+        nextRead = nextRead.AddSeconds(1)
         While Not mIsNotCreating
             If mkillProcess Then
                 Exit While
             End If
-            If Date.Compare(Date.Now, wait_time) > 0 Then
+            If Date.Compare(Date.Now, nextRead) > 0 Then
                 Dim logfile As String = System.IO.Path.GetDirectoryName(OUTPUTPATH) & "\shp2crd.log"
                 If System.IO.File.Exists(logfile) Then
                     ' Read failures are ignored, for example while R still has the log open for
@@ -407,7 +407,7 @@ Public Class Shp2CrdViewModel
 
                 ' The next deadline is one second after the previous one, not after the current
                 ' time.
-                wait_time = wait_time.AddSeconds(1)
+                nextRead = nextRead.AddSeconds(1)
             End If
         End While
     End Sub
@@ -418,12 +418,9 @@ Public Class Shp2CrdViewModel
         openfile.Filter = "Terrain file (*.tif,*.csv,...)|*.tif;*.csv;*.xyz;*.txt |CSV file (*.csv)|*.csv|GRID file (*.grd)|*.grd|BITMAP file (*.bmp)|*.bmp|DAT file (*.dat)|*.dat|GIF file (*.gif)|*.gif|IMAGE file (*.img)|*.img|ASCII file (*.asc)|*.asc|ASCII file (*.txt)|*.txt|XYZ file (*.xyz)|*.xyz|All Files (*.*)|*.*"
         openfile.FilterIndex = 0
         openfile.Title = "RS GIS - Open File"
-        Dim ret As Integer
-        ret = openfile.ShowDialog()
-        ' 1 is DialogResult.OK. Cancel returns the value passed in, so the current selection is
-        ' kept.
-        Select Case ret
-            Case 1
+        ' Cancel returns the value passed in, so the current selection is kept.
+        Select Case openfile.ShowDialog()
+            Case Forms.DialogResult.OK
                 Return openfile.FileName
             Case Else
                 Return defaultfile
@@ -436,10 +433,8 @@ Public Class Shp2CrdViewModel
         openfile.Filter = "ESRI Shapefile (*.shp) |*.shp"
         openfile.FilterIndex = 0
         openfile.Title = "RS GIS - Open Shapefile"
-        Dim ret As Integer
-        ret = openfile.ShowDialog()
-        Select Case ret
-            Case 1
+        Select Case openfile.ShowDialog()
+            Case Forms.DialogResult.OK
                 Return openfile.FileName
             Case Else
                 Return defaultfile

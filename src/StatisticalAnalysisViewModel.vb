@@ -494,7 +494,7 @@ Public Class StatisticalAnalysisViewModel
     Public Sub StatisticalAnalysisTimeSeries()
         ResultsString = ""
 
-        Dim Result_File_String As String
+        Dim logFile As String
 
 
         ' A failed check must reset the flag too. Otherwise the poller keeps looping and the
@@ -508,15 +508,15 @@ Public Class StatisticalAnalysisViewModel
         End If
 
         ' GetTempPath ends with a backslash, so file names are appended without a separator.
-        Dim temp_scrip_path As String = System.IO.Path.GetTempPath()
+        Dim tempPath As String = System.IO.Path.GetTempPath()
         ' The current directory is process-wide. It is switched to the temp folder only while
         ' Rscript runs, so the script starts beside the files written above, and it is restored
         ' afterwards.
         Dim CurrentDirectory As String = System.IO.Directory.GetCurrentDirectory()
         Try
-            Dim lib_MELRARIO_file As String = temp_scrip_path & "MELRARIO_Lib.r"
-            Dim code_file As String = temp_scrip_path & "Statistical_Analysis_script.r"
-            Dim renview_file As String = temp_scrip_path & "Statistical_Analysisi.Renviron"
+            Dim lib_MELRARIO_file As String = tempPath & "MELRARIO_Lib.r"
+            Dim code_file As String = tempPath & "Statistical_Analysis_script.r"
+            Dim renviron_file As String = tempPath & "Statistical_Analysisi.Renviron"
 
 
             ' append is False, so each run replaces the files left by the previous run.
@@ -527,7 +527,7 @@ Public Class StatisticalAnalysisViewModel
 
             ' Each setting is written as name = "value", with the value placed between quotes exactly
             ' as entered.
-            Using sw As StreamWriter = New StreamWriter(renview_file, False)
+            Using sw As StreamWriter = New StreamWriter(renviron_file, False)
                 sw.WriteLine("inputDir = """ & INPUTPATH & """")
                 sw.WriteLine("outputDir = """ & OUTPUTPATH & """")
                 sw.WriteLine("sep.data = """ & CSV_SEP_DATA & """")
@@ -544,11 +544,11 @@ Public Class StatisticalAnalysisViewModel
 
             ' Any old log is deleted first, so neither the poller nor the final read shows a previous
             ' run. If the delete fails, the old text can appear until the script overwrites it.
-            Result_File_String = OUTPUTPATH & "\Statistical_Analysis.log"
+            logFile = OUTPUTPATH & "\Statistical_Analysis.log"
 
-            If System.IO.File.Exists(Result_File_String) Then
+            If System.IO.File.Exists(logFile) Then
                 Try
-                    System.IO.File.Delete(Result_File_String)
+                    System.IO.File.Delete(logFile)
                 Catch ex As Exception
 
                 End Try
@@ -559,13 +559,13 @@ Public Class StatisticalAnalysisViewModel
             Dim listOfRfiles() As String = Directory.GetFiles(My.Settings.RFolder, "Rscript.exe", SearchOption.AllDirectories)
             If listOfRfiles.Length > 0 Then
 
-                System.IO.Directory.SetCurrentDirectory(temp_scrip_path)
+                System.IO.Directory.SetCurrentDirectory(tempPath)
 
                 newProc = New System.Diagnostics.Process
 
                 newProc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                 newProc.StartInfo.FileName = listOfRfiles(0)
-                newProc.StartInfo.Arguments = """" & temp_scrip_path & "Statistical_Analysis_script.r"" --vanilla"
+                newProc.StartInfo.Arguments = """" & tempPath & "Statistical_Analysis_script.r"" --vanilla"
 
                 newProc.Start()
                 ' This blocks until Rscript ends, whether it finishes or is killed by Close.
@@ -575,8 +575,8 @@ Public Class StatisticalAnalysisViewModel
 
                 ' The log is read once more after exit, so the final text replaces whatever the poller
                 ' last showed. The exit code is appended also when no log exists.
-                If System.IO.File.Exists(Result_File_String) Then
-                    ResultsString = System.IO.File.ReadAllText(Result_File_String)
+                If System.IO.File.Exists(logFile) Then
+                    ResultsString = System.IO.File.ReadAllText(logFile)
                 End If
                 If ExitCode <> 0 Then
                     ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & ExitCode
@@ -607,34 +607,34 @@ Public Class StatisticalAnalysisViewModel
     'Return the string with the errors in the inputs. If no erros zero length string
     Private Function Validations() As String
 
-        Dim ValidationMessage As String = String.Empty
+        Dim message As String = String.Empty
 
         If INPUTPATH = "" Then
-            ValidationMessage = "You need to indicate a input folder."
-            Return ValidationMessage
+            message = "You need to indicate a input folder."
+            Return message
         End If
 
         If OUTPUTPATH = "" Then
-            ValidationMessage = "You need to indicate a output folder."
-            Return ValidationMessage
+            message = "You need to indicate a output folder."
+            Return message
         End If
 
         If CSV_SEP_DATA = "" Then
-            ValidationMessage = "You need to indicate a column separating character for the data."
-            Return ValidationMessage
+            message = "You need to indicate a column separating character for the data."
+            Return message
         End If
 
         If Column_Data = "" Then
-            ValidationMessage = "You need to indicate the column containing the data."
-            Return ValidationMessage
+            message = "You need to indicate the column containing the data."
+            Return message
         End If
 
         If Unit_Data = "" Then
-            ValidationMessage = "You need to indicate the units of the variable."
-            Return ValidationMessage
+            message = "You need to indicate the units of the variable."
+            Return message
         End If
 
-        Return ValidationMessage
+        Return message
 
     End Function
 
@@ -686,7 +686,7 @@ Public Class StatisticalAnalysisViewModel
     ''' script's progress.
     ''' </summary>
     Public Sub ReadFileInTime()
-        Dim Result_File_String As String
+        Dim logFile As String
         Dim NextTime As DateTime = DateTime.Now
         NextTime = NextTime.AddSeconds(1.0)
 
@@ -695,14 +695,14 @@ Public Class StatisticalAnalysisViewModel
             If mkillProcess Then Exit While
 
             If Date.Now > NextTime Then
-                Result_File_String = OUTPUTPATH _
+                logFile = OUTPUTPATH _
                                              + "\statistical_analysis.log"
 
-                If System.IO.File.Exists(Result_File_String) Then
+                If System.IO.File.Exists(logFile) Then
                     ' Read errors are ignored because the file may be locked while R writes it.
                     ' The next tick tries again.
                     Try
-                        ResultsString = System.IO.File.ReadAllText(Result_File_String)
+                        ResultsString = System.IO.File.ReadAllText(logFile)
 
                     Catch ex As Exception
 

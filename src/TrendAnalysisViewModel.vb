@@ -606,18 +606,18 @@ Public Class TrendAnalysisViewModel
         End If
 
         ' GetTempPath ends with a backslash, so file names can be appended directly.
-        Dim dataPath As String = Path.GetTempPath()
-        Dim originaPath As String = Directory.GetCurrentDirectory()
+        Dim tempPath As String = Path.GetTempPath()
+        Dim originalPath As String = Directory.GetCurrentDirectory()
         Try
 
             ' The scripts are rewritten from the embedded resources on every run, replacing any
             ' earlier copy in the temp folder.
-            My.Computer.FileSystem.WriteAllBytes(dataPath & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
-            My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Lib.r", My.Resources.Trend_Lib, False)
-            My.Computer.FileSystem.WriteAllBytes(dataPath & "Trend_Analysis_script.r", My.Resources.Trend_Analysis_script, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "MELRARIO_Lib.r", My.Resources.MELRARIO_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "Trend_Lib.r", My.Resources.Trend_Lib, False)
+            My.Computer.FileSystem.WriteAllBytes(tempPath & "Trend_Analysis_script.r", My.Resources.Trend_Analysis_script, False)
 
             '       Dump the contents into the Trend_Analysisi.Renviron file
-            Using sw As New StreamWriter(dataPath & "Trend_Analysisi.Renviron", False)
+            Using sw As New StreamWriter(tempPath & "Trend_Analysisi.Renviron", False)
 
                 ' Each value is written as key = "value", one per line, in the temp folder next to the
                 ' scripts. Rscript runs with that folder as its working directory.
@@ -663,13 +663,13 @@ Public Class TrendAnalysisViewModel
 
                 ' The current directory is process-wide. It is restored after Rscript exits, or by
                 ' the Catch below when the run fails.
-                Directory.SetCurrentDirectory(dataPath)
+                Directory.SetCurrentDirectory(tempPath)
 
                 newProc = New Process()
                 newProc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
 
                 newProc.StartInfo.FileName = files(0)
-                newProc.StartInfo.Arguments = """" & dataPath & "Trend_Analysis_script.r"" --vanilla"
+                newProc.StartInfo.Arguments = """" & tempPath & "Trend_Analysis_script.r"" --vanilla"
                 newProc.Start()
                 ' This blocks the background task until R finishes. A run ended by Close returns here
                 ' and reports its exit code like any other.
@@ -689,7 +689,7 @@ Public Class TrendAnalysisViewModel
                     ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & exitcode
                 End If
 
-                Directory.SetCurrentDirectory(originaPath)
+                Directory.SetCurrentDirectory(originalPath)
             Else
                 ' This is shown only when no Rscript.exe exists anywhere under RFolder. The path in
                 ' the text is the expected location, not the one searched.
@@ -698,7 +698,7 @@ Public Class TrendAnalysisViewModel
 
         Catch ex As Exception
             ' A missing R folder, a failed write or start ends the run with its message.
-            Directory.SetCurrentDirectory(originaPath)
+            Directory.SetCurrentDirectory(originalPath)
             ResultsString = ResultsString & "SOME ERROR OCURRED - PROCESS STOPPED - " & ex.Message
         End Try
 
@@ -760,16 +760,16 @@ Public Class TrendAnalysisViewModel
 
     'Allows to read files within paths usign OpenFile Interface
     Function OpenFile_csv(defaultfile As String) As String
-        Dim mOpenDialog As New Forms.OpenFileDialog
+        Dim openDialog As New Forms.OpenFileDialog
 
-        mOpenDialog.AddExtension = True
-        mOpenDialog.Filter = "CSV file |*.csv|Data file |*.dat|All Files (*.*) |*.*"
-        mOpenDialog.FilterIndex = 0
-        mOpenDialog.Title = "Open Coordinates File"
+        openDialog.AddExtension = True
+        openDialog.Filter = "CSV file |*.csv|Data file |*.dat|All Files (*.*) |*.*"
+        openDialog.FilterIndex = 0
+        openDialog.Title = "Open Coordinates File"
 
         'Return  choice
-        If mOpenDialog.ShowDialog = Forms.DialogResult.OK Then
-            Return mOpenDialog.FileName
+        If openDialog.ShowDialog = Forms.DialogResult.OK Then
+            Return openDialog.FileName
         End If
 
         ' A cancelled dialog returns the value passed in, so the caller can compare to detect a
@@ -778,16 +778,16 @@ Public Class TrendAnalysisViewModel
     End Function
 
     Function OpenFile_shp(defaultfile As String) As String
-        Dim mOpenDialog As New Forms.OpenFileDialog
+        Dim openDialog As New Forms.OpenFileDialog
 
-        mOpenDialog.AddExtension = True
-        mOpenDialog.Filter = "Shape format |*.shp|Index format |*.shx|Attribute format |*.dbf|All Files (*.*) |*.*"
-        mOpenDialog.FilterIndex = 0
-        mOpenDialog.Title = "Open ShapeFile"
+        openDialog.AddExtension = True
+        openDialog.Filter = "Shape format |*.shp|Index format |*.shx|Attribute format |*.dbf|All Files (*.*) |*.*"
+        openDialog.FilterIndex = 0
+        openDialog.Title = "Open ShapeFile"
 
         'Return  choice
-        If mOpenDialog.ShowDialog = Forms.DialogResult.OK Then
-            Return mOpenDialog.FileName
+        If openDialog.ShowDialog = Forms.DialogResult.OK Then
+            Return openDialog.FileName
         End If
 
         ' A cancelled dialog returns the value passed in, so the caller can compare to detect a
