@@ -410,7 +410,7 @@ Public Class CSVImportViewModel
 
 #End Region
 
-#Region "CreateDEMIDW"
+#Region "Create CSV import"
     ''' <summary>
     ''' Runs on a background task and blocks it until Rscript exits. Every exit path must reset
     ''' mIsNotCreating, or Create stays disabled and the poller never stops.
@@ -472,15 +472,15 @@ Public Class CSVImportViewModel
                 newProc.StartInfo.Arguments = newcommandarg
                 newProc.Start()
                 newProc.WaitForExit()
-                Dim proc_start As Integer = newProc.ExitCode
+                Dim exitCode As Integer = newProc.ExitCode
                 newProc.Dispose()
                 ' The final log replaces whatever the poller last showed. A nonzero exit code is
                 ' appended also when no log exists.
                 If File.Exists(logFile) Then
                     ResultsString = File.ReadAllText(logFile)
                 End If
-                If proc_start <> 0 Then
-                    ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & CStr(proc_start)
+                If exitCode <> 0 Then
+                    ResultsString = ResultsString + "SOME ERROR OCURRED - PROCESS STOPPED - ExitCode:" & CStr(exitCode)
                 End If
                 Directory.SetCurrentDirectory(oldcurrentdir)
             Else

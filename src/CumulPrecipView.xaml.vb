@@ -10,12 +10,12 @@ Public Class CumulPrecipView
     ''' </summary>
     Private Sub RSPlotToolbar_Loaded(sender As Object, e As RoutedEventArgs) Handles RSPlotToolbar.Loaded
         Dim tb As ToolBar = TryCast(sender, ToolBar)
-        Dim overflowGrid As FrameworkElement = TryCast(tb.Template.FindName("OverflowGrid", TryCast(tb, FrameworkElement)), FrameworkElement)
+        Dim overflowGrid As FrameworkElement = TryCast(tb.Template.FindName("OverflowGrid", tb), FrameworkElement)
         If overflowGrid IsNot Nothing Then
             overflowGrid.Visibility = Visibility.Collapsed
         End If
 
-        Dim mainPanelBorder As FrameworkElement = TryCast(tb.Template.FindName("MainPanelBorder", TryCast(tb, FrameworkElement)), FrameworkElement)
+        Dim mainPanelBorder As FrameworkElement = TryCast(tb.Template.FindName("MainPanelBorder", tb), FrameworkElement)
         If mainPanelBorder IsNot Nothing Then
             mainPanelBorder.Margin = New Thickness(0)
         End If

@@ -59,7 +59,7 @@ Partial Public Class DownloadProgress
     Private Sub DownloadComplete(ByVal cancelled As Boolean)
     End Sub
 
-    Private Sub BackgroundWorker1_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgworker.DoWork
+    Private Sub bgworker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgworker.DoWork
 
 
         Dim wRemote As HttpWebRequest
@@ -69,8 +69,7 @@ Partial Public Class DownloadProgress
             wRemote = CType(WebRequest.Create(mFile), HttpWebRequest)
             wResp = CType(wRemote.GetResponse, HttpWebResponse)
         Catch ex As Exception
-            Dim RS As MessageBoxResult
-            RS = MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ControlChars.NewLine & "1) File doesn't exist" & ControlChars.NewLine & "2) Remote server error", "TeREsA", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            MessageBox.Show("An error occurred while downloading file. Possibe causes:" & ControlChars.NewLine & "1) File doesn't exist" & ControlChars.NewLine & "2) Remote server error", "TeREsA", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Dim compDelegate As New DownloadCompleteSafe(AddressOf DownloadComplete)
 
             Me.Dispatcher.Invoke(compDelegate, True)
@@ -95,7 +94,7 @@ Partial Public Class DownloadProgress
         Dim position As Integer
         Dim timer As New Stopwatch
         Dim speed As Double = 0
-        Dim actualization As Integer = 0
+        Dim timedChunks As Integer = 0
 
         Try
             wLocal = New FileStream(mDestination, FileMode.Create)
@@ -114,7 +113,7 @@ Partial Public Class DownloadProgress
                 'Lee de 4096 en 4096
                 Dim Buffer(4095) As Byte
                 Dim intBytesRead As Integer
-                intBytesRead = wResp.GetResponseStream.Read(Buffer, 0, 4096)
+                intBytesRead = wResp.GetResponseStream.Read(Buffer, 0, Buffer.Length)
 
                 Dim percent As Int16
 
@@ -135,16 +134,16 @@ Partial Public Class DownloadProgress
 
                 timer.Stop()
 
-                actualization = actualization + 1
+                timedChunks = timedChunks + 1
 
                 'Tasa de Transferencia
-                If actualization >= 5 Then
+                If timedChunks >= 5 Then
                     ' The stopwatch only accumulates read and write time across the five chunks, and
                     ' each chunk is counted as 4096 bytes. For example, 20480 bytes in 0.5 s gives
                     ' 40960 B/s, shown as 40 KB/s. Under a millisecond counts as one.
-                    speed = (5 * 4096) / (Math.Max(timer.ElapsedMilliseconds, 1) / 1000)
+                    speed = (5 * Buffer.Length) / (Math.Max(timer.ElapsedMilliseconds, 1) / 1000)
                     timer.Reset()
-                    actualization = 0
+                    timedChunks = 0
                 End If
 
             Loop

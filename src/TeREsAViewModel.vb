@@ -24,10 +24,10 @@ Public Class TeREsAViewModel
 
 
     Private mAreRLibraries As Boolean
-    Private mCloseExpertWindowCommand As System.Windows.Input.ICommand
+    Private mCloseExportWindowCommand As System.Windows.Input.ICommand
     Private mRfolderCommand As System.Windows.Input.ICommand
     Private mNewVersionCommand As System.Windows.Input.ICommand
-    Private mRfo As String
+    Private mSelectedRFolder As String
 
     'Public area
     Public Sub New()
@@ -42,7 +42,7 @@ Public Class TeREsAViewModel
             Environment.Exit(0)
         End If
 
-        mCloseExpertWindowCommand = New RelayCommand(Of Object)(AddressOf CloseExportWindow, AddressOf CanCloseExportWindow)
+        mCloseExportWindowCommand = New RelayCommand(Of Object)(AddressOf CloseExportWindow, AddressOf CanCloseExportWindow)
         mRfolderCommand = New RelayCommand(Of Object)(AddressOf RFolderComm, AddressOf CanRFolder)
         mNewVersionCommand = New RelayCommand(Of Object)(AddressOf NewVersionComm, AddressOf CanNewVersion)
 
@@ -244,29 +244,29 @@ Public Class TeREsAViewModel
     Sub CheckRFolder()
 
         Dim stopautomation As Boolean = False
-        Dim DT As DateTime = DateTime.Now
-        DT = DT.AddSeconds(1)
+        Dim checkTime As DateTime = DateTime.Now
+        checkTime = checkTime.AddSeconds(1)
 
         While Not stopautomation
-            If DateTime.Compare(DateTime.Now, DT) > 0 Then
-                Dim RFolder As String = My.Settings.RFolder
-                If System.IO.Directory.Exists(RFolder) Then
+            If DateTime.Compare(DateTime.Now, checkTime) > 0 Then
+                Dim folder As String = My.Settings.RFolder
+                If System.IO.Directory.Exists(folder) Then
 
                     'The folder exist
-                    If VerifyLibreries(RFolder, False) = True Then
+                    If VerifyLibreries(folder, False) = True Then
                         AreRLibraries = True
                     Else
                         AreRLibraries = False
                     End If
 
                 Else
-                    If RFolder = "" Then
+                    If folder = "" Then
                         Dim answer As MsgBoxResult = MsgBox("This software needs a R folder with predefined libraries (they can be downloaded from http://www.melrario.ch). Do you have the R project installed in your computer?", MsgBoxStyle.YesNo, "TeREsA")
                         If answer = MsgBoxResult.Yes Then
                             System.Windows.Application.Current.Dispatcher.Invoke(AddressOf RFolderDialogBox)
-                            If Not mRfo = "" Then
-                                My.Settings.RFolder = mRfo
-                                If VerifyLibreries(mRfo) = True Then
+                            If Not mSelectedRFolder = "" Then
+                                My.Settings.RFolder = mSelectedRFolder
+                                If VerifyLibreries(mSelectedRFolder) = True Then
                                     AreRLibraries = True
                                 Else
                                     AreRLibraries = False
@@ -290,7 +290,7 @@ Public Class TeREsAViewModel
 
     End Sub
 
-    Public Function CheckVersion(Optional ByVal appName As String = "", Optional HArdCheck As Boolean = False) As Boolean
+    Public Function CheckVersion(Optional ByVal appName As String = "", Optional hardCheck As Boolean = False) As Boolean
 
         Dim webClient As New WebClient()
         Dim _appName As String = If(String.IsNullOrEmpty(appName), _
@@ -331,10 +331,10 @@ Public Class TeREsAViewModel
                 Dim latestVersion As Version = New Version(newVersion)
                 Dim exeVersion As Version = Assembly.GetEntryAssembly().GetName().Version
                 Dim iniVersion As New Version(reg.GetValue("NumberVersion").ToString)
-                If (exeVersion < latestVersion And iniVersion < latestVersion) Or (HArdCheck = True And exeVersion < latestVersion) Then
+                If (exeVersion < latestVersion And iniVersion < latestVersion) Or (hardCheck = True And exeVersion < latestVersion) Then
                     'There is an update
                     Dim response As String
-                    If HArdCheck = True Then
+                    If hardCheck = True Then
                         response = "A newer version (" & latestVersion.ToString() & ") of TeREsA is available. If you continue, TeREsA will be closed. If the project is not saved, the unsaved changes will be lost. Do you want to continue anyway?"
                     Else
                         response = "A newer version (" & latestVersion.ToString() & ") of TeREsA is available on the MELRARIO website. Do you want to download it?"
@@ -360,12 +360,12 @@ Public Class TeREsAViewModel
                         reg.SetValue("NumberVersion", newVersion)
                     End If
                 Else
-                    If HArdCheck = True Then MsgBox("There is no new version available.", MsgBoxStyle.OkOnly, _appName)
+                    If hardCheck = True Then MsgBox("There is no new version available.", MsgBoxStyle.OkOnly, _appName)
                 End If
             End If
         Catch ex As Exception
             ' Offline or a malformed version file: only the check the user asked for says so.
-            If HArdCheck = True Then MsgBox(ex.Message, MsgBoxStyle.Exclamation, _appName)
+            If hardCheck = True Then MsgBox(ex.Message, MsgBoxStyle.Exclamation, _appName)
         Finally
             reg.Close()
             webClient.Dispose()
@@ -380,11 +380,11 @@ Public Class TeREsAViewModel
         dialog.Description = "Select R Folder"
 
         If dialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            mRfo = dialog.SelectedPath
+            mSelectedRFolder = dialog.SelectedPath
 
             Return dialog.SelectedPath
         Else
-            mRfo = ""
+            mSelectedRFolder = ""
             Return ""
         End If
 
@@ -488,7 +488,7 @@ Public Class TeREsAViewModel
 
     Public ReadOnly Property CloseExportWindowCommand() As System.Windows.Input.ICommand
         Get
-            Return mCloseExpertWindowCommand
+            Return mCloseExportWindowCommand
         End Get
     End Property
 
@@ -516,11 +516,10 @@ Public Class TeREsAViewModel
 
     Private Sub RFolderComm()
 
-        Dim RFolder As String = My.Settings.RFolder
-        RFolder = RFolderDialogBox()
-        If Not RFolder = "" Then
-            My.Settings.RFolder = RFolder
-            If VerifyLibreries(RFolder) = True Then
+        Dim folder As String = RFolderDialogBox()
+        If Not folder = "" Then
+            My.Settings.RFolder = folder
+            If VerifyLibreries(folder) = True Then
                 AreRLibraries = True
             Else
                 AreRLibraries = False

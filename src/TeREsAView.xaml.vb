@@ -8,7 +8,7 @@ Partial Public Class TeREsAView
     Implements IDialogView
 
 
-    Private Sub InfoView_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.KeyDown
+    Private Sub TeREsAView_KeyDown(sender As Object, e As Input.KeyEventArgs) Handles Me.KeyDown
 
     End Sub
 

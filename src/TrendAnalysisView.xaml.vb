@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 ''' <summary>
-''' Interaction logic for Trend_Plot.xaml
+''' Interaction logic for TrendAnalysisView.xaml
 ''' </summary>
 Partial Public Class TrendAnalysisView
     Inherits UserControl
