@@ -67,13 +67,10 @@ Public Class CSVImportViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim rprocess() As System.Diagnostics.Process = {newProc}
-            For i As Integer = 0 To rprocess.Length - 1
-                Try
-                    rprocess(i).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             mkillProcess = True
         Catch ex As Exception
         End Try

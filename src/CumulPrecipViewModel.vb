@@ -75,15 +75,10 @@ Public Class CumulPrecipViewModel : Inherits ViewModelBase
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim myProcess() As Process
-            myProcess = {newProc}
-            Dim i As Integer
-            For i = 0 To myProcess.Length - 1
-                Try
-                    myProcess(i).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             mkillProcess = True
         Catch ex As Exception
         End Try

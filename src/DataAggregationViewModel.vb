@@ -72,17 +72,13 @@ Public Class DataAggregationViewModel
         ' Kills newProc, the run this screen started. A failure is ignored. Setting mkillProcess
         ' ends the progress loop in ReadFileInTime.
         Try
-            'Getting this screen's process
-            Dim processes As Process() = {newProc}
             'Killing it
-            For i As Integer = 0 To processes.Length - 1
-                Try
-                    processes(i).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
+            End Try
 
-            Next
             mkillProcess = True
         Catch ex2 As Exception
 

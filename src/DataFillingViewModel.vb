@@ -56,13 +56,10 @@ Public Class DataFillingViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim p() As System.Diagnostics.Process = {newProc}
-            For i = 0 To p.Length - 1
-                Try
-                    p(i).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             mkillProcess = True
         Catch ex As Exception
         End Try

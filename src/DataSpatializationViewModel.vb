@@ -72,14 +72,11 @@ Public Class DataSpatializationViewModel
         Try
             ' This kills newProc, the run started here. Kill failures are ignored and the function
             ' always returns True. Setting mkillProcess ends the polling loop in ReadFileInTime.
-            Dim instancesR As Process() = {newProc}
-            For i As Integer = 0 To instancesR.Length - 1
-                Try
-                    instancesR(i).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
-            Next
+            End Try
             mkillProcess = True
         Catch ex As Exception
         End Try

@@ -111,16 +111,13 @@ Public Class DroughtAnalysisViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim processes() As Process = {newProc}
             ' The Kill has its own Try, so a process that has already exited or cannot be ended
             ' does not skip setting mkillProcess.
-            For i As Integer = 0 To processes.Length - 1
-                Try
-                    processes(i).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
-            Next
+            End Try
             mkillProcess = True
         Catch ex As Exception
 

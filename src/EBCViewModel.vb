@@ -28,13 +28,10 @@ Public Class EBCViewModel : Inherits ViewModelBase
         Try
             ' newProc, the run started here, is killed. This also ends the WaitForExit in
             ' CreateEBC.
-            Dim pList() As Process = {newProc}
-            For i As Integer = 0 To pList.Length - 1
-                Try
-                    pList(i).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             ' Stops the ReadFileInTime loop. Nothing in this class clears the flag again.
             mkillProcess = True
         Catch exx As Exception

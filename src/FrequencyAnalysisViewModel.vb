@@ -58,15 +58,11 @@ Public Class FrequencyAnalysisViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim processes As Process()
-            processes = {newProc}
-            For p As Integer = 0 To processes.Length - 1
-                Try
-                    processes(p).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
-            Next
+            End Try
             mkillProcess = True
         Catch ex As Exception
 

@@ -56,14 +56,11 @@ Public Class HypsometricCurveViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim pro() As System.Diagnostics.Process = {newProc}
-            For i As Integer = 0 To pro.Length() - 1
-                Try
-                    pro(i).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
-            Next
+            End Try
             mkillProcess = True
         Catch ex As Exception
 

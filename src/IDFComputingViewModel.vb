@@ -77,14 +77,11 @@ Public Class IDFComputingViewModel
     ''' </summary>
     Public Function Close() As Boolean
         Try
-            Dim Processes() As Process = {newProc}
 
-            For i As Integer = 0 To Processes.Length - 1
-                Try
-                    Processes(i).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             mkillProcess = True
         Catch ex As Exception
 

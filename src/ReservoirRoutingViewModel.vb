@@ -83,17 +83,12 @@ Public Class ReservoirRoutingViewModel
     ''' True.
     ''' </summary>
     Public Function Close() As Boolean
-        Dim processes() As Process
         Try
-            Dim i As Integer
-            processes = {newProc}
-            For i = 0 To processes.Length - 1
-                Try
-                    processes(i).Kill() ' since we're looking for a dinamically updated object, prevents it to try to kill a nonexisting process
-                Catch ex As Exception
-                End Try
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
 
-            Next
             ' Stops the polling loop even while ReservoirRoutingFloods is still waiting on the
             ' process.
             mkillProcess = True

@@ -52,13 +52,10 @@ Public Class Shp2CrdViewModel
     Public Function Close() As Boolean
         Try
             'extra - KILL the R engine if active when you close the window
-            Dim ps() As Process = {newProc}
-            For I = 0 To ps.Length - 1
-                Try
-                    ps(I).Kill()
-                Catch ex As Exception
-                End Try
-            Next
+            Try
+                newProc.Kill()
+            Catch ex As Exception
+            End Try
             ' This stops the ReadFileInTime loop.
             mkillProcess = True
         Catch ex As Exception

@@ -87,21 +87,16 @@ Public Class StatisticalAnalysisViewModel
     Public Function Close() As Boolean
 
         Try
-            Dim processKil As System.Diagnostics.Process()
-            Dim i As Integer
 
-            processKil = {newProc}
-            For i = 0 To processKil.Length - 1 Step 1
 
-                ' The kill has its own Try, so a process that has already exited or refuses to
-                ' die does not skip setting mkillProcess.
-                Try
-                    processKil(i).Kill()
-                Catch ex As Exception
+            ' The kill has its own Try, so a process that has already exited or refuses to
+            ' die does not skip setting mkillProcess.
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
+            End Try
 
-            Next
             ' This stops the ReadFileInTime loop. Nothing shown here sets it back to False.
             mkillProcess = True
         Catch ex As Exception

@@ -69,15 +69,12 @@ Public Class TrendAnalysisViewModel
         Try
             ' This ends newProc, the run this screen started. A Kill that fails, for example
             ' because the process has already exited, is swallowed so mkillProcess is still set.
-            Dim processes() = {newProc}
 
-            For position = 0 To processes.Length - 1
-                Try
-                    processes(position).Kill()
-                Catch ex As Exception
+            Try
+                newProc.Kill()
+            Catch ex As Exception
 
-                End Try
-            Next
+            End Try
 
             ' This makes ReadFileInTime leave its polling loop even though mIsNotCreating is still
             ' False.
